@@ -150,7 +150,7 @@ Public Class goContexto
                                       System.Windows.Forms.ToolTipIcon.Warning)
             End If
 
-        Else
+        ElseIf llRta Then
             loTray.ShowBalloonTip(10000, "Impresión Inactiva",
                                   "La impresión de documentos de galneLin IPOS no está activa. Verifique la configuración para activarla.",
                                   System.Windows.Forms.ToolTipIcon.Warning)

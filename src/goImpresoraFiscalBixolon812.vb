@@ -503,7 +503,7 @@ Public Class goImpresoraFiscalBixolon812
         loAtributos.Add("lcCodigoImpuesto", "x")
         loAtributos.Add("lnPorcentajeImpuesto", CDec(0))
         loAtributos.Add("llComentariosAntesArticulo", False)
-        loAtributos.Add("lcComentario", "")
+        loAtributos.Add("lcComentario1", "")
 
         'Imprimir los renglones
         'Into Bixolon: se asume que los renglones vienen enteros
@@ -518,9 +518,9 @@ Public Class goImpresoraFiscalBixolon812
             loAtributos("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loAtributos("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loAtributos("lcComentario") = loRenglon.poComentario.pcContenido
+                loAtributos("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loAtributos("lcComentario") = ""
+                loAtributos.Remove("lcComentario1")
             End If
             mRegistrarArticuloFF(loAtributos)
 
@@ -1175,6 +1175,40 @@ Public Class goImpresoraFiscalBixolon812
     End Sub
 #End Region
 
+#Region "Nota de Debito"
+    Public Function mImprimirNDBFiscal(ByRef loDebito As goDocumentoFiscal, ByRef lcMensaje As String) As Boolean Implements giFiscalGenerica.mImprimirNDBFiscal
+        lcMensaje = "La impresora BIXOLON SRP812 no permite imprimir Notas de Débito."
+        Return False
+    End Function
+
+    'No aplica para esta impresora (plPermiteNotaDeDebito es False)
+    Public Sub mAbrirNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
+    End Sub
+    Public Sub mRegistrarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloND
+    End Sub
+    Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
+    End Sub
+    Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
+    End Sub
+    Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
+    End Sub
+    Public Sub mImprimirSubTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
+    End Sub
+    Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
+    End Sub
+    Public Sub mAplicarPagoTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalND
+    End Sub
+    Public Sub mCerrarNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeDebito
+    End Sub
+    Public Sub mAplicarDescuentoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoND
+    End Sub
+    Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
+    End Sub
+    Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
+        Return ""
+    End Function
+#End Region
+
 #Region "Nota de Credito"
     ''' <summary>
     ''' Prints a credit note in this order: customer and origin-invoice data, header text,
@@ -1265,7 +1299,7 @@ Public Class goImpresoraFiscalBixolon812
         loAtributos.Add("lcCodigoImpuesto", "x")
         loAtributos.Add("lnPorcentajeImpuesto", CDec(0))
         loAtributos.Add("llComentariosAntesArticulo", False)
-        loAtributos.Add("lcComentario", "")
+        loAtributos.Add("lcComentario1", "")
 
         'Imprimir los renglones
         'Into Bixolon: se asume que los renglones vienen enteros
@@ -1278,9 +1312,9 @@ Public Class goImpresoraFiscalBixolon812
             loAtributos("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loAtributos("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loAtributos("lcComentario") = loRenglon.poComentario.pcContenido
+                loAtributos("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loAtributos("lcComentario") = ""
+                loAtributos.Remove("lcComentario1")
             End If
             mRegistrarArticuloNC(loAtributos)
             If Not plComandoValido Then Return False

@@ -66,7 +66,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     ''' </summary>
     Private Shared reEntero As New Regex("^[0-9]+$", RegexOptions.Compiled)
 
-    Public Property pcPuertoImpresora As String
+    Public Property pcPuertoImpresora As String Implements giFiscalGenerica.pcPuertoImpresora
         Get
             Return lcPuertoImpresora
         End Get
@@ -85,7 +85,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     ''' The public setter lets a caller put the state back to True. Inside this class it becomes
     ''' True again only through a successful send.
     ''' </summary>
-    Public Property plComandoValido As Boolean
+    Public Property plComandoValido As Boolean Implements giFiscalGenerica.plComandoValido
         Get
             Return llComandoValido
         End Get
@@ -425,11 +425,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (Not String.IsNullOrEmpty(loFacturaInterna.pcNombreCliente)) Then
             Dim lcLinea1, lcLinea2 As String
             lcLinea1 = Left("NOMBRE   :" & loFacturaInterna.pcNombreCliente, lnColumnaAnchura_Comentario)
-            lcLinea2 = "          " & Mid("NOMBRE   :" & loFacturaInterna.pcNombreCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
+            lcLinea2 = Mid("NOMBRE   :" & loFacturaInterna.pcNombreCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
             loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea1)
             lnLineaInicio_Comentario += 1
             If (lcLinea2.Length > 0) Then
-                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea2)
+                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), "          " & lcLinea2)
                 lnLineaInicio_Comentario += 1
             End If
         End If
@@ -437,11 +437,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (Not String.IsNullOrEmpty(loFacturaInterna.pcDireccionCliente)) Then
             Dim lcLinea1, lcLinea2 As String
             lcLinea1 = Left("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnColumnaAnchura_Comentario)
-            lcLinea2 = "          " & Mid("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
+            lcLinea2 = Mid("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
             loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea1)
             lnLineaInicio_Comentario += 1
             If (lcLinea2.Length > 0) Then
-                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea2)
+                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), "          " & lcLinea2)
                 lnLineaInicio_Comentario += 1
             End If
         End If
@@ -489,7 +489,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
         '* 2. Registrar Artículos en Factura Fiscal
         For lnRenglon As Integer = 0 To loFacturaInterna.paRenglones.Count - 1
             With loFacturaInterna.paRenglones.Item(lnRenglon)
@@ -500,9 +500,9 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                 loParametros.Item("lnPorcentajeImpuesto") = .pnPorImpuesto
                 loParametros.Item("llComentariosAntesArticulo") = False
                 If (Not String.IsNullOrEmpty(.poComentario.pcContenido)) Then
-                    loParametros.Item("lcComentario") = .poComentario.pcContenido
+                    loParametros.Item("lcComentario1") = .poComentario.pcContenido
                 Else
-                    loParametros.Item("lcComentario") = ""
+                    loParametros.Remove("lcComentario1")
                 End If
                 ' Validation exceptions are not caught here. They leave this method with the
                 ' invoice already open on the printer and llFacturaFiscalAbierta still True.
@@ -1133,11 +1133,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (Not String.IsNullOrEmpty(loDebitoInterno.pcDireccionCliente)) Then
             Dim lcLinea1, lcLinea2 As String
             lcLinea1 = Left("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnColumnaAnchura_Comentario)
-            lcLinea2 = "          " & Mid("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
+            lcLinea2 = Mid("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
             loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea1)
             lnLineaInicio_Comentario += 1
             If (lcLinea2.Length > 0) Then
-                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea2)
+                loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), "          " & lcLinea2)
                 lnLineaInicio_Comentario += 1
             End If
         End If
@@ -1181,7 +1181,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
         '* 2. Registrar Artículos en Nota de Debito
         For lnRenglon As Integer = 0 To loDebitoInterno.paRenglones.Count - 1
             With loDebitoInterno.paRenglones.Item(lnRenglon)
@@ -1192,9 +1192,9 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                 loParametros.Item("lnPorcentajeImpuesto") = .pnPorImpuesto
                 loParametros.Item("llComentariosAntesArticulo") = False
                 If (Not String.IsNullOrEmpty(.poComentario.pcContenido)) Then
-                    loParametros.Item("lcComentario") = .poComentario.pcContenido
+                    loParametros.Item("lcComentario1") = .poComentario.pcContenido
                 Else
-                    loParametros.Item("lcComentario") = ""
+                    loParametros.Remove("lcComentario1")
                 End If
                 Call mRegistrarArticuloND(loParametros)
             End With
@@ -1528,6 +1528,30 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         End If
     End Sub
 
+    Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
+        goServicios.mLog("k")
+        llComandoValido = loImpresora.SendCmd("k")
+    End Sub
+
+    Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
+        Throw New Exception("FALTA PROGRAMAR!!!")
+    End Sub
+
+    Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
+        goServicios.mLog("7")
+        llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then llNotaDeDebitoAbierta = False
+    End Sub
+
+    ' El pago parcial y el recargo usan los mismos comandos que en la nota de crédito.
+    Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
+        mAplicarPagoParcialNC(loParametros)
+    End Sub
+
+    Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
+        mAplicarRecargoNC(loParametros)
+    End Sub
+
     ''' <summary>
     ''' A note number of 123 is returned as "00000123". An empty string means the printer could
     ''' not be read.
@@ -1581,7 +1605,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (Not String.IsNullOrEmpty(loDevolucionInterna.pcDireccionCliente)) Then
             Dim lcLinea1, lcLinea2 As String
             lcLinea1 = Left("DIRECCIÓN:" & loDevolucionInterna.pcDireccionCliente, lnColumnaAnchura_Comentario)
-            lcLinea2 = "          " & Mid("DIRECCIÓN:" & loDevolucionInterna.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
+            lcLinea2 = Mid("DIRECCIÓN:" & loDevolucionInterna.pcDireccionCliente, lnColumnaAnchura_Comentario + 1, lnColumnaAnchura_Comentario - "          ".Length).Trim()
             loParametros.Add("lcLinea" & Format(lnLineaInicio_Comentario, "00"), lcLinea1)
             lnLineaInicio_Comentario += 1
             If (lcLinea2.Length > 0) Then
@@ -1627,7 +1651,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
         '* 2. Registrar Artículos en Nota de Credito
         For lnRenglon As Integer = 0 To loDevolucionInterna.paRenglones.Count - 1
             With loDevolucionInterna.paRenglones.Item(lnRenglon)
@@ -1638,9 +1662,9 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                 loParametros.Item("lnPorcentajeImpuesto") = .pnPorImpuesto
                 loParametros.Item("llComentariosAntesArticulo") = False
                 If (Not String.IsNullOrEmpty(.poComentario.pcContenido)) Then
-                    loParametros.Item("lcComentario") = .poComentario.pcContenido
+                    loParametros.Item("lcComentario1") = .poComentario.pcContenido
                 Else
-                    loParametros.Item("lcComentario") = ""
+                    loParametros.Remove("lcComentario1")
                 End If
                 Call mRegistrarArticuloNC(loParametros)
             End With
@@ -2614,7 +2638,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     ''' <summary>
     ''' Replaces only the ten acute vowels and copies every other character unchanged.
     ''' </summary>
-    Public Function mQuitarAcentos(lcCadena As String) As String Implements giFiscalGenerica.mQuitarAcentos
+    Public Function mQuitarAcentos(lcCadena As String) As String
         Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder()
 
         For Each c As Char In lcCadena

@@ -37,7 +37,7 @@ Public Class goImpresoraFiscalML1120
     ''' </summary>
     Private Shared reEntero As New Text.RegularExpressions.Regex("^[0-9]+$", Text.RegularExpressions.RegexOptions.Compiled)
 
-    Property pcPuertoImpresora As String
+    Property pcPuertoImpresora As String Implements giFiscalGenerica.pcPuertoImpresora
         Get
             Return Me.lcPuertoImpresora
         End Get
@@ -50,7 +50,7 @@ Public Class goImpresoraFiscalML1120
     ''' True while any of the three document kinds is open. Debit notes never count here because
     ''' plNotaDeDebitoAbierta is always False.
     ''' </summary>
-    ReadOnly Property plAlgunDocumentoAbierto As Boolean
+    ReadOnly Property plAlgunDocumentoAbierto As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
             If Me.plFacturaFiscalAbierta OrElse Me.plDocumentoNoFiscalAbierto OrElse Me.plNotaDeCreditoAbierta Then
                 Return True
@@ -60,7 +60,7 @@ Public Class goImpresoraFiscalML1120
         End Get
     End Property
 
-    Property plComandoValido As Boolean
+    Property plComandoValido As Boolean Implements giFiscalGenerica.plComandoValido
         Get
             Return Me.llComandoValido
         End Get
@@ -73,7 +73,7 @@ Public Class goImpresoraFiscalML1120
     ''' False, so a following step that tests it stops too. With no Tfhka object it returns False
     ''' and leaves the flag alone.
     ''' </summary>
-    ReadOnly Property plConexionAbierta As Boolean
+    ReadOnly Property plConexionAbierta As Boolean Implements giFiscalGenerica.plConexionAbierta
         Get
             If Me.loImpresora Is Nothing Then
                 Return False
@@ -88,53 +88,53 @@ Public Class goImpresoraFiscalML1120
         End Get
     End Property
 
-    ReadOnly Property plPermiteDocumentoNoFiscal() As Boolean
+    ReadOnly Property plPermiteDocumentoNoFiscal() As Boolean Implements giFiscalGenerica.plPermiteDocumentoNoFiscal
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plDocumentoNoFiscalAbierto() As Boolean
+    ReadOnly Property plDocumentoNoFiscalAbierto() As Boolean Implements giFiscalGenerica.plDocumentoNoFiscalAbierto
         Get
             Return Me.llDocumentoNoFiscalAbierto
         End Get
     End Property
 
-    ReadOnly Property plPermiteFacturaFiscal As Boolean
+    ReadOnly Property plPermiteFacturaFiscal As Boolean Implements giFiscalGenerica.plPermiteFacturaFiscal
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plFacturaFiscalAbierta As Boolean
+    ReadOnly Property plFacturaFiscalAbierta As Boolean Implements giFiscalGenerica.plFacturaFiscalAbierta
         Get
             Return Me.llFacturaFiscalAbierta
         End Get
     End Property
-    ReadOnly Property plPermiteComentarioArticuloFF As Boolean
+    ReadOnly Property plPermiteComentarioArticuloFF As Boolean Implements giFiscalGenerica.plPermiteComentarioArticuloFF
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteEliminarArticuloFF As Boolean
+    ReadOnly Property plPermiteEliminarArticuloFF As Boolean Implements giFiscalGenerica.plPermiteEliminarArticuloFF
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteSubTotalFF As Boolean
+    ReadOnly Property plPermiteSubTotalFF As Boolean Implements giFiscalGenerica.plPermiteSubTotalFF
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermitePagoParcialFF As Boolean
+    ReadOnly Property plPermitePagoParcialFF As Boolean Implements giFiscalGenerica.plPermitePagoParcialFF
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteDescuentoGlobalFF As Boolean
+    ReadOnly Property plPermiteDescuentoGlobalFF As Boolean Implements giFiscalGenerica.plPermiteDescuentoGlobalFF
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteRecargoGlobalFF As Boolean
+    ReadOnly Property plPermiteRecargoGlobalFF As Boolean Implements giFiscalGenerica.plPermiteRecargoGlobalFF
         Get
             Return True
         End Get
@@ -143,137 +143,137 @@ Public Class goImpresoraFiscalML1120
     ''' <summary>
     ''' Debit notes are reported as unsupported, and every ND flag below returns False.
     ''' </summary>
-    ReadOnly Property plPermiteNotaDeDebito As Boolean
+    ReadOnly Property plPermiteNotaDeDebito As Boolean Implements giFiscalGenerica.plPermiteNotaDeDebito
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plNotaDeDebitoAbierta As Boolean
+    ReadOnly Property plNotaDeDebitoAbierta As Boolean Implements giFiscalGenerica.plNotaDeDebitoAbierta
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteComentarioArticuloND As Boolean
+    ReadOnly Property plPermiteComentarioArticuloND As Boolean Implements giFiscalGenerica.plPermiteComentarioArticuloND
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteSubTotalND As Boolean
+    ReadOnly Property plPermiteSubTotalND As Boolean Implements giFiscalGenerica.plPermiteSubTotalND
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermitePagoParcialND As Boolean
+    ReadOnly Property plPermitePagoParcialND As Boolean Implements giFiscalGenerica.plPermitePagoParcialND
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteDescuentoGlobalND As Boolean
+    ReadOnly Property plPermiteDescuentoGlobalND As Boolean Implements giFiscalGenerica.plPermiteDescuentoGlobalND
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteRecargoGlobalND As Boolean
+    ReadOnly Property plPermiteRecargoGlobalND As Boolean Implements giFiscalGenerica.plPermiteRecargoGlobalND
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteNotaDeCredito As Boolean
+    ReadOnly Property plPermiteNotaDeCredito As Boolean Implements giFiscalGenerica.plPermiteNotaDeCredito
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plNotaDeCreditoAbierta As Boolean
+    ReadOnly Property plNotaDeCreditoAbierta As Boolean Implements giFiscalGenerica.plNotaDeCreditoAbierta
         Get
             Return Me.llNotaDeCreditoAbierta
         End Get
     End Property
-    ReadOnly Property plPermiteComentarioArticuloNC As Boolean
+    ReadOnly Property plPermiteComentarioArticuloNC As Boolean Implements giFiscalGenerica.plPermiteComentarioArticuloNC
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteSubTotalNC As Boolean
+    ReadOnly Property plPermiteSubTotalNC As Boolean Implements giFiscalGenerica.plPermiteSubTotalNC
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermitePagoParcialNC As Boolean
+    ReadOnly Property plPermitePagoParcialNC As Boolean Implements giFiscalGenerica.plPermitePagoParcialNC
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteDescuentoGlobalNC As Boolean
+    ReadOnly Property plPermiteDescuentoGlobalNC As Boolean Implements giFiscalGenerica.plPermiteDescuentoGlobalNC
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteRecargoGlobalNC As Boolean
+    ReadOnly Property plPermiteRecargoGlobalNC As Boolean Implements giFiscalGenerica.plPermiteRecargoGlobalNC
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteLeerCierreX() As Boolean
+    ReadOnly Property plPermiteLeerCierreX() As Boolean Implements giFiscalGenerica.plPermiteLeerCierreX
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteLeerCierreZ() As Boolean
+    ReadOnly Property plPermiteLeerCierreZ() As Boolean Implements giFiscalGenerica.plPermiteLeerCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteImprimirReporteFechaCierreX() As Boolean
+    ReadOnly Property plPermiteImprimirReporteFechaCierreX() As Boolean Implements giFiscalGenerica.plPermiteImprimirReporteFechaCierreX
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteImprimirReporteFechaCierreZ() As Boolean
+    ReadOnly Property plPermiteImprimirReporteFechaCierreZ() As Boolean Implements giFiscalGenerica.plPermiteImprimirReporteFechaCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteLeerReporteFechaCierreX() As Boolean
+    ReadOnly Property plPermiteLeerReporteFechaCierreX() As Boolean Implements giFiscalGenerica.plPermiteLeerReporteFechaCierreX
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteLeerReporteFechaCierreZ() As Boolean
+    ReadOnly Property plPermiteLeerReporteFechaCierreZ() As Boolean Implements giFiscalGenerica.plPermiteLeerReporteFechaCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteImprimirReporteNumeroCierreX() As Boolean
+    ReadOnly Property plPermiteImprimirReporteNumeroCierreX() As Boolean Implements giFiscalGenerica.plPermiteImprimirReporteNumeroCierreX
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteImprimirReporteNumeroCierreZ() As Boolean
+    ReadOnly Property plPermiteImprimirReporteNumeroCierreZ() As Boolean Implements giFiscalGenerica.plPermiteImprimirReporteNumeroCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteLeerReporteNumeroCierreX() As Boolean
+    ReadOnly Property plPermiteLeerReporteNumeroCierreX() As Boolean Implements giFiscalGenerica.plPermiteLeerReporteNumeroCierreX
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteLeerReporteNumeroCierreZ() As Boolean
+    ReadOnly Property plPermiteLeerReporteNumeroCierreZ() As Boolean Implements giFiscalGenerica.plPermiteLeerReporteNumeroCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteReimprimirFacturaFiscal As Boolean
+    ReadOnly Property plPermiteReimprimirFacturaFiscal As Boolean Implements giFiscalGenerica.plPermiteReimprimirFacturaFiscal
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteReimprimirNotaCredito As Boolean
+    ReadOnly Property plPermiteReimprimirNotaCredito As Boolean Implements giFiscalGenerica.plPermiteReimprimirNotaCredito
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteReimprimirDocumentoNoFiscal As Boolean
+    ReadOnly Property plPermiteReimprimirDocumentoNoFiscal As Boolean Implements giFiscalGenerica.plPermiteReimprimirDocumentoNoFiscal
         Get
             Return True
         End Get
@@ -281,17 +281,17 @@ Public Class goImpresoraFiscalML1120
     ''' <summary>
     ''' Reprinting X closures is the only reprint reported as unsupported.
     ''' </summary>
-    ReadOnly Property plPermiteReimprimirCierreX As Boolean
+    ReadOnly Property plPermiteReimprimirCierreX As Boolean Implements giFiscalGenerica.plPermiteReimprimirCierreX
         Get
             Return False
         End Get
     End Property
-    ReadOnly Property plPermiteReimprimirCierreZ As Boolean
+    ReadOnly Property plPermiteReimprimirCierreZ As Boolean Implements giFiscalGenerica.plPermiteReimprimirCierreZ
         Get
             Return True
         End Get
     End Property
-    ReadOnly Property plPermiteReimprimirReporteCierre As Boolean
+    ReadOnly Property plPermiteReimprimirReporteCierre As Boolean Implements giFiscalGenerica.plPermiteReimprimirReporteCierre
         Get
             Return True
         End Get
@@ -460,7 +460,7 @@ Public Class goImpresoraFiscalML1120
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
         For lnRenglonNumero = 0 To loDatosDoc.paRenglones.Count - 1
             loRenglon = loDatosDoc.paRenglones(lnRenglonNumero)
             loParametros("lnCantidad") = loRenglon.pnCantidad
@@ -472,9 +472,9 @@ Public Class goImpresoraFiscalML1120
             loParametros("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loParametros("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loParametros("lcComentario") = loRenglon.poComentario.pcContenido
+                loParametros("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loParametros("lcComentario") = ""
+                loParametros.Remove("lcComentario1")
             End If
             mRegistrarArticuloFF(loParametros)
             If Not Me.plComandoValido Then
@@ -613,7 +613,7 @@ Public Class goImpresoraFiscalML1120
     End Function
 
     '#M goImpresoraFiscalML1120.mAbrirFacturaFiscal
-    Sub mAbrirFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAbrirFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirFacturaFiscal
         Dim lcValor As String
         Dim loEncabezado As New ArrayList
         Dim lcTextoEncabezado As String = ""
@@ -660,7 +660,7 @@ Public Class goImpresoraFiscalML1120
     End Sub
 
     '#M goImpresoraFiscalML1120.mRegistrarArticuloFF
-    Public Sub mRegistrarArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mRegistrarArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloFF
 
         ' Required keys are read with the indexer, so a missing lnPrecio, lnCantidad,
         ' lcCodigoImpuesto or lcDescripcion throws before anything is sent.
@@ -771,7 +771,7 @@ Public Class goImpresoraFiscalML1120
     End Sub
 
     '#M goImpresoraFiscalML1120.mEliminarArticuloFF
-    Public Sub mEliminarArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mEliminarArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloFF
 
         Dim lnPrecio As Decimal = CType(loParametros("lnPrecio"), Decimal)
         Dim lnCantidad As Decimal = CType(loParametros("lnCantidad"), Decimal)
@@ -871,10 +871,10 @@ Public Class goImpresoraFiscalML1120
     ''' <summary>
     ''' "k" voids the last item. The credit note version sends the same command.
     ''' </summary>
-    Sub mAnularUltimoArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAnularUltimoArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloFF
         Me.llComandoValido = Me.loImpresora.SendCmd("k")
     End Sub
-    Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         ' This is the same "7" command that mResetearImpresora sends first. The invoice flag is
         ' not changed here.
         Me.llComandoValido = Me.loImpresora.SendCmd("7")
@@ -885,7 +885,7 @@ Public Class goImpresoraFiscalML1120
     ''' dictionary, llComentarioAntes defaults to True and the comment is empty, so only "3" is
     ''' sent. The discount and surcharge methods rely on that.
     ''' </summary>
-    Sub mImprimirSubTotalFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mImprimirSubTotalFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim lcComentarioLinea As String
@@ -914,7 +914,7 @@ Public Class goImpresoraFiscalML1120
         End If
     End Sub
 
-    Sub mAplicarPagoParcialFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarPagoParcialFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialFF
         Dim lnMonto As Decimal = CType(loParametros("lnMontoPago"), Decimal)
         Dim lnFormaPago As Integer = 1
         Dim lcFormaPago As String
@@ -942,7 +942,7 @@ Public Class goImpresoraFiscalML1120
         Me.llComandoValido = Me.loImpresora.SendCmd("2" & lcFormaPago & lcMonto)
     End Sub
 
-    Sub mAplicarPagoTotalFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarPagoTotalFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalFF
         Dim lnFormaPago As Integer = 1
         Dim lcFormaPago As String
         If loParametros.ContainsKey("lnFormaPago") Then
@@ -967,10 +967,10 @@ Public Class goImpresoraFiscalML1120
         llFacturaFiscalAbierta = False
     End Sub
 
-    Sub mCerrarFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mCerrarFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarFacturaFiscal
     End Sub
 
-    Sub mAplicarDescuentoFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarDescuentoFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -1035,7 +1035,7 @@ Public Class goImpresoraFiscalML1120
         End If
     End Sub
 
-    Sub mAplicarRecargoFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarRecargoFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -1093,7 +1093,7 @@ Public Class goImpresoraFiscalML1120
         End If
     End Sub
 
-    Sub mImprimirBarrasPieFF(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mImprimirBarrasPieFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirBarrasPieFF
         Dim lcTipo As String = CType(loParametros("lcTipo"), String).Trim.ToUpper
         Dim lcCodigo As String = CType(loParametros("lcCodigo"), String).Trim
 
@@ -1101,10 +1101,43 @@ Public Class goImpresoraFiscalML1120
         Me.llComandoValido = Me.loImpresora.SendCmd("y" & lcCodigo)
     End Sub
 
+    'Relacionados CON ND
+    Public Function mImprimirNDBFiscal(ByRef loDebito As goDocumentoFiscal, ByRef lcMensaje As String) As Boolean Implements giFiscalGenerica.mImprimirNDBFiscal
+        lcMensaje = "La impresora OKI MICROLINE 1120 no permite imprimir Notas de Débito."
+        Return False
+    End Function
+
+    'No aplica para esta impresora (plPermiteNotaDeDebito es False)
+    Public Sub mAbrirNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
+    End Sub
+    Public Sub mRegistrarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloND
+    End Sub
+    Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
+    End Sub
+    Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
+    End Sub
+    Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
+    End Sub
+    Public Sub mImprimirSubTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
+    End Sub
+    Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
+    End Sub
+    Public Sub mAplicarPagoTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalND
+    End Sub
+    Public Sub mCerrarNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeDebito
+    End Sub
+    Public Sub mAplicarDescuentoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoND
+    End Sub
+    Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
+    End Sub
+    Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
+        Return ""
+    End Function
+
     'Relacionados CON NC
     '#m goImpresoraFiscalGENERICA.mImprimirDevolucionFiscal
     Public Function mImprimirDevolucionFiscal(ByRef loDevolucion As goDocumentoFiscal,
-                                              ByRef lcMensaje As String) As Boolean
+                                              ByRef lcMensaje As String) As Boolean Implements giFiscalGenerica.mImprimirDevolucionFiscal
         ' Same flow as the invoice, with four differences. detalle_subtotal takes the place of
         ' pcComentario in the free text. A "#Documento" line can start the subtotal comment. There
         ' are no partial payments. The number read back is the last credit note number.
@@ -1219,7 +1252,7 @@ Public Class goImpresoraFiscalML1120
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
         For lnRenglonNumero = 0 To loDatosDoc.paRenglones.Count - 1
             loRenglon = loDatosDoc.paRenglones(lnRenglonNumero)
             loParametros("lnCantidad") = loRenglon.pnCantidad
@@ -1229,9 +1262,9 @@ Public Class goImpresoraFiscalML1120
             loParametros("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loParametros("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loParametros("lcComentario") = loRenglon.poComentario.pcContenido
+                loParametros("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loParametros("lcComentario") = ""
+                loParametros.Remove("lcComentario1")
             End If
             mRegistrarArticuloNC(loParametros)
             If Not Me.plComandoValido Then Return False
@@ -1320,7 +1353,7 @@ Public Class goImpresoraFiscalML1120
 
     End Function
     '#m goImpresoraFiscalGENERICA.mAbrirNotaDeCredito
-    Public Sub mAbrirNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAbrirNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeCredito
 
         Dim lcValor As String
         Dim loEncabezado As New ArrayList
@@ -1362,7 +1395,7 @@ Public Class goImpresoraFiscalML1120
         Next lnLinea
     End Sub
     '#m goImpresoraFiscalGENERICA.mRegistrarArticuloNC
-    Sub mRegistrarArticuloNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mRegistrarArticuloNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloNC
         Dim lnPrecio As Decimal = CType(loParametros("lnPrecio"), Decimal)
         Dim lnCantidad As Decimal = CType(loParametros("lnCantidad"), Decimal)
         Dim lcCodigoImpuesto As String = Trim(CType(loParametros("lcCodigoImpuesto"), String)).ToLower
@@ -1456,21 +1489,21 @@ Public Class goImpresoraFiscalML1120
 
     End Sub
     '#m goImpresoraFiscalGENERICA.mEliminarArticuloNC
-    Public Sub mEliminarArticuloNC(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mEliminarArticuloNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloNC
         Throw New System.Exception("FALTA PROGRAMAR!!!")
     End Sub
     '#m goImpresoraFiscalGENERICA.mAnularUltimoArticuloNC
-    Public Sub mAnularUltimoArticuloNC(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAnularUltimoArticuloNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloNC
         Me.llComandoValido = Me.loImpresora.SendCmd("k")
     End Sub
     '#m goImpresoraFiscalGENERICA.mAnularNotaDeCredito
-    Sub mAnularNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAnularNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeCredito
         Me.llComandoValido = Me.loImpresora.SendCmd("7")
         ' The credit note flag is cleared only when the printer accepted the cancel.
         If Me.llComandoValido Then Me.llNotaDeCreditoAbierta = False
     End Sub
     '#m goImpresoraFiscalGENERICA.mImprimirSubTotalNC
-    Sub mImprimirSubTotalNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mImprimirSubTotalNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim lcComentarioLinea As String
@@ -1498,7 +1531,7 @@ Public Class goImpresoraFiscalML1120
         Me.llComandoValido = Me.loImpresora.SendCmd("3")
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarPagoParcialNC
-    Sub mAplicarPagoParcialNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarPagoParcialNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialNC
         Dim lnMonto As Decimal = CType(loParametros("lnMontoPago"), Decimal)
         Dim lnFormaPago As Integer = 1
         Dim lcFormaPago As String
@@ -1522,7 +1555,7 @@ Public Class goImpresoraFiscalML1120
         Me.llComandoValido = Me.loImpresora.SendCmd("2" & lcFormaPago & lcMonto)
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarPagoTotalNC
-    Sub mAplicarPagoTotalNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarPagoTotalNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalNC
         Dim lnFormaPago As Integer = 1
         Dim lcFormaPago As String
 
@@ -1549,10 +1582,10 @@ Public Class goImpresoraFiscalML1120
 
     End Sub
     '#m goImpresoraFiscalGENERICA.mCerrarNotaDeCredito
-    Sub mCerrarNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mCerrarNotaDeCredito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeCredito
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarDescuentoNC
-    Sub mAplicarDescuentoNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarDescuentoNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -1611,7 +1644,7 @@ Public Class goImpresoraFiscalML1120
         End If
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarRecargoNC
-    Sub mAplicarRecargoNC(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mAplicarRecargoNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -1672,7 +1705,7 @@ Public Class goImpresoraFiscalML1120
     Public Sub mAbrirDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirDocumentoNoFiscal
         mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
     End Sub
-    Public Sub mImprimirTextoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mImprimirTextoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirTextoNoFiscal
         ' With no connection nothing is sent. plConexionAbierta has already set plComandoValido to
         ' False in that case.
         If Not Me.plConexionAbierta Then Return
@@ -1738,7 +1771,7 @@ Public Class goImpresoraFiscalML1120
     End Sub
 
     'Relacionados CON los cierres 
-    Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         ' Both keys are required and are read with the indexer.
         Dim llCierreDetallado As Boolean = CType(loParametros("llCierreDetallado"), Boolean)
         Dim llBorrarLuegoDeImprimir As Boolean = CType(loParametros("llBorrarLuegoDeImprimir"), Boolean)
@@ -1753,7 +1786,7 @@ Public Class goImpresoraFiscalML1120
             Me.loImpresora.SendCmd("X1X")
         End If
     End Sub
-    Sub mImprimirCierreZ(ByRef loParametros As Dictionary(Of String, Object))
+    Sub mImprimirCierreZ(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreZ
         Dim llCierreDetallado As Boolean = CType(loParametros("llCierreDetallado"), Boolean)
         Dim llBorrarLuegoDeImprimir As Boolean = CType(loParametros("llBorrarLuegoDeImprimir"), Boolean)
         Dim lcTipo As String
@@ -1912,7 +1945,7 @@ Public Class goImpresoraFiscalML1120
 
     Private Property rePagoTarjeta
 
-    Public Function mLeerUltimoCierreDia() As goDatosCierre
+    Public Function mLeerUltimoCierreDia() As goDatosCierre Implements giFiscalGenerica.mLeerUltimoCierreDia
 
         Dim loRetorno As New goDatosCierre
         Dim lnUltimoCierre As Integer
@@ -1931,7 +1964,7 @@ Public Class goImpresoraFiscalML1120
     ''' the patterns. Each call starts from a new goDatosCierre, so totals never carry over between
     ''' calls.
     ''' </summary>
-    Public Function mLeerCierreDiaPorNumero(ByVal lcNumeroCierreZ As String) As goDatosCierre
+    Public Function mLeerCierreDiaPorNumero(ByVal lcNumeroCierreZ As String) As goDatosCierre Implements giFiscalGenerica.mLeerCierreDiaPorNumero
         Dim loRetorno As New goDatosCierre
         ' The file name is the temp folder, "/~", the first 10 hex characters of a new GUID, and
         ' "-Z1.txt".
@@ -2339,7 +2372,7 @@ Public Class goImpresoraFiscalML1120
         Return lcRetorno
 
     End Function
-    Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date
+    Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
 
         Dim loDatos As S1PrinterData
         Dim ldRetorno As Date

@@ -19,7 +19,7 @@ Partial Public Class goImpresoraFiscalPnP
 
 #Region "Propiedades de configuración"
     Private lcPuertoImpresora As String
-    Public Property pcPuertoImpresora() As String
+    Public Property pcPuertoImpresora() As String Implements giFiscalGenerica.pcPuertoImpresora
         Get
             Return lcPuertoImpresora
         End Get
@@ -67,13 +67,13 @@ Partial Public Class goImpresoraFiscalPnP
     Private loImpresora As Tfhka
     Private llConeccionActiva As Boolean
 
-    Public ReadOnly Property plAlgunDocumentoAbierto() As Boolean
+    Public ReadOnly Property plAlgunDocumentoAbierto() As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
             Return (plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta)
         End Get
     End Property
 
-    Public Property plComandoValido() As Boolean
+    Public Property plComandoValido() As Boolean Implements giFiscalGenerica.plComandoValido
         Get
             Return llComandoValido
         End Get
@@ -82,7 +82,7 @@ Partial Public Class goImpresoraFiscalPnP
         End Set
     End Property
 
-    Public ReadOnly Property plConexionAbierta() As Boolean
+    Public ReadOnly Property plConexionAbierta() As Boolean Implements giFiscalGenerica.plConexionAbierta
         Get
             If loImpresora Is Nothing Then
                 Return False
@@ -296,7 +296,7 @@ Partial Public Class goImpresoraFiscalPnP
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
 
         Dim lnLineaDetalle As Integer
         Dim loRenglon As goDocumentoFiscal.strRenglonesDocumento
@@ -310,9 +310,9 @@ Partial Public Class goImpresoraFiscalPnP
             loParametros("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loParametros("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loParametros("lcComentario") = loRenglon.poComentario.pcContenido
+                loParametros("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loParametros("lcComentario") = ""
+                loParametros.Remove("lcComentario1")
             End If
 
             mRegistrarArticuloFF(loParametros)
@@ -455,7 +455,7 @@ Partial Public Class goImpresoraFiscalPnP
         Return True
     End Function
 
-    Public Sub mAbrirFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAbrirFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirFacturaFiscal
         Dim lcRifCliente As String = loParametros("lcRifCliente")
         Dim lcNombreCliente As String = loParametros("lcNombreCliente")
         Dim laRenglones As New ArrayList
@@ -620,7 +620,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Sub mEliminarArticuloFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mEliminarArticuloFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloFF
         Dim lnPrecio As Decimal = loParametros.Item("lnPrecio")
         Dim lnCantidad As Decimal = loParametros.Item("lnCantidad")
         Dim lcCodigoImpuesto As String = Trim(loParametros.Item("lcCodigoImpuesto")).ToLower
@@ -734,7 +734,7 @@ Partial Public Class goImpresoraFiscalPnP
         llComandoValido = loImpresora.SendCmd("7")
     End Sub
 
-    Sub mImprimirSubTotalFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mImprimirSubTotalFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
 
@@ -776,7 +776,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Sub mAplicarPagoParcialFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mAplicarPagoParcialFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialFF
         Dim lnMontoPago As Decimal = loParametros.Item("lnMontoPago")
 
         lnMontoPago = Math.Round(lnMontoPago, 2)
@@ -800,7 +800,7 @@ Partial Public Class goImpresoraFiscalPnP
         llComandoValido = loImpresora.SendCmd("2" & lcTextoFormaPago & lcMonto)
     End Sub
 
-    Sub mAplicarPagoTotalFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mAplicarPagoTotalFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalFF
         Dim lnFormaPago As Integer = 1
 
         If loParametros.ContainsKey("lnFormaPago") Then
@@ -831,12 +831,12 @@ Partial Public Class goImpresoraFiscalPnP
         llFacturaFiscalAbierta = False
     End Sub
 
-    Sub mCerrarFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mCerrarFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarFacturaFiscal
         goServicios.mLog("199")
         llComandoValido = loImpresora.SendCmd("199")
     End Sub
 
-    Public Sub mAplicarDescuentoFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAplicarDescuentoFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -918,7 +918,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Public Sub mAplicarRecargoFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAplicarRecargoFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -988,7 +988,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Public Sub mImprimirBarrasPieFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mImprimirBarrasPieFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirBarrasPieFF
         Dim lcTipo As String = CStr(loParametros.Item("lcTipo")).Trim.ToUpper
         Dim lcCodigo As String = CStr(loParametros.Item("lcCodigo")).Trim
         goServicios.mLog("y" & lcCodigo)
@@ -1141,7 +1141,7 @@ Partial Public Class goImpresoraFiscalPnP
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
 
         Dim lnLineaDetalle As Integer
         Dim loRenglon As goDocumentoFiscal.strRenglonesDocumento
@@ -1155,9 +1155,9 @@ Partial Public Class goImpresoraFiscalPnP
             loParametros("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loParametros("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loParametros("lcComentario") = loRenglon.poComentario.pcContenido
+                loParametros("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loParametros("lcComentario") = ""
+                loParametros.Remove("lcComentario1")
             End If
 
             mRegistrarArticuloND(loParametros)
@@ -1256,7 +1256,7 @@ Partial Public Class goImpresoraFiscalPnP
         Return True
     End Function
 
-    Public Sub mAbrirNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAbrirNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
         Dim laRenglones As New ArrayList
         Dim lcTextoRenglon As String = ""
         Dim lcTextoNumeroRenglon As String = ""
@@ -1444,12 +1444,12 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Sub mImprimirSubTotalND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mImprimirSubTotalND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
         goServicios.mLog("3")
         llComandoValido = loImpresora.SendCmd("3")
     End Sub
 
-    Sub mAplicarPagoTotalND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mAplicarPagoTotalND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalND
         Dim lnFormaPago As Integer = 1
 
         If loParametros.ContainsKey("lnFormaPago") Then
@@ -1474,12 +1474,12 @@ Partial Public Class goImpresoraFiscalPnP
         llNotaDeDebitoAbierta = False
     End Sub
 
-    Sub mCerrarNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mCerrarNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeDebito
         goServicios.mLog("199")
         llComandoValido = loImpresora.SendCmd("199")
     End Sub
 
-    Public Sub mAplicarDescuentoND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAplicarDescuentoND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoND
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -1548,6 +1548,32 @@ Partial Public Class goImpresoraFiscalPnP
             goServicios.mLog("@" & Left(lcComentario, 40))
             llComandoValido = loImpresora.SendCmd("@" & Left(lcComentario, 40))
         End If
+    End Sub
+
+    Sub mEliminarArticuloND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
+        Throw New Exception("FALTA PROGRAMAR!!!")
+    End Sub
+
+    Sub mAnularUltimoArticuloND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
+        goServicios.mLog("k")
+        llComandoValido = loImpresora.SendCmd("k")
+    End Sub
+
+    Sub mAnularNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
+        goServicios.mLog("7")
+        llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then
+            llNotaDeDebitoAbierta = False
+        End If
+    End Sub
+
+    ' El pago parcial y el recargo usan los mismos comandos que en la nota de crédito.
+    Sub mAplicarPagoParcialND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
+        mAplicarPagoParcialNC(loParametros)
+    End Sub
+
+    Public Sub mAplicarRecargoND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
+        mAplicarRecargoNC(loParametros)
     End Sub
 
     ''' <summary>
@@ -1698,7 +1724,7 @@ Partial Public Class goImpresoraFiscalPnP
         loParametros.Add("lcCodigoImpuesto", "x")
         loParametros.Add("lnPorcentajeImpuesto", 0D)
         loParametros.Add("llComentariosAntesArticulo", False)
-        loParametros.Add("lcComentario", "")
+        loParametros.Add("lcComentario1", "")
 
         Dim lnLineaDetalle As Integer
         Dim loRenglon As goDocumentoFiscal.strRenglonesDocumento
@@ -1712,9 +1738,9 @@ Partial Public Class goImpresoraFiscalPnP
             loParametros("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
             loParametros("llComentariosAntesArticulo") = False
             If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                loParametros("lcComentario") = loRenglon.poComentario.pcContenido
+                loParametros("lcComentario1") = loRenglon.poComentario.pcContenido
             Else
-                loParametros("lcComentario") = ""
+                loParametros.Remove("lcComentario1")
             End If
 
             mRegistrarArticuloNC(loParametros)
@@ -2008,12 +2034,12 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Sub mImprimirSubTotalNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mImprimirSubTotalNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
         goServicios.mLog("3")
         llComandoValido = loImpresora.SendCmd("3")
     End Sub
 
-    Sub mAplicarPagoParcialNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mAplicarPagoParcialNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialNC
         Dim lnMontoPago As Decimal = loParametros.Item("lnMontoPago")
 
         lnMontoPago = Math.Round(lnMontoPago, 2)
@@ -2035,7 +2061,7 @@ Partial Public Class goImpresoraFiscalPnP
         llComandoValido = loImpresora.SendCmd("2" & lcTextoFormaPago & lcMonto)
     End Sub
 
-    Sub mAplicarPagoTotalNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Sub mAplicarPagoTotalNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalNC
         Dim lnFormaPago As Integer = 1
 
         If loParametros.ContainsKey("lnFormaPago") Then
@@ -2065,7 +2091,7 @@ Partial Public Class goImpresoraFiscalPnP
         llComandoValido = loImpresora.SendCmd("199")
     End Sub
 
-    Public Sub mAplicarDescuentoNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAplicarDescuentoNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -2136,7 +2162,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Public Sub mAplicarRecargoNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAplicarRecargoNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -2213,7 +2239,7 @@ Partial Public Class goImpresoraFiscalPnP
     ''' <summary>
     ''' Opening a non-fiscal document only prints its first line. No separate open command is sent.
     ''' </summary>
-    Public Sub mAbrirDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mAbrirDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirDocumentoNoFiscal
         goServicios.mLog("*******************")
         goServicios.mLog("mAbrirDocumentoNoFiscal")
         goServicios.mLog("*******************")
@@ -2221,7 +2247,7 @@ Partial Public Class goImpresoraFiscalPnP
         mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
     End Sub
 
-    Public Sub mImprimirTextoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mImprimirTextoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirTextoNoFiscal
         ' When the connection check fails, nothing is sent and no error is raised. The property
         ' has already set plComandoValido to False.
         If Not plConexionAbierta Then
@@ -2256,7 +2282,7 @@ Partial Public Class goImpresoraFiscalPnP
         llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
     End Sub
 
-    Public Sub mCerrarDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mCerrarDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarDocumentoNoFiscal
         If Not plConexionAbierta Then
             Return
         End If
@@ -2303,7 +2329,7 @@ Partial Public Class goImpresoraFiscalPnP
         End Get
     End Property
 
-    Public Sub mImprimirCierreX(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mImprimirCierreX(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         ' Both flags are required keys. A missing key throws KeyNotFoundException before any
         ' command is sent.
         Dim llCierreDetallado As Boolean = loParametros.Item("llCierreDetallado")
@@ -2326,7 +2352,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
     End Sub
 
-    Public Sub mImprimirCierreZ(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object))
+    Public Sub mImprimirCierreZ(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreZ
         Dim llCierreDetallado As Boolean = loParametros.Item("llCierreDetallado")
         Dim llBorrarLuegoDeImprimir As Boolean = loParametros.Item("llBorrarLuegoDeImprimir")
         Dim lcTipoReporte As String
@@ -2867,7 +2893,7 @@ Partial Public Class goImpresoraFiscalPnP
     ''' <param name="lcCadena"></param>
     ''' <returns>Cadena convertida con carácteres de impresión independientes de acentos</returns>
     ''' <remarks></remarks>
-    Public Function mQuitarAcentos(ByVal lcCadena As String) As String Implements giFiscalGenerica.mQuitarAcentos
+    Public Function mQuitarAcentos(ByVal lcCadena As String) As String
         Dim loBuilder As New System.Text.StringBuilder()
 
         For Each lcCaracter As Char In lcCadena

@@ -308,7 +308,7 @@ Public Class goImpresoraTexto
     ''' Starts a new invoice in the text buffer. It clears any previous text, marks the invoice open
     ''' and appends the header lines. Nothing is sent to the printer.
     ''' </summary>
-    Public Sub mAbrirFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAbrirFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirFacturaFiscal
         Dim laLinesObserv As ArrayList = New ArrayList()
         Dim lcLinea As String = ""
         Dim lcContador As String = ""
@@ -382,7 +382,7 @@ Public Class goImpresoraTexto
     ''' lnPrecio, lnCantidad, lcCodigoImpuesto, lcDescripcion and lnPorcentajeImpuesto must all be
     ''' present, or the lookup throws KeyNotFoundException.
     ''' </summary>
-    Public Sub mRegistrarArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mRegistrarArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloFF
         Dim lnPrecio As Decimal = CDec(loParametros("lnPrecio"))
         Dim lnCantidad As Decimal = CDec(loParametros("lnCantidad"))
         Dim lcCodigoImpuesto As String = Trim(CStr(loParametros("lcCodigoImpuesto"))).ToLower
@@ -486,7 +486,7 @@ Public Class goImpresoraTexto
     ''' code, then price and quantity as fixed-width digits with the period removed, then the
     ''' 38-character description.
     ''' </summary>
-    Public Sub mEliminarArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mEliminarArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloFF
         Dim lnPrecio As Decimal = CDec(loParametros("lnPrecio"))
         Dim lnCantidad As Decimal = CDec(loParametros("lnCantidad"))
         Dim lcCodigoImpuesto As String = Trim(CStr(loParametros("lcCodigoImpuesto"))).ToLower
@@ -592,7 +592,7 @@ Public Class goImpresoraTexto
             Next
         End If
     End Sub
-    Public Sub mAnularUltimoArticuloFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAnularUltimoArticuloFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloFF
         goServicios.mLog("k")
         llComandoValido = loImpresora.SendCmd("k")
 
@@ -607,7 +607,7 @@ Public Class goImpresoraTexto
     ''' llComentarioAntes defaults to True. An empty or all-blank comment sends only the subtotal
     ''' command.
     ''' </summary>
-    Public Sub mImprimirSubTotalFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mImprimirSubTotalFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim laComentario As String()
@@ -650,7 +650,7 @@ Public Class goImpresoraTexto
     ''' lnFormaPago is converted straight from the dictionary value, so a non-numeric value throws
     ''' InvalidCastException. Numbers outside 1 to 24 fall back to 1.
     ''' </summary>
-    Public Sub mAplicarPagoParcialFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAplicarPagoParcialFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialFF
         Dim lnMontoPago As Decimal = CDec(loParametros("lnMontoPago"))
         lnMontoPago = Math.Round(lnMontoPago, 2)
 
@@ -686,7 +686,7 @@ Public Class goImpresoraTexto
     ''' leave the default 1. A digit string beyond Integer range makes CType throw
     ''' OverflowException.
     ''' </summary>
-    Public Sub mAplicarPagoTotalFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAplicarPagoTotalFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalFF
         Dim lnFormaPago As Integer = 1
         Dim lcFormaPago As String
 
@@ -716,7 +716,7 @@ Public Class goImpresoraTexto
     ''' <summary>
     ''' Does not change the open flags; the total payment is what clears them.
     ''' </summary>
-    Public Sub mCerrarFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mCerrarFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarFacturaFiscal
         goServicios.mLog("199")
         llComandoValido = loImpresora.SendCmd("199")
 
@@ -726,7 +726,7 @@ Public Class goImpresoraTexto
     ''' Anything else throws before any command is sent. When llAplicarGlobal is True the subtotal
     ''' is sent first, and its failure stops the discount.
     ''' </summary>
-    Public Sub mAplicarDescuentoFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAplicarDescuentoFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -800,7 +800,7 @@ Public Class goImpresoraTexto
     ''' <summary>
     ''' Same sequence and limits as the discount, with + after p or q instead of -.
     ''' </summary>
-    Public Sub mAplicarRecargoFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mAplicarRecargoFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoFF
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
@@ -869,7 +869,7 @@ Public Class goImpresoraTexto
     ''' lcTipo and lcCodigo must both be present, or the lookup throws KeyNotFoundException. The
     ''' code is trimmed before sending.
     ''' </summary>
-    Public Sub mImprimirBarrasPieFF(ByRef loParametros As Dictionary(Of String, Object))
+    Public Sub mImprimirBarrasPieFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirBarrasPieFF
         Dim lcTipo As String = CStr(loParametros("lcTipo")).Trim().ToUpper()
         Dim lcCodigo As String = CStr(loParametros("lcCodigo")).Trim()
 
@@ -1199,11 +1199,32 @@ Public Class goImpresoraTexto
             Me.llComandoValido = Me.loImpresora.SendCmd("@" + Left(lcComentario, 40))
         End If
     End Sub
+    Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
+        Throw New Exception("FALTA PROGRAMAR!!!")
+    End Sub
+    Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
+        goServicios.mLog("k")
+        llComandoValido = loImpresora.SendCmd("k")
+    End Sub
+    Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
+        goServicios.mLog("7")
+        Me.llComandoValido = Me.loImpresora.SendCmd("7")
+        If Me.llComandoValido Then
+            Me.llNotaDeDebitoAbierta = False
+        End If
+    End Sub
+    ' El pago parcial y el recargo usan los mismos comandos que en la nota de crédito.
+    Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
+        Me.mAplicarPagoParcialNC(loParametros)
+    End Sub
+    Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
+        Me.mAplicarRecargoNC(loParametros)
+    End Sub
     ''' <summary>
     ''' Any exception while reading S1 returns an empty string instead of propagating. A number is
     ''' padded to eight digits: 42 becomes "00000042".
     ''' </summary>
-    Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String
+    Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
         Try
             Dim loDatosS1 As S1PrinterData
             Dim lcDocumento As String
@@ -2115,7 +2136,7 @@ Public Class goImpresoraTexto
     ''' 2,147,483.647. Any other value restores the default price settings but not the quantity
     ''' settings, so a quantity widened by "14+2" stays widened.
     ''' </summary>
-    Public Sub mCofigurarFormatoPrecio(ByVal lcFormatoPrecio As String)
+    Public Sub mCofigurarFormatoPrecio(ByVal lcFormatoPrecio As String) Implements giFiscalGenerica.mCofigurarFormatoPrecio
         Select Case lcFormatoPrecio
             Case "9+1"
                 Me.lc_Formato_PU = "000000000.0"

@@ -1,0 +1,104 @@
+' Shared setup for the tests: a working folder with config.xml, the printer stand-in's folder, and
+' a fresh goContexto as Sub Main creates it.
+Imports System.Reflection
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Module goPruebas
+
+    Friend Const KC_SERIAL As String = "Z1B1234567"
+
+    ''' <summary>Makes a new working folder (entrada, historico, printer memory) and its config.xml.</summary>
+    Friend Function mPrepararCarpeta(lcModelo As String, Optional lcSerial As String = KC_SERIAL, Optional llConfiguracion As Boolean = True) As String
+        mDetener()
+        Dim lcCarpeta As String = Path.Combine(Path.GetTempPath(), "lorvoRix_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(Path.Combine(lcCarpeta, "entrada"))
+        Directory.CreateDirectory(Path.Combine(lcCarpeta, "historico", "Rechazados"))
+        Directory.CreateDirectory(Path.Combine(lcCarpeta, "temporales"))
+        Environment.CurrentDirectory = lcCarpeta
+        Environment.SetEnvironmentVariable("TFHKA_CARPETA", Path.Combine(lcCarpeta, "impresora"))
+        Environment.SetEnvironmentVariable("TFHKA_SERIAL", lcSerial)
+        If llConfiguracion Then
+            File.WriteAllText("config.xml", "<configuracion><activar_impresion>true</activar_impresion>" &
+                              "<directorio_entrada>" & Path.Combine(lcCarpeta, "entrada") & "</directorio_entrada>" &
+                              "<directorio_historico>" & Path.Combine(lcCarpeta, "historico") & "</directorio_historico>" &
+                              "<modelo_impresora>" & lcModelo & "</modelo_impresora><puerto_impresora>COM1</puerto_impresora>" &
+                              "<serial_impresora>" & KC_SERIAL & "</serial_impresora><formato_precio_impresora>8+2</formato_precio_impresora>" &
+                              "<guardar_log>true</guardar_log></configuracion>")
+        End If
+        Return lcCarpeta
+    End Function
+
+    ''' <summary>Stops the context a former test started: its folder watching, timers and icon.</summary>
+    Friend Sub mDetener()
+        Dim loCampo As FieldInfo = GetType(goContexto).GetField("loContexto", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim loContexto As goContexto = loCampo.GetValue(Nothing)
+        If loContexto Is Nothing Then Exit Sub
+        loContexto.mDesactivarVigilancia()
+        For Each lcReloj As String In {"loRelojRevisar", "loRelojEnviarDatosFiscales"}
+            CType(GetType(goContexto).GetField(lcReloj, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(loContexto), Timers.Timer)?.Stop()
+        Next
+        loContexto.loTray.Visible = False
+        loCampo.SetValue(Nothing, Nothing)
+        For Each loGlobo As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "BalloonWindow").ToList()
+            loGlobo.Close()
+        Next
+    End Sub
+
+    ''' <summary>The balloons the tray icon shows, as "title: text".</summary>
+    Friend Function mGlobos() As List(Of String)
+        Application.DoEvents()
+        Return Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "BalloonWindow").
+            Select(Function(f) CStr(mCampo(f, "title")) & ": " & CStr(mCampo(f, "text"))).ToList()
+    End Function
+
+    Friend Function mCampo(loObjeto As Object, lcNombre As String) As Object
+        Return loObjeto.GetType().GetField(lcNombre, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).GetValue(loObjeto)
+    End Function
+
+    ''' <summary>Creates the context anew, as Sub Main does at start, and answers every message box
+    ''' with OK; the texts of the boxes go to laMensajes.</summary>
+    Friend Function mIniciar(Optional laMensajes As List(Of String) = Nothing) As goContexto
+        mDetener()
+        Return mCerrarMensajes(Function() goContexto.mObtenerInstancia(), laMensajes)
+    End Function
+
+    ''' <summary>Runs lfAccion; each message box it opens is recorded and closed.</summary>
+    Friend Function mCerrarMensajes(Of T)(lfAccion As Func(Of T), Optional laMensajes As List(Of String) = Nothing) As T
+        Dim loReloj As New Timer With {.Interval = 200}
+        AddHandler loReloj.Tick, Sub()
+                                     For Each loVentana As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                         If loVentana.GetType().Name = "MessageBoxForm" Then
+                                             laMensajes?.Add(String.Join(" ", loVentana.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Where(Function(f) f.FieldType Is GetType(String)).Select(Function(f) f.GetValue(loVentana))))
+                                             loVentana.DialogResult = DialogResult.OK
+                                             loVentana.Close()
+                                         End If
+                                     Next
+                                 End Sub
+        loReloj.Start()
+        Try
+            Return lfAccion()
+        Finally
+            loReloj.Stop()
+        End Try
+    End Function
+
+    ''' <summary>Waits up to lnSegundos for lfCondicion, letting the program's timers work.</summary>
+    Friend Function mEsperar(lfCondicion As Func(Of Boolean), Optional lnSegundos As Integer = 20) As Boolean
+        Dim ldLimite As DateTime = DateTime.Now.AddSeconds(lnSegundos)
+        Do Until lfCondicion()
+            If DateTime.Now > ldLimite Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>The paper roll of the printer stand-in on COM1.</summary>
+    Friend Function mRollo() As String
+        Dim lcArchivo As String = Path.Combine(Environment.GetEnvironmentVariable("TFHKA_CARPETA"), "COM1_rollo.txt")
+        Return If(File.Exists(lcArchivo), File.ReadAllText(lcArchivo), "")
+    End Function
+
+End Module
