@@ -641,11 +641,8 @@ Public Class goImpresoraFiscalML1120
 
         '- Imprimir el encabezado de la factura fiscal
         For lnLinea = 1 To lnLineasEncabezado
-            If lnLinea = lnLineasEncabezado Then
-                Return
-            End If
             lcLineaEncabezado = Format(lnLinea, "00")
-            lcTextoEncabezado = Me.mValidarCaracteresAdmitidos(CType(loEncabezado(lnLinea), String))
+            lcTextoEncabezado = Me.mValidarCaracteresAdmitidos(CType(loEncabezado(lnLinea - 1), String))
             ' Each header line is sent as "i", the two-digit line number, and the filtered text,
             ' for example "i02" followed by the text.
             Me.llComandoValido = Me.loImpresora.SendCmd("i" & lcLineaEncabezado & lcTextoEncabezado)
@@ -1379,11 +1376,8 @@ Public Class goImpresoraFiscalML1120
 
         '- Imprimir el encabezado de la nota de credito fiscal
         For lnLinea = 1 To lnLineasEncabezado
-            If lnLinea = lnLineasEncabezado Then
-                Return
-            End If
             lcLineaEncabezado = Format(lnLinea, "00")
-            lcTextoEncabezado = Me.mValidarCaracteresAdmitidos(CType(loEncabezado(lnLinea), String))
+            lcTextoEncabezado = Me.mValidarCaracteresAdmitidos(CType(loEncabezado(lnLinea - 1), String))
 
             Me.llComandoValido = Me.loImpresora.SendCmd("i" & lcLineaEncabezado & lcTextoEncabezado)
 
@@ -1835,7 +1829,7 @@ Public Class goImpresoraFiscalML1120
         lcfechaHasta = ldHastaFecha.ToString("0yyMMdd")
 
         Dim lcComando As String = "Rf" & lcfechaDesde & lcfechaHasta
-        Me.loImpresora.SendCmd(lcComando)
+        Me.llComandoValido = Me.loImpresora.SendCmd(lcComando)
 
     End Sub
     Sub mReimprimirFacturaFiscalNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirFacturaFiscalNumero
@@ -1864,7 +1858,7 @@ Public Class goImpresoraFiscalML1120
         End If
 
         ' Number ranges use "RF" and date ranges "Rf". Both numbers are 7 digits, 14 in all.
-        Me.loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
+        Me.llComandoValido = Me.loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
     End Sub
     Sub mReimprimirNotaDeCreditoFecha(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoFecha
         Dim ldDesdeFecha As Date = CDate(loParametros.Item("ldDesdeFecha"))
@@ -1878,7 +1872,7 @@ Public Class goImpresoraFiscalML1120
 
         ' Credit notes by date use "Rc" with the same seven-character dates.
         Dim lcComando As String = "Rc" & lcfechaDesde & lcfechaHasta
-        Me.loImpresora.SendCmd(lcComando)
+        Me.llComandoValido = Me.loImpresora.SendCmd(lcComando)
 
     End Sub
     Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero
@@ -2091,7 +2085,7 @@ Public Class goImpresoraFiscalML1120
 
                 If rePagoExentoB.IsMatch(lcLinea) Then
                     lcFecha = rePagoExentoB.Match(lcLinea).Groups("M").Value
-                    loRetorno.pnFactura_Exento += Decimal.Parse(lcFecha, loCultura)
+                    loRetorno.pnNcr_Exento += Decimal.Parse(lcFecha, loCultura)
                 End If
 
                 If reIvaVenta.IsMatch(lcLinea) Then
