@@ -194,7 +194,7 @@ Public Class goContexto
                 Dim lcResultado As String = loServicio.mActualizarDatosFiscalesRemotosTORNENIA(lodatosFiscales.pcSeguridad, lodatosFiscales.pcTipoActualizacion, lodatosFiscales.pcTipoDocumento, lodatosFiscales.pcDocumento, lodatosFiscales.pcDocumentoAdicional, lodatosFiscales.pcImpresoraFiscal, lodatosFiscales.pcNumeroFiscal, lodatosFiscales.pcCierreZFiscal, lodatosFiscales.pcFechaFiscal)
 
                 Try
-                    My.Computer.FileSystem.MoveFile(lcArchivo, lcArchivo.Replace(lcCarpetaOrigen, lcCarpetaDestino))
+                    My.Computer.FileSystem.MoveFile(lcArchivo, lcCarpetaDestino & IO.Path.GetFileName(lcArchivo))
                 Catch loEx As Exception
                 End Try
 
@@ -297,7 +297,7 @@ Public Class goContexto
     End Sub
 
     Private Sub mArchivoIposCreado(sender As Object, e As System.IO.FileSystemEventArgs)
-        Dim lcArchivo As String = e.FullPath
+        Dim lcArchivo As String = IO.Path.GetFullPath(e.FullPath)
 
         SyncLock laArchivosEnCola.SyncRoot
             If Not laArchivosEnCola.Contains(lcArchivo) Then
@@ -489,6 +489,7 @@ Public Class goContexto
                             My.Computer.FileSystem.WriteAllText(lcArchivo, loDocumento.loDocumentoInterno.loDocumentoXml.OuterXml, False)
 
                             '- Nuevo proceso de carga de datos a la WEB
+                            Try
                             Dim lcSeguridad As String = loDocumento.loDocumentoInterno.paParametros("pcdatosdeorigen")
                             Dim lcDocumentoGenerado As String = String.Empty
                             If loDocumento.loDocumentoInterno.paDatos.ContainsKey("documento_generado") Then
@@ -498,6 +499,9 @@ Public Class goContexto
                             mEncolarDatosFiscales(lcSeguridad, "DEVOLUCION", "N/CR", loDocumento.loDocumentoInterno.pcDocumento, lcDocumentoGenerado, loDocumento.loDocumentoInterno.paDatos("fiscal1_impresora"), loDocumento.loDocumentoInterno.paDatos("fiscal2_numero"), loDocumento.loDocumentoInterno.paDatos("fiscal3_cierrez"), loDocumento.loDocumentoInterno.paDatos("fiscal4_fecha"))
 
                             loTray.ShowBalloonTip(5000, "Documento Impreso", "Se imprimió la Devolución de Venta " & loDocumento.loDocumentoInterno.pcDocumento & ". ", ToolTipIcon.Info)
+                            Catch loExR As Exception
+                                loTray.ShowBalloonTip(5000, "Documento Impreso", "Se imprimió la Devolución de Venta " & loDocumento.loDocumentoInterno.pcDocumento & "; pero no fue posible enviar la información fiscal al servidor. Información Adicional: " & vbCrLf & loExR.ToString(), ToolTipIcon.Warning)
+                            End Try
 
                             laArchivosImpresosYMovidos.Add(lcArchivo)
                         Else

@@ -2376,7 +2376,7 @@ Public Class goImpresoraFiscalBixolon
         lcHastaFecha = ldHastaFecha.ToString("0yyMMdd")
 
         Dim lcCMD As String = "Rf" & lcDesdeFecha & lcHastaFecha
-        loImpresora.SendCmd(lcCMD)
+        llComandoValido = loImpresora.SendCmd(lcCMD)
     End Sub
 
     Public Sub mReimprimirFacturaFiscalNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirFacturaFiscalNumero
@@ -2406,7 +2406,7 @@ Public Class goImpresoraFiscalBixolon
             Throw New Exception("El parámetro 'Factura de Fin' debe tener exactamente 7 dígitos: '" & lcHastaFactura & "'.")
         End If
 
-        loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
+        llComandoValido = loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoFecha(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoFecha
@@ -2420,7 +2420,7 @@ Public Class goImpresoraFiscalBixolon
         lcHastaFecha = ldHastaFecha.ToString("0yyMMdd")
 
         Dim lcCMD As String = "Rc" & lcDesdeFecha & lcHastaFecha
-        loImpresora.SendCmd(lcCMD)
+        llComandoValido = loImpresora.SendCmd(lcCMD)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero

@@ -1983,7 +1983,7 @@ Public Class goImpresoraFiscalBixolon812
         Dim lcHastaFecha As String = ldHastaFecha.ToString("0yyMMdd")
         Dim lcCadena As String = "Rf" & lcDesdeFecha & lcHastaFecha
 
-        loImpresora.SendCmd(lcCadena)
+        llComandoValido = loImpresora.SendCmd(lcCadena)
     End Sub
 
     ''' <summary>
@@ -2013,7 +2013,7 @@ Public Class goImpresoraFiscalBixolon812
             Throw New Exception("El parámetro 'Factura de Fin' debe tener exactamente 7 dígitos: '" & lcHastaFactura & "'.")
         End If
 
-        loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
+        llComandoValido = loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
     End Sub
 
     ''' <summary>
@@ -2026,7 +2026,7 @@ Public Class goImpresoraFiscalBixolon812
         Dim lcHastaFecha As String = ldHastaFecha.ToString("0yyMMdd")
         Dim lcCadena As String = "Rc" & lcDesdeFecha & lcHastaFecha
 
-        loImpresora.SendCmd(lcCadena)
+        llComandoValido = loImpresora.SendCmd(lcCadena)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero

@@ -2456,7 +2456,7 @@ Public Class goImpresoraFiscalDascomT1125
 
         Dim lcComando As String = "Rf" & lcDesdeFecha & lcHastaFecha
 
-        loImpresora.SendCmd(lcComando)
+        llComandoValido = loImpresora.SendCmd(lcComando)
     End Sub
 
     Public Sub mReimprimirFacturaFiscalNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirFacturaFiscalNumero
@@ -2472,7 +2472,7 @@ Public Class goImpresoraFiscalDascomT1125
         If Not Regex.IsMatch(lcDesdeFactura, "^[0-9]{7}$") Then Throw New Exception("El parámetro 'Factura de Inicio' debe tener exactamente 7 dígitos: '" & lcDesdeFactura & "'.")
         If Not Regex.IsMatch(lcHastaFactura, "^[0-9]{7}$") Then Throw New Exception("El parámetro 'Factura de Fin' debe tener exactamente 7 dígitos: '" & lcHastaFactura & "'.")
 
-        loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
+        llComandoValido = loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoFecha(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoFecha
@@ -2483,7 +2483,7 @@ Public Class goImpresoraFiscalDascomT1125
 
         Dim lcComando As String = "Rc" & lcDesdeFecha & lcHastaFecha
 
-        loImpresora.SendCmd(lcComando)
+        llComandoValido = loImpresora.SendCmd(lcComando)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero

@@ -2278,7 +2278,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         Dim lcHastaFactura As String = ldHastaFecha.ToString("0yyMMdd")
         Dim lcComando As String = "Rf" & lcDesdeFactura & lcHastaFactura
 
-        loImpresora.SendCmd(lcComando)
+        llComandoValido = loImpresora.SendCmd(lcComando)
     End Sub
 
     '* 4. Reimprimir Factura Fiscal Original
@@ -2297,7 +2297,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             Throw New Exception("El parámetro 'Factura de Fin' debe tener exactamente 7 dígitos: '" & lcHastaFactura & "'.")
         End If
 
-        loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
+        llComandoValido = loImpresora.SendCmd("RF" & lcDesdeFactura & lcHastaFactura)
     End Sub
 
     '* @2. Impresión de Facturas Fiscales Anuladas Originales por Fecha
@@ -2313,7 +2313,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         Dim lcHastaNCR As String = ldHastaFecha.ToString("0yyMMdd")
         Dim lcComando As String = "Rc" & lcDesdeNCR & lcHastaNCR
 
-        loImpresora.SendCmd(lcComando)
+        llComandoValido = loImpresora.SendCmd(lcComando)
     End Sub
 
     '5*. Reimprimir Notas de Crédito por Número

@@ -12,7 +12,7 @@ Namespace TfhkaNet.IF.VE
         Private Function mComandoReporte(lcComando As String, ByRef llResultado As Boolean) As Boolean
             If loMemoria Is Nothing OrElse lcComando Is Nothing OrElse Not (lcComando Like "[IX][01][XZ]" OrElse lcComando Like "R[Ffc]*") Then Return False
             llResultado = False
-            If loMemoria.DocumentoAbierto IsNot Nothing Then mError(2, "Documento en curso") : Return True
+            If loMemoria.DocumentoAbierto IsNot Nothing Then mRechazar(2, "Documento en curso") : Return True
             If lcComando(0) = "I"c Then
                 Dim loCierre As New Cierre With {.Numero = loMemoria.ContadorZ + 1, .Fecha = DateTime.Now, .UltimaFactura = loMemoria.UltimaFactura,
                     .UltimaNotaCredito = loMemoria.UltimaNotaCredito, .UltimaNotaDebito = loMemoria.UltimaNotaDebito, .UltimoNoFiscal = loMemoria.UltimoNoFiscal}
@@ -33,13 +33,13 @@ Namespace TfhkaNet.IF.VE
                     Dim lcTipo As String = If(lcComando(1) = "f"c, "FACTURA", "NC")
                     laDocumentos = loMemoria.Documentos.Where(Function(d) d.Tipo = lcTipo AndAlso d.Fecha.Date >= ldDesde AndAlso d.Fecha.Date <= ldHasta).ToList()
                 End If
-                If laDocumentos Is Nothing Then mError(3, "Rango inválido: " & lcComando) : Return True
-                If laDocumentos.Count = 0 Then mError(5, "No hay documentos en el rango " & lcComando.Substring(2)) : Return True
+                If laDocumentos Is Nothing Then mRechazar(3, "Rango inválido: " & lcComando) : Return True
+                If laDocumentos.Count = 0 Then mRechazar(5, "No hay documentos en el rango " & lcComando.Substring(2)) : Return True
                 For Each loDocumento As Documento In laDocumentos
                     loMemoria.mImprimir({"*** COPIA ***"}.Concat(loDocumento.Lineas).Concat({"*** COPIA ***"}).ToArray())
                 Next
             End If
-            mError(0, "")
+            mRechazar(0, "")
             llResultado = True
             Return True
         End Function
@@ -47,22 +47,17 @@ Namespace TfhkaNet.IF.VE
         ''' <summary>U4Z + first and last Z number (7 digits each): writes the kept closings of the range as their
         ''' Z report text; an empty file (and False) when there is none.</summary>
         Public Function UploadReportCmd(lcComando As String, lcArchivo As String) As Boolean
-            If loMemoria Is Nothing OrElse Not lcComando Like "U4Z##############" Then mError(1, "Comando desconocido: " & lcComando) : Return False
+            If loMemoria Is Nothing OrElse Not lcComando Like "U4Z##############" Then mRechazar(1, "Comando desconocido: " & lcComando) : Return False
             Dim lnDesde As Integer = CInt(lcComando.Substring(3, 7)), lnHasta As Integer = CInt(lcComando.Substring(10, 7))
             Dim laLineas As New List(Of String)
             For Each loCierre As Cierre In loMemoria.Cierres.Where(Function(c) c.Numero >= lnDesde AndAlso c.Numero <= lnHasta)
                 laLineas.AddRange(mReporte("Z"c, loCierre))
             Next
             File.WriteAllText(lcArchivo, String.Join(vbCrLf, laLineas))
-            If laLineas.Count = 0 Then mError(5, "No hay cierres Z en el rango " & lcComando.Substring(3)) : Return False
-            mError(0, "")
+            If laLineas.Count = 0 Then mRechazar(5, "No hay cierres Z en el rango " & lcComando.Substring(3)) : Return False
+            mRechazar(0, "")
             Return True
         End Function
-
-        Private Sub mError(lnCodigo As Integer, lcDescripcion As String)
-            lnCodigoError = lnCodigo
-            lcDescripcionError = lcDescripcion
-        End Sub
 
         ''' <summary>The X or Z report of the documents of closing loCierre. Its labels are those every driver's
         ''' reader looks for: "A / B" lines carry the label of two printer families, payment lines repeat the
