@@ -568,7 +568,7 @@ Public Class frmConfiguracion
         Dim Url = "https://www.ayuda-impresion.example/opciones-tornenia.html"
         lnkVersion.LinkVisited = True
         ' On .NET Framework, Process.Start with a web address opens it in the default browser.
-        System.Diagnostics.Process.Start(Url)
+        goLanzador.AbrirUrl(Url)
 
     End Sub
 

@@ -70,6 +70,7 @@ Public Class frmReimprimirFactura
             ' set, so nothing is loaded.
             If Not String.IsNullOrEmpty(lcModelo) AndAlso lcPuerto.ToUpper() <> "(NINGUNA)" Then
                 loImpresora = goLanzador.mCargarImpresora(lcModelo, lcPuerto, lcFormatoPrecioImpresora)
+                goContexto.mObtenerInstancia().loImpresora = loImpresora
          End If
 
          If loImpresora Is Nothing Then Return False

@@ -94,6 +94,7 @@ Public Class frmReimprimirFacturasPorFecha
             ' The port check ignores case, so "(Ninguna)" also counts as no port.
             If Not String.IsNullOrEmpty(lcModelo) AndAlso lcPuerto.ToUpper() <> "(NINGUNA)" Then
                 loImpresora = goLanzador.mCargarImpresora(lcModelo, lcPuerto, lcFormatoPrecio)
+                goContexto.mObtenerInstancia().loImpresora = loImpresora
             End If
             If loImpresora Is Nothing Then
                 Return False

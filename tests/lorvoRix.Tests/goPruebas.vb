@@ -101,4 +101,24 @@ Module goPruebas
         Return If(File.Exists(lcArchivo), File.ReadAllText(lcArchivo), "")
     End Function
 
+    ''' <summary>Runs lfAccion; each modal window it opens that is no message box (InputBox, folder
+    ''' dialog) gets lcRespuesta in its text box and OK, or Cancel when lcRespuesta is Nothing; its
+    ''' title goes to laMensajes. Message boxes are answered as in mCerrarMensajes.</summary>
+    Friend Function mResponderDialogos(Of T)(lfAccion As Func(Of T), lcRespuesta As String, Optional laMensajes As List(Of String) = Nothing) As T
+        Dim loReloj As New Timer With {.Interval = 300}
+        AddHandler loReloj.Tick, Sub()
+                                     For Each loVentana As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal AndAlso f.Visible AndAlso f.GetType().Name <> "MessageBoxForm").ToList()
+                                         laMensajes?.Add(loVentana.Text)
+                                         If lcRespuesta IsNot Nothing Then loVentana.Controls.OfType(Of TextBox)().First().Text = lcRespuesta
+                                         loVentana.DialogResult = If(lcRespuesta Is Nothing, DialogResult.Cancel, DialogResult.OK)
+                                     Next
+                                 End Sub
+        loReloj.Start()
+        Try
+            Return mCerrarMensajes(lfAccion, laMensajes)
+        Finally
+            loReloj.Stop()
+        End Try
+    End Function
+
 End Module
