@@ -1,7 +1,6 @@
 ' Issue 4: closings X and Z, the closing read-back, reprints and reset, through the tray menu's
 ' handlers and the windows, on the printer stand-in for each printer model.
 Imports System.Globalization
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports System.Xml
 Imports TfhkaNet.IF.VE
@@ -10,39 +9,17 @@ Public Class CierresPruebas
 
     Private Const KC_FACTURA As String = "ipos_DEMO_Factura_0000123_202512161030.xml"
     Private Const KC_NOTA As String = "ipos_DEMO_Devolucion_0000045_202512161045.xml"
-    Private lcCarpeta As String
     Private loContexto As goContexto
 
     Private Sub mIniciarCon(lcModelo As String)
-        lcCarpeta = mPrepararCarpeta(lcModelo)
+        mPrepararCarpeta(lcModelo)
         loContexto = mIniciar()
     End Sub
 
     ''' <summary>Drops the sample lcMuestra (as lcNombre) in the input folder and waits until it is printed.</summary>
     Private Function mImprimir(lcMuestra As String, Optional lcNombre As String = Nothing) As XmlDocument
-        lcNombre = If(lcNombre, lcMuestra)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos", lcMuestra), Path.Combine(lcCarpeta, "entrada", lcNombre))
-        Dim lcArchivo As String = Path.Combine(lcCarpeta, "historico", lcNombre)
-        Assert.True(mEsperar(Function() File.Exists(lcArchivo) AndAlso Not File.Exists(Path.Combine(lcCarpeta, "entrada", lcNombre))), lcNombre & " no se imprimió")
-        Dim loXml As New XmlDocument()
-        loXml.Load(lcArchivo)
-        Return loXml
-    End Function
-
-    ''' <summary>Runs the menu handler lcManejador, answering OK to its confirmation; returns the messages shown.</summary>
-    Private Function mMenu(lcManejador As String) As List(Of String)
-        Dim laMensajes As New List(Of String)
-        mCerrarMensajes(Function() GetType(goContexto).GetMethod(lcManejador, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loContexto, {Nothing, EventArgs.Empty}), laMensajes)
-        Return laMensajes
-    End Function
-
-    Private Shared Function mPulsar(loBoton As Button) As List(Of String)
-        Dim laMensajes As New List(Of String)
-        mCerrarMensajes(Function()
-                            loBoton.PerformClick()
-                            Return True
-                        End Function, laMensajes)
-        Return laMensajes
+        mDejar(lcMuestra, lcNombre)
+        Return mProcesado(If(lcNombre, lcMuestra))
     End Function
 
     Private Shared Function mAbrir(Of F As {Form, New})() As F
@@ -76,7 +53,7 @@ Public Class CierresPruebas
         mImprimir(KC_FACTURA)
         goConfiguracion.plImprimirCierresParciales = True
 
-        Assert.Contains(mMenu("mnuCerrarTurno_Click"), Function(m) m.Contains("""Cierre de Turno"" (o Cierre X)"))
+        Assert.Contains(mMenu(loContexto, "mnuCerrarTurno_Click"), Function(m) m.Contains("""Cierre de Turno"" (o Cierre X)"))
         Dim lcRollo As String = mRollo()
         Assert.Equal(2, mCuenta(lcRollo, "FIN REPORTE X"))
         Assert.Equal(2, mCuenta(lcRollo, "#FACD / #FACT DEL DIA 1"))
@@ -96,7 +73,7 @@ Public Class CierresPruebas
         mIniciarCon(lcModelo)
         mImprimir(KC_FACTURA)
 
-        Assert.Contains(mMenu("mnuCerrarDia_Click"), Function(m) m.Contains("""Cierre de Día"" (o Cierre Z)"))
+        Assert.Contains(mMenu(loContexto, "mnuCerrarDia_Click"), Function(m) m.Contains("""Cierre de Día"" (o Cierre Z)"))
         Assert.Equal(1, mCuenta(mRollo(), "FIN REPORTE Z"))
         Assert.Contains("  Z 0001  HORA", mRollo())
         Assert.Equal(1, Memoria.mCargar("COM1").Cierres.Single().Numero)
@@ -116,7 +93,7 @@ Public Class CierresPruebas
         mIniciarCon(lcModelo)
         mImprimir(KC_FACTURA)
         mImprimir(KC_NOTA)
-        mMenu("mnuCerrarDia_Click")
+        mMenu(loContexto, "mnuCerrarDia_Click")
         Assert.Equal(281.77D, mValorZ("EFECTIVO") + mValorZ("TARJETA"))
         Assert.Equal(165.96D, mValorZ("TTL NC") + mValorZ("TTL IVA NC"))
         Dim loVentana As frmGuardarCierre = mAbrir(Of frmGuardarCierre)()
@@ -214,7 +191,7 @@ Public Class CierresPruebas
         Assert.True(loTfhka.SendCmd("!" & "0000010000" & "00001000" & "Articulo abandonado"))
         Assert.Equal(1, loTfhka.GetPrinterStatus().PrinterStatusCode)
 
-        Assert.Contains(mMenu("mnuResetear_Click"), Function(m) m.Contains("Confirme que desea resetear la impresora fiscal"))
+        Assert.Contains(mMenu(loContexto, "mnuResetear_Click"), Function(m) m.Contains("Confirme que desea resetear la impresora fiscal"))
         Dim lcRollo As String = mRollo()
         Assert.Contains("Articulo abandonado", lcRollo)
         Assert.Contains("*** DOCUMENTO ANULADO ***", lcRollo)

@@ -6,24 +6,10 @@ Public Class ImpresionAutomaticaPruebas
 
     Private lcCarpeta As String
 
-    ''' <summary>Drops the sample document lcMuestra into the input folder, as lcNombre when given.</summary>
-    Private Sub mDejar(lcMuestra As String, Optional lcNombre As String = Nothing)
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos", lcMuestra), Path.Combine(lcCarpeta, "entrada", If(lcNombre, lcMuestra)))
-    End Sub
-
     Private Sub mIniciarCon(lcModelo As String, Optional lcSerial As String = KC_SERIAL)
         lcCarpeta = mPrepararCarpeta(lcModelo, lcSerial)
         mIniciar()
     End Sub
-
-    ''' <summary>Waits for the document to leave the input folder and reads it where it went.</summary>
-    Private Function mProcesado(lcNombre As String, Optional lcDestino As String = "historico") As XmlDocument
-        Dim lcArchivo As String = Path.Combine(lcCarpeta, lcDestino, lcNombre)
-        Assert.True(mEsperar(Function() File.Exists(lcArchivo) AndAlso Not File.Exists(Path.Combine(lcCarpeta, "entrada", lcNombre))), lcNombre & " no llegó a " & lcDestino)
-        Dim loXml As New XmlDocument()
-        loXml.Load(lcArchivo)
-        Return loXml
-    End Function
 
     Private Shared Function mDato(loXml As XmlDocument, lcNombre As String) As String
         Return loXml.SelectSingleNode("/documento_ipos/datos/dato[@nombre='" & lcNombre & "']")?.InnerText

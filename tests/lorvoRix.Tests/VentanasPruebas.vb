@@ -9,18 +9,8 @@ Public Class VentanasPruebas
     ''' window it opened (one a failed test left open is closed first).</summary>
     Private Shared Function mAbrir(Of F As Form)(loContexto As goContexto, lcManejador As String) As F
         Application.OpenForms.OfType(Of F)().ToList().ForEach(Sub(v) v.Close())
-        mCerrarMensajes(Function() GetType(goContexto).GetMethod(lcManejador, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loContexto, {Nothing, EventArgs.Empty}))
+        mMenu(loContexto, lcManejador)
         Return Application.OpenForms.OfType(Of F)().Single()
-    End Function
-
-    ''' <summary>Clicks loBoton; dialogs get lcRespuesta (Nothing: Cancel). Returns the messages shown.</summary>
-    Private Shared Function mPulsar(loBoton As Button, Optional lcRespuesta As String = Nothing) As List(Of String)
-        Dim laMensajes As New List(Of String)
-        mResponderDialogos(Function()
-                               loBoton.PerformClick()
-                               Return True
-                           End Function, lcRespuesta, laMensajes)
-        Return laMensajes
     End Function
 
     ''' <summary>Chooses the stand-in's port COM1 as a user would on Windows (Mono lists /dev/ttyS*).</summary>
@@ -136,13 +126,12 @@ Public Class VentanasPruebas
         Dim lcCarpeta As String = mPrepararCarpeta("HKA-04/2022")
         Dim loContexto As goContexto = mIniciar()
         loContexto.mDesactivarVigilancia()
-        Dim lcDatos As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos")
         For Each lcNombre As String In {"ipos_DEMO_TextoPlano_0000009_202512161100.xml", "ipos_DEMO_Devolucion_0000045_202512161045.xml", "ipos_DEMO_NotaEntrega_0000078_202512161055.xml"}
-            File.Copy(Path.Combine(lcDatos, lcNombre), Path.Combine(lcCarpeta, "entrada", lcNombre))
+            mDejar(lcNombre)
         Next
         File.WriteAllText(Path.Combine(lcCarpeta, "entrada", "ipos_otro.xml"), "")
         Dim lcRechazado As String = Path.Combine(lcCarpeta, "historico", "Rechazados", "ipos_DEMO_Factura_0000123_202512161030.xml")
-        File.Copy(Path.Combine(lcDatos, "ipos_DEMO_Factura_0000123_202512161030.xml"), lcRechazado)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos", "ipos_DEMO_Factura_0000123_202512161030.xml"), lcRechazado)
 
         Dim loVentana As frmImprimirPendientes = mAbrir(Of frmImprimirPendientes)(loContexto, "mnuImprimirDocumentosPendientes_Click")
         Dim lfFilas As Func(Of String()) = Function() loVentana.grdArchivos.Rows.Cast(Of DataGridViewRow)().

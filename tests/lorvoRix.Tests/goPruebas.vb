@@ -2,6 +2,7 @@
 ' a fresh goContexto as Sub Main creates it.
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports System.Xml
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -119,6 +120,38 @@ Module goPruebas
         Finally
             loReloj.Stop()
         End Try
+    End Function
+
+    ''' <summary>Copies the sample document lcMuestra of tests/datos into the input folder, as lcNombre when given.</summary>
+    Friend Sub mDejar(lcMuestra As String, Optional lcNombre As String = Nothing)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos", lcMuestra), Path.Combine("entrada", If(lcNombre, lcMuestra)))
+    End Sub
+
+    ''' <summary>Waits for the document lcNombre to leave the input folder for lcDestino and reads it there.</summary>
+    Friend Function mProcesado(lcNombre As String, Optional lcDestino As String = "historico") As XmlDocument
+        Dim lcArchivo As String = Path.Combine(Environment.CurrentDirectory, lcDestino, lcNombre)
+        Assert.True(mEsperar(Function() File.Exists(lcArchivo) AndAlso Not File.Exists(Path.Combine("entrada", lcNombre))), lcNombre & " no llegó a " & lcDestino)
+        Dim loXml As New XmlDocument()
+        loXml.Load(lcArchivo)
+        Return loXml
+    End Function
+
+    ''' <summary>Runs the tray's handler lcManejador (a menu item or the double click) as the menu does;
+    ''' returns the messages shown, each answered OK.</summary>
+    Friend Function mMenu(loContexto As goContexto, lcManejador As String) As List(Of String)
+        Dim laMensajes As New List(Of String)
+        mCerrarMensajes(Function() GetType(goContexto).GetMethod(lcManejador, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loContexto, {Nothing, EventArgs.Empty}), laMensajes)
+        Return laMensajes
+    End Function
+
+    ''' <summary>Clicks loBoton; dialogs get lcRespuesta (Nothing: Cancel). Returns the messages shown.</summary>
+    Friend Function mPulsar(loBoton As Button, Optional lcRespuesta As String = Nothing) As List(Of String)
+        Dim laMensajes As New List(Of String)
+        mResponderDialogos(Function()
+                               loBoton.PerformClick()
+                               Return True
+                           End Function, lcRespuesta, laMensajes)
+        Return laMensajes
     End Function
 
 End Module
