@@ -863,7 +863,7 @@ Public Class goContexto
         laDatos.mGuardarImpresoraFiscal(loImpresora.mObtenerSerialImpresora(laParametros))
         laDatos.mGuardarNumeroFiscal(loImpresora.mObtenerUltimoDocumentoNoFiscal(laParametros))
         laDatos.mGuardarCierreZFiscal((CInt(loImpresora.mObtenerUltimoCierreDia(laParametros)) + 1).ToString("0000"))
-        laDatos.mGuardarFechaFiscal(loImpresora.mObtenerFechaImpresora(laParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        laDatos.mGuardarFechaFiscal(loImpresora.mObtenerFechaImpresora(laParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
 
@@ -1114,7 +1114,7 @@ Public Class goContexto
         laDatos.mGuardarImpresoraFiscal(loImpresora.mObtenerSerialImpresora(laParametros))
         laDatos.mGuardarNumeroFiscal(loImpresora.mObtenerUltimoDocumentoNoFiscal(laParametros))
         laDatos.mGuardarCierreZFiscal((CInt(loImpresora.mObtenerUltimoCierreDia(laParametros)) + 1).ToString("0000"))
-        laDatos.mGuardarFechaFiscal(loImpresora.mObtenerFechaImpresora(laParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        laDatos.mGuardarFechaFiscal(loImpresora.mObtenerFechaImpresora(laParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
 

@@ -604,7 +604,7 @@ Public Class goImpresoraFiscalBixolon
             ' The printer counter holds the last Z closure already run, and this document belongs
             ' to the next one. A counter of "0041" is stored as "0042".
             .mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParam)) + 1).ToString("0000"))
-            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd hh:mm:ss.000"))
+            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd HH:mm:ss.000"))
 
             Return True
         End With
@@ -1362,7 +1362,7 @@ Public Class goImpresoraFiscalBixolon
             ' The number read back is the last debit note number, not the last invoice number.
             .mGuardarNumeroFiscal(mObtenerUltimaNotaDebito(loParam))
             .mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParam)) + 1).ToString("0000"))
-            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd hh:mm:ss.000"))
+            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd HH:mm:ss.000"))
 
             Return True
         End With
@@ -1781,7 +1781,7 @@ Public Class goImpresoraFiscalBixolon
             ' The number read back is the last credit note number, not the last invoice number.
             .mGuardarNumeroFiscal(mObtenerUltimaNotaCredito(loParam))
             .mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParam)) + 1).ToString("0000"))
-            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd hh:mm:ss.000"))
+            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd HH:mm:ss.000"))
 
             Return True
         End With

@@ -630,7 +630,7 @@ Public Class goImpresoraFiscalBixolon812
         ' counter of "0041" stores "0042". CInt drops the padding and ToString("0000") puts it
         ' back.
         loDocumento.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loAtributos)) + 1).ToString("0000"))
-        loDocumento.mGuardarFechaFiscal(mObtenerFechaImpresora(loAtributos).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDocumento.mGuardarFechaFiscal(mObtenerFechaImpresora(loAtributos).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function
@@ -1389,7 +1389,7 @@ Public Class goImpresoraFiscalBixolon812
         ' Reads the credit note counter, not the invoice counter.
         loDocumento.mGuardarNumeroFiscal(mObtenerUltimaNotaCredito(loAtributos))
         loDocumento.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loAtributos)) + 1).ToString("0000"))
-        loDocumento.mGuardarFechaFiscal(mObtenerFechaImpresora(loAtributos).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDocumento.mGuardarFechaFiscal(mObtenerFechaImpresora(loAtributos).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function

@@ -624,7 +624,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         ' The stored closure is the counter plus one. A counter of "0041" is saved as "0042",
         ' and the "0000" fallback as "0001".
         loFacturaInterna.mGuardarCierreZFiscal((CInt(loEstatus.pcUltimoCierreZ) + 1).ToString("0000"))
-        loFacturaInterna.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd hh:mm:ss.000"))
+        loFacturaInterna.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd HH:mm:ss.000"))
         Return True
     End Function
 
@@ -1271,7 +1271,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         loDebitoInterno.mGuardarImpresoraFiscal(mObtenerSerialImpresora(loParametros))
         loDebitoInterno.mGuardarNumeroFiscal(mObtenerUltimaNotaDebito(loParametros))
         loDebitoInterno.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParametros)) + 1).ToString("0000"))
-        loDebitoInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDebitoInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function
@@ -1738,7 +1738,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         loDevolucionInterna.mGuardarImpresoraFiscal(mObtenerSerialImpresora(loParametros))
         loDevolucionInterna.mGuardarNumeroFiscal(mObtenerUltimaNotaCredito(loParametros))
         loDevolucionInterna.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParametros)) + 1).ToString("0000"))
-        loDevolucionInterna.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDevolucionInterna.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function

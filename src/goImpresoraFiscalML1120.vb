@@ -606,7 +606,7 @@ Public Class goImpresoraFiscalML1120
         ' Saves the closure counter plus one as four digits: a counter of 41 is stored as "0042".
         loDatosDoc.mGuardarCierreZFiscal((CType(Me.mObtenerUltimoCierreDia(loParametros), Integer) + 1).ToString("0000"))
         ' The fiscal date is read from the printer clock, not the PC clock.
-        loDatosDoc.mGuardarFechaFiscal(Me.mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDatosDoc.mGuardarFechaFiscal(Me.mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
 
@@ -1344,7 +1344,7 @@ Public Class goImpresoraFiscalML1120
         loDatosDoc.mGuardarNumeroFiscal(Me.mObtenerUltimaNotaCredito(loParametros))
         ' As with invoices, the counter plus one is saved: 41 is stored as "0042".
         loDatosDoc.mGuardarCierreZFiscal((CType(Me.mObtenerUltimoCierreDia(loParametros), Integer) + 1).ToString("0000"))
-        loDatosDoc.mGuardarFechaFiscal(Me.mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDatosDoc.mGuardarFechaFiscal(Me.mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
 
