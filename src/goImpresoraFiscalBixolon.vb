@@ -16,7 +16,6 @@ Public Class goImpresoraFiscalBixolon
     Private lcPuertoImpresora As String
     Private llFacturaFiscalAbierta As Boolean = False
     Private llNotaDeCreditoAbierta As Boolean = False
-    Private llNotaDeDebitoAbierta As Boolean = False
     Private llDocumentoNoFiscalAbierto As Boolean = False
     Private llComandoValido As Boolean = True
     Private loImpresora As Tfhka
@@ -76,7 +75,7 @@ Public Class goImpresoraFiscalBixolon
     Public ReadOnly Property plAlgunDocumentoAbierto() As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
             Return (Me.plFacturaFiscalAbierta OrElse Me.plDocumentoNoFiscalAbierto) OrElse
-                Me.plNotaDeCreditoAbierta OrElse Me.plNotaDeDebitoAbierta
+                Me.plNotaDeCreditoAbierta
         End Get
     End Property
 
@@ -178,7 +177,7 @@ Public Class goImpresoraFiscalBixolon
 
     Public ReadOnly Property plNotaDeDebitoAbierta() As Boolean Implements giFiscalGenerica.plNotaDeDebitoAbierta
         Get
-            Return Me.llNotaDeDebitoAbierta
+            Return False
         End Get
     End Property
 
@@ -1172,421 +1171,57 @@ Public Class goImpresoraFiscalBixolon
         llComandoValido = loImpresora.SendCmd("y" & lcCodigo)
     End Sub
 
-    ''' <summary>
-    ''' Builds the debit note like mImprimirDevolucionFiscal, with the debit-note commands.
-    ''' </summary>
     Public Function mImprimirNDBFiscal(ByRef loDebito As goDocumentoFiscal, ByRef lcMensaje As String) As Boolean Implements giFiscalGenerica.mImprimirNDBFiscal
-        With loDebito.loDocumentoInterno
-            Dim loParam As New Dictionary(Of String, Object)
-            Dim lcComentarios As String = ""
-
-            '' VENDEDOR/CAJERO/SUBTOTAL/COMENTARIO INICIO
-            If CBool(.mParametro("plIncluirVendedorAlImprimir", "Boolean")) Then
-                lcComentarios = "VENDEDOR :" & .pcCodigoVendedor & "(" & .pcNombreVendedor & ")" & vbNewLine
-            End If
-
-            If CBool(.mParametro("plIncluirCajeroAlImprimir", "Boolean")) Then
-                lcComentarios = lcComentarios & "CAJERO   :" & .pcCodigoCajero & "(" & .pcNombreCajero & ")" & vbNewLine
-            End If
-
-            If Not String.IsNullOrEmpty(.mDato("detalle_subtotal", "String")) Then
-                lcComentarios = lcComentarios & .mDato("detalle_subtotal", "String") & vbNewLine
-            End If
-
-            If Not String.IsNullOrEmpty(.mParametro("pcComentarioInicioFacturaFiscal", "String")) Then
-                lcComentarios = lcComentarios & .mParametro("pcComentarioInicioFacturaFiscal", "String") & vbNewLine
-            End If
-
-            ''
-            '' Validar un máximo de 40 caracteres ASCII por renglón (incluye espacios).
-            ''
-            loParam.Clear()
-            Dim lnRenglon As Integer = 1
-            Dim lnLongitudMaximaLinea As Integer = 55
-
-            If Not String.IsNullOrEmpty(.pcRifCliente) Then
-                Dim loLinea As String = "CI\RIF   :" & Left(.pcRifCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
-                lnRenglon = lnRenglon + 1
-            End If
-
-            If Not String.IsNullOrEmpty(.pcNombreCliente) Then
-                Dim lcEtiqueta = "NOMBRE   :"
-                Dim lcPrimerRenglon = Left(.pcNombreCliente, lnLongitudMaximaLinea - 10)
-                Dim lcSegundoRenglon = Mid(.pcNombreCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
-                lnRenglon = lnRenglon + 1
-                If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
-                    lnRenglon = lnRenglon + 1
-
-                End If
-            End If
-
-            If Not String.IsNullOrEmpty(.pcDireccionCliente) Then
-                Dim lcEtiqueta = "DIRECCIÓN:"
-                Dim lcPrimerRenglon = Left(.pcDireccionCliente, lnLongitudMaximaLinea - 10)
-                Dim lcSegundoRenglon = Mid(.pcDireccionCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
-                lnRenglon = lnRenglon + 1
-                If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
-                    lnRenglon = lnRenglon + 1
-                End If
-            End If
-
-
-            If Not String.IsNullOrEmpty(.pcTelefonoCliente) Then
-                Dim loLinea As String = "TELÉFONO :" & Left(.pcTelefonoCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
-                lnRenglon = lnRenglon + 1
-            End If
-
-            Dim laComentarios() As String = lcComentarios.Split(New Char() {Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
-
-            For Each lcLinea As String In laComentarios
-                Dim lnLongitud As Integer = lcLinea.Length
-                While lnLongitud > 0
-                    If lnRenglon > 12 Then
-                        Exit While
-                    End If
-
-                    Dim lcRenglon As String = Mid(lcLinea, 1, lnLongitudMaximaLinea - 10)
-                    lcLinea = Mid(lcLinea, lnLongitudMaximaLinea - 10 + 1)
-
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), lcRenglon)
-
-                    lnRenglon = lnRenglon + 1
-                    lnLongitud = lcLinea.Length
-                End While
-            Next lcLinea
-
-            mAbrirNotaDeDebito(loParam)
-            If Not plComandoValido Then Return False
-
-            '' Los artículos
-            loParam.Clear()
-            loParam.Add("lnCantidad", 0D)
-            loParam.Add("lnPrecio", 0D)
-            loParam.Add("lcDescripcion", "")
-            loParam.Add("lcCodigoImpuesto", "x")
-            loParam.Add("lnPorcentajeImpuesto", 0D)
-            loParam.Add("llComentariosAntesArticulo", False)
-            loParam.Add("lcComentario1", "")
-            For lnRenglon = 0 To .paRenglones.Count - 1
-                Dim loRenglon As goDocumentoFiscal.strRenglonesDocumento = .paRenglones.Item(lnRenglon)
-                loParam("lnCantidad") = loRenglon.pnCantidad
-                loParam("lnPrecio") = loRenglon.pnPrecio
-                loParam("lcDescripcion") = loRenglon.pcNombreCorto
-                loParam("lcCodigoImpuesto") = "x"
-                loParam("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
-                loParam("llComentariosAntesArticulo") = False
-                If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                    loParam("lcComentario1") = loRenglon.poComentario.pcContenido
-                Else
-                    loParam.Remove("lcComentario1")
-                End If
-                mRegistrarArticuloND(loParam)
-                If Not plComandoValido Then Return False
-            Next lnRenglon
-
-            '' El descuento y recargo global
-            If .poDescuento.pnMonto > 0 Then
-                loParam.Clear()
-                loParam.Add("llEsPorcentaje", True)
-                loParam.Add("lnValorDescuento", .poDescuento.pnPorcentaje)
-                loParam.Add("llAplicarGlobal", True)
-                mAplicarDescuentoND(loParam)
-                If Not plComandoValido Then Return False
-                If .poRecargo.pnMonto > 0 Then
-                    loParam.Clear()
-                    loParam.Add("llEsPorcentaje", False)
-                    loParam.Add("lnValorRecargo", .poRecargo.pnMonto)
-                    loParam.Add("llAplicarGlobal", True)
-                    mAplicarRecargoND(loParam)
-                    If Not plComandoValido Then Return False
-                End If
-            ElseIf .poRecargo.pnMonto > 0 Then
-                loParam.Clear()
-                loParam.Add("llEsPorcentaje", True)
-                loParam.Add("lnValorRecargo", .poRecargo.pnPorcentaje)
-                loParam.Add("llAplicarGlobal", True)
-                mAplicarRecargoND(loParam)
-                If Not plComandoValido Then Return False
-            End If
-
-            '' El número de factura fiscal y datos afectados
-            Dim lcDocumentoFiscal As String = ""
-            ' documento_generado is passed as the subtotal comment, prefixed with "#Documento: ".
-            If Not String.IsNullOrEmpty(.mDato("documento_generado", "String")) Then
-                lcDocumentoFiscal = "#Documento: " & .mDato("documento_generado", "String")
-            End If
-
-            ''mImprimir el subtoal
-            loParam.Clear()
-            loParam.Add("llComentarioAntes", False)
-            loParam.Add("lcComentario", lcDocumentoFiscal)
-            mImprimirSubTotalND(loParam)
-
-            If Not plComandoValido Then Return False
-
-            ' Only paFormasPago(0) is used, whatever its plTotalizar value. An empty list falls
-            ' back to form 01.
-            If .paFormasPago.Count > 0 Then
-                loParam.Clear()
-                loParam.Add("lnFormaPago", .paFormasPago(0).pcForma)
-                mAplicarPagoTotalND(loParam)
-                If Not plComandoValido Then Return False
-            Else
-                loParam.Clear()
-                loParam.Add("lnFormaPago", "")
-                mAplicarPagoTotalND(loParam)
-                If Not plComandoValido Then Return False
-            End If
-
-            ''
-            '' Obtenemos valores fiscales y guardamos
-            ''
-            Dim lcArchivoTemporal As String = Guid.NewGuid.ToString("N") & ".txt"
-            Dim lcCarpetaTemporal As String = goConfiguracion.mObtenerCarpetaTemporal()
-
-            loParam.Clear()
-            loParam.Add("lcDirectorioTemporal", lcCarpetaTemporal)
-            loParam.Add("lcArchivoTemporal", lcArchivoTemporal)
-
-            .mGuardarImpresoraFiscal(mObtenerSerialImpresora(loParam))
-            ' The number read back is the last debit note number, not the last invoice number.
-            .mGuardarNumeroFiscal(mObtenerUltimaNotaDebito(loParam))
-            .mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParam)) + 1).ToString("0000"))
-            .mGuardarFechaFiscal(mObtenerFechaImpresora(loParam).ToString("yyyyMMdd HH:mm:ss.000"))
-
-            Return True
-        End With
+        lcMensaje = "La impresora BIXOLON no permite imprimir Notas de Débito."
+        Return False
     End Function
 
-    ''' <summary>
-    ''' Opens a debit note with the same header-line handling as mAbrirNotaDeCredito.
-    ''' </summary>
     Public Sub mAbrirNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
-        Dim laLineas As New ArrayList()
-        Dim lcLinea As String = ""
-        Dim lcNumerLinea As String = ""
-        Dim lnUltimaLinea As Integer = -1
-
-        ' Same rule as the invoice flag: it is set before sending and cleared only when a header
-        ' line is rejected.
-        llNotaDeDebitoAbierta = True
-
-        ''
-        '' Cargamos las lineas
-        ''
-        For i As Integer = 1 To 12
-            Dim lcIndice As String = "lcLinea" & Format(i, "00")
-            If loParametros.ContainsKey(lcIndice) Then
-                laLineas.Add(loParametros(lcIndice))
-                lnUltimaLinea = i
-            Else
-                laLineas.Add("")
-            End If
-        Next
-
-        ''
-        '' Abrimos la conexion con la impresora
-        ''
-        goServicios.mLog("*******************")
-        goServicios.mLog("mAbrirNotaDeDebito")
-        goServicios.mLog("*******************")
-
-        ' Same index shift as in mAbrirFacturaFiscal. Keys lcLinea01 to lcLineaNN are sent as i00
-        ' to i(NN-1), and nothing is sent when no key exists.
-        For lnNumeroLinea As Integer = 0 To lnUltimaLinea
-            If lnNumeroLinea = lnUltimaLinea Then Exit Sub
-
-            lcNumerLinea = Format(lnNumeroLinea, "00")
-            lcLinea = Me.mValidarCaracteresAdmitidos(laLineas(lnNumeroLinea))
-
-            goServicios.mLog("i" & lcNumerLinea & lcLinea)
-            llComandoValido = loImpresora.SendCmd("i" & lcNumerLinea & lcLinea)
-
-            If Not llComandoValido Then
-                llNotaDeDebitoAbierta = False
-                Exit For
-            End If
-        Next
+        Throw New NotImplementedException()
     End Sub
 
-    ''' <summary>
-    ''' Same as mRegistrarArticuloNC, with the debit-note item prefix "`" and comment lines sent with "B".
-    ''' </summary>
     Public Sub mRegistrarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloND
-        Dim lnPrecio As Decimal = loParametros.Item("lnPrecio")
-        Dim lnCantidad As Decimal = loParametros.Item("lnCantidad")
-        Dim lcCodigoImpuesto As String = Trim(loParametros.Item("lcCodigoImpuesto")).ToLower()
-        Dim lcDescripcion As String = Me.mValidarCaracteresAdmitidos(loParametros.Item("lcDescripcion"))
-
-        ''
-        '' Validamos la cantidad y el precio para corregir inconvenientes simples.
-        '' Si hay algún problema con la cantidad o el precio pueden ser detectados.
-        ''
-        If lnPrecio > ln_PU_Maximo Then Throw New Exception("El precio máximo para un artículo es de " & ln_PU_Maximo.ToString("0,000.00") & "; precio indicado: " & lnPrecio.ToString("0,000.00"))
-        If lnPrecio < 0 Then Throw New Exception("El precio para un artículo no puede ser negativo; precio indicado: " & lnPrecio.ToString)
-
-        If lnCantidad > ln_CantidadMaxima Then Throw New Exception("La cantidad máxima para un artículo es de " & ln_CantidadMaxima.ToString("0,000.00") & "; cantidad indicada: " & lnCantidad.ToString("0,000.00"))
-        If lnCantidad < 0 Then Throw New Exception("La cantidad para un artículo no puede ser negativa; cantidad indicado: " & lnCantidad.ToString)
-
-        If (lnPrecio * lnCantidad) > ln_PU_Maximo Then Throw New Exception("El monto total (cantidad x precio) máximo para un artículo es de " & ln_PU_Maximo.ToString("0,000.00") & "; monto indicado: " & (lnPrecio * lnCantidad).ToString("0,000.00"))
-
-        lnPrecio = Decimal.Round(lnPrecio, 2)
-        lnCantidad = Decimal.Round(lnCantidad, 3)
-
-        Dim lcPU As String
-        Dim lcQ As String
-        Dim laComentarios As New ArrayList()
-        Dim llComentariosAntesArticulo As Boolean = False
-        Dim lcComando As String
-
-        ''
-        ''Cargamos los comentarios
-        ''
-        If loParametros.ContainsKey("llComentariosAntesArticulo") Then
-            llComentariosAntesArticulo = loParametros.Item("llComentariosAntesArticulo")
-        End If
-
-        For lnNumeroLineaComentario As Integer = 1 To 5
-            Dim lcIndiceLinea As String = "lcComentario" & lnNumeroLineaComentario.ToString()
-            If loParametros.ContainsKey(lcIndiceLinea) Then
-                laComentarios.Add(Left(loParametros.Item(lcIndiceLinea), 40))
-
-            End If
-        Next
-
-        ''
-        '' Convertimos los valores a los formatos de la impresora
-        '' (decimal oculto y rellenado a cero, etc).
-        ''
-        lcPU = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        lcQ = Format(lnCantidad, lc_FormatoCantidad).Replace(".", "")
-
-        ''
-        '' Llenado de espacios a la longitud máxima de la descripción del articulo
-        ''
-        lcDescripcion = Left(lcDescripcion & Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
-
-        Select Case lcCodigoImpuesto
-            Case "e"
-                lcComando = "`0" & lcPU & lcQ & lcDescripcion
-            Case "1"
-                lcComando = "`1" & lcPU & lcQ & lcDescripcion
-            Case "2"
-                lcComando = "`2" & lcPU & lcQ & lcDescripcion
-            Case "3"
-                lcComando = "`3" & lcPU & lcQ & lcDescripcion
-            Case "x"
-                Dim lnPorcentajeImpuesto As Decimal = loParametros.Item("lnPorcentajeImpuesto")
-                ' Column 2 gives the digit that follows "`", as in the explicit cases "`0" to "`3".
-                Dim lcCodigoImpuestoRegistrado As Char = Me.mObtenerCodigoImpuesto(lnPorcentajeImpuesto, False, True)
-                If lcCodigoImpuestoRegistrado = "x" Then Throw New Exception("El porcentaje de impuesto indicado no está registrado en la impresora; impuesto indicado: " & lnPorcentajeImpuesto.ToString())
-                lcComando = "`" & lcCodigoImpuestoRegistrado & lcPU & lcQ & lcDescripcion
-            Case Else
-                Throw New Exception("El código de impuesto indicado no es válido; impuesto indicado: " & lcCodigoImpuesto)
-        End Select
-
-        If llComentariosAntesArticulo Then
-            For Each lcComentario As String In laComentarios
-                goServicios.mLog("B" & lcComentario)
-                llComandoValido = loImpresora.SendCmd("B" & lcComentario)
-                If Not llComandoValido Then Exit Sub
-            Next
-        End If
-
-        goServicios.mLog(lcComando)
-        llComandoValido = loImpresora.SendCmd(lcComando)
-        If llComandoValido AndAlso Not llComentariosAntesArticulo Then
-            For Each lcComentario As String In laComentarios
-                goServicios.mLog("B" & lcComentario)
-                llComandoValido = loImpresora.SendCmd("B" & lcComentario)
-                If Not llComandoValido Then Exit Sub
-            Next
-        End If
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
-        ' Igual que en la nota de crédito.
-        mAnularUltimoArticuloNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
-        Throw New Exception("FALTA PROGRAMAR!!!")
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
-        goServicios.mLog("7")
-        llComandoValido = loImpresora.SendCmd("7")
-        If llComandoValido Then
-            llNotaDeDebitoAbierta = False
-        End If
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mImprimirSubTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
-        ' Igual que en la nota de crédito.
-        mImprimirSubTotalNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
-        ' Igual que en la nota de crédito.
-        mAplicarPagoParcialNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarPagoTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalND
-        Dim lnFormaPago As Integer = 1
-
-        '' Verificamos si se indicó la forma de pago deseada
-        If loParametros.ContainsKey("lnFormaPago") Then
-            Dim lcFormaPago As String = CStr(loParametros.Item("lnFormaPago"))
-            If reEntero.IsMatch(lcFormaPago) Then
-                lnFormaPago = CInt(lcFormaPago)
-            End If
-            If lnFormaPago < 1 OrElse lnFormaPago > 16 Then
-                lnFormaPago = 1
-            End If
-        End If
-
-        '' Obtenemos la forma de pago
-        Dim forma As String = Format(lnFormaPago, "00")
-
-        goServicios.mLog("f" & forma)
-        llComandoValido = loImpresora.SendCmd("f" & forma)
-
-        If llComandoValido Then
-            llNotaDeDebitoAbierta = False
-        End If
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mCerrarNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeDebito
-
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarDescuentoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoND
-        ' Igual que en la nota de crédito.
-        mAplicarDescuentoNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
-        ' Igual que en la nota de crédito.
-        mAplicarRecargoNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
-        ''
-        '' Obtenemos los datos
-        Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
-        Dim lcUltimaNotaDebito As String = loEstatusConsulta.LastDebitNoteNumber.ToString("00000000")
-
-        Return lcUltimaNotaDebito
+        Throw New NotImplementedException()
     End Function
 
     ''' <summary>

@@ -6,6 +6,7 @@ Imports TfhkaNet.[IF].VE
 ''' Driver that implements giFiscalGenerica on top of the TfhkaNet Tfhka object. Every printer
 ''' command stores its result in llComandoValido. The document methods stop and return early when
 ''' that flag is False, while bad amounts, codes or numbers throw before anything is sent.
+''' Debit-note members throw NotImplementedException, and mImprimirNDBFiscal refuses debit notes.
 ''' The tax-rate table is read from the printer on first use.
 ''' </summary>
 Public Class goImpresoraFiscalDascomT1125
@@ -14,7 +15,6 @@ Public Class goImpresoraFiscalDascomT1125
     Private lcPuertoImpresora As String
     Private llFacturaFiscalAbierta As Boolean = False
     Private llNotaDeCreditoAbierta As Boolean = False
-    Private llNotaDeDebitoAbierta As Boolean = False
     Private llDocumentoNoFiscalAbierto As Boolean = False
     Private llComandoValido As Boolean = True
     Private loImpresora As Tfhka
@@ -83,9 +83,12 @@ Public Class goImpresoraFiscalDascomT1125
         End Set
     End Property
 #Region "Interfaz"
+    ''' <summary>
+    ''' Debit notes are never open here, so only these three flags count.
+    ''' </summary>
     Public ReadOnly Property plAlgunDocumentoAbierto As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
-            Return plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta OrElse plNotaDeDebitoAbierta
+            Return plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta
         End Get
     End Property
 
@@ -192,7 +195,7 @@ Public Class goImpresoraFiscalDascomT1125
 
     Public ReadOnly Property plNotaDeDebitoAbierta As Boolean Implements giFiscalGenerica.plNotaDeDebitoAbierta
         Get
-            Return llNotaDeDebitoAbierta
+            Return False
         End Get
     End Property
 
@@ -1215,448 +1218,57 @@ Public Class goImpresoraFiscalDascomT1125
         llComandoValido = loImpresora.SendCmd("y" & lcCodigo)
     End Sub
 
-    ''' <summary>
-    ''' Follows the same sequence as mImprimirDevolucionFiscal with the debit-note commands. The
-    ''' stored number is the last debit note.
-    ''' </summary>
     Public Function mImprimirNDBFiscal(ByRef loDebito As goDocumentoFiscal, ByRef lcMensaje As String) As Boolean Implements giFiscalGenerica.mImprimirNDBFiscal
-        ' Obtener datos de la nota de debito
-        Dim loDoc = loDebito.loDocumentoInterno
-        'Datos que se imprimiran al inicio de la nota de debito fiscal
-        Dim laParametros As New Dictionary(Of String, Object)
-
-        'Configuración parametrizable que modifica las prinpales líneas que 
-        ' se imprimiran al inicio de la nota de debito fiscal
-        Dim lcPrimerasLineas As String = ""
-        If loDoc.mParametro("plIncluirVendedorAlImprimir", "Boolean") Then
-            lcPrimerasLineas = "VENDEDOR :" & loDoc.pcCodigoVendedor & "(" & loDoc.pcNombreVendedor & ")" & ControlChars.CrLf
-        End If
-        If loDoc.mParametro("plIncluirCajeroAlImprimir", "Boolean") Then
-            lcPrimerasLineas &= "CAJERO   :" & loDoc.pcCodigoCajero & "(" & loDoc.pcNombreCajero & ")" & ControlChars.CrLf
-        End If
-
-        ' The "detalle_subtotal" value joins the comment lines. Unlike the invoice, pcComentario
-        ' is not printed.
-        If Not String.IsNullOrEmpty(loDoc.mDato("detalle_subtotal", "String")) Then
-            lcPrimerasLineas &= (loDoc.mDato("detalle_subtotal", "String") & ControlChars.CrLf)
-        End If
-
-        If Not String.IsNullOrEmpty(loDoc.mParametro("pcComentarioInicioFacturaFiscal", "String")) Then
-            lcPrimerasLineas &= (loDoc.mParametro("pcComentarioInicioFacturaFiscal", "String") & ControlChars.CrLf)
-        End If
-
-        laParametros.Clear()
-        Dim lnCorrelativo As Integer = 1
-        Dim lnLongitudMaxima As Integer = KC_LONGITUD_MAXIMA_ARTICULO
-        ' Uses the same header layout as the invoice: 10-character labels, 28 data characters, and
-        ' at most 8 lines.
-        If Not String.IsNullOrEmpty(loDoc.pcRifCliente) Then
-            Dim lcLinea As String = "CI\RIF   :" & Left(loDoc.pcRifCliente, lnLongitudMaxima - 10)
-            laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), lcLinea)
-            lnCorrelativo += 1
-        End If
-        If Not String.IsNullOrEmpty(loDoc.pcNombreCliente) Then
-            Dim lcLinea1 As String = "NOMBRE   :" & Left(loDoc.pcNombreCliente, lnLongitudMaxima - 10)
-            Dim lcLinea2 As String = Mid(loDoc.pcNombreCliente, (lnLongitudMaxima - 10) + 1, lnLongitudMaxima - 10)
-            laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), lcLinea1)
-            lnCorrelativo += 1
-            If lcLinea2.Length > 0 Then
-                laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), "          " & lcLinea2)
-                lnCorrelativo += 1
-            End If
-        End If
-        If Not String.IsNullOrEmpty(loDoc.pcDireccionCliente) Then
-            Dim lcLinea1 As String = "DIRECCIÓN:" & Left(loDoc.pcDireccionCliente, lnLongitudMaxima - 10)
-            Dim lcLinea2 As String = Mid(loDoc.pcDireccionCliente, (lnLongitudMaxima - 10) + 1, lnLongitudMaxima - 10)
-            Dim lcLinea3 As String = Mid(loDoc.pcDireccionCliente, (((lnLongitudMaxima - 10) * 2) + 1), lnLongitudMaxima - 10)
-            Dim lcLinea4 As String = Mid(loDoc.pcDireccionCliente, ((lnLongitudMaxima - 10) * 3) + 1, lnLongitudMaxima - 10)
-            laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), lcLinea1)
-            lnCorrelativo += 1
-            If lcLinea2.Length > 0 Then
-                laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), "          " & lcLinea2)
-                lnCorrelativo += 1
-            End If
-            If lcLinea3.Length > 0 Then
-                laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), "          " & lcLinea3)
-                lnCorrelativo += 1
-            End If
-            If lcLinea4.Length > 0 Then
-                laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), "          " & lcLinea4)
-                lnCorrelativo += 1
-            End If
-        End If
-
-        If Not String.IsNullOrEmpty(loDoc.pcTelefonoCliente) Then
-            Dim lcLinea As String = "TELÉFONO :" & Left(loDoc.pcTelefonoCliente, lnLongitudMaxima - 10)
-            laParametros.Add("lcLinea" & Format(lnCorrelativo, "00"), lcLinea)
-            lnCorrelativo += 1
-        End If
-
-        'These lines I use just to print two line comments with more than 40 tape characters width
-        Dim lcCom As String
-        ' Uses the same 36-character clipping and 12-line shared limit as the invoice.
-        Dim laStr() As String = lcPrimerasLineas.Split(New Char() {Chr(10), Chr(13)}, StringSplitOptions.RemoveEmptyEntries)
-        Dim laCom As New ArrayList()
-        For Each lcLine As String In laStr
-            Dim lnLen As Integer = lcLine.Length
-            Do While lnLen > 0
-                '2 comments lines is the max
-                If lnCorrelativo > 12 Then
-                    Exit Do
-                End If
-                Dim lcClip As String
-                lcClip = Mid(lcLine, 1, lnLongitudMaxima - 2)
-                lcLine = Mid(lcLine, (lnLongitudMaxima - 2) + 1)
-                laCom.Add(lcClip)
-
-                lnCorrelativo += 1
-                lnLen = lcLine.Length
-            Loop
-        Next
-
-        mAbrirNotaDeDebito(laParametros)
-
-        If Not Me.plComandoValido Then
-            Return False
-        End If
-
-        laParametros.Clear()
-        'Mandamos a imprimir los diferentes Articulos.        
-        laParametros.Add("lnCantidad", 0D)
-        laParametros.Add("lnPrecio", 0D)
-        laParametros.Add("lcDescripcion", "")
-        laParametros.Add("lcCodigoImpuesto", "x")
-        laParametros.Add("lnPorcentajeImpuesto", 0D)
-        laParametros.Add("llComentariosAntesArticulo", False) 'No imprimir los comentarios antes de un articulo pues lo que queremos es que se añadan al final de la factura.
-        laParametros.Add("lcComentario1", "")
-
-        For lnCont As Integer = 0 To loDoc.paRenglones.Count - 1
-            Dim loRenglon As goDocumentoFiscal.strRenglonesDocumento = loDoc.paRenglones.Item(lnCont)
-
-            laParametros.Item("lnCantidad") = loRenglon.pnCantidad
-            laParametros.Item("lnPrecio") = loRenglon.pnPrecio
-            laParametros.Item("lcDescripcion") = loRenglon.pcNombreCorto
-            laParametros.Item("lcCodigoImpuesto") = "x"
-            laParametros.Item("lnPorcentajeImpuesto") = loRenglon.pnPorImpuesto
-            laParametros.Item("llComentariosAntesArticulo") = False
-            If Not String.IsNullOrEmpty(loRenglon.poComentario.pcContenido) Then
-                laParametros.Item("lcComentario1") = loRenglon.poComentario.pcContenido
-            Else
-                laParametros.Remove("lcComentario1")
-            End If
-
-            mRegistrarArticuloND(laParametros)
-            If Not Me.plComandoValido Then
-                Return False
-            End If
-        Next lnCont
-
-        'Mandamos a imprimir los descuentos y recargos.
-        If loDoc.poDescuento.pnMonto > 0 Then
-            laParametros.Clear()
-            laParametros.Add("llEsPorcentaje", True)
-            laParametros.Add("lnValorDescuento", loDoc.poDescuento.pnPorcentaje)
-            laParametros.Add("llAplicarGlobal", True)
-            mAplicarDescuentoND(laParametros)
-
-            If Not Me.plComandoValido Then
-                Return False
-            End If
-
-            If loDoc.poRecargo.pnMonto > 0 Then
-                laParametros.Clear()
-                laParametros.Add("llEsPorcentaje", False)
-                laParametros.Add("lnValorRecargo", loDoc.poRecargo.pnMonto)
-                laParametros.Add("llAplicarGlobal", True)
-                mAplicarRecargoND(laParametros)
-                If Not Me.plComandoValido Then
-                    Return False
-                End If
-            End If
-        ElseIf loDoc.poRecargo.pnMonto > 0 Then
-            laParametros.Clear()
-            laParametros.Add("llEsPorcentaje", True)
-            laParametros.Add("lnValorRecargo", loDoc.poRecargo.pnPorcentaje)
-            laParametros.Add("llAplicarGlobal", True)
-            mAplicarRecargoND(laParametros)
-            If Not Me.plComandoValido Then
-                Return False
-            End If
-        End If
-
-        ' The comment starts with the generated document reference when there is one. With no
-        ' reference and no comment lines, the text is empty and only "3" is sent.
-        Dim lcDocumentoGenerado As String = ""
-        If Not String.IsNullOrEmpty(loDoc.mDato("documento_generado", "String")) Then
-            lcDocumentoGenerado = "#Documento: " & loDoc.mDato("documento_generado", "String")
-        End If
-
-        lcCom = lcDocumentoGenerado
-        If lcDocumentoGenerado.Length > 0 AndAlso laCom.Count > 0 Then
-            lcCom &= ControlChars.NewLine
-        End If
-        lcCom &= String.Join(ControlChars.NewLine, laCom.ToArray())
-
-        laParametros.Clear()
-        laParametros.Add("llComentarioAntes", False)
-        laParametros.Add("lcComentario", lcCom)
-
-        mImprimirSubTotalND(laParametros)
-        If Not Me.plComandoValido Then
-            Return False
-        End If
-
-        ' Only the first payment entry's form is used, and its amount is not sent.
-        If loDoc.paFormasPago.Count > 0 Then
-            laParametros.Clear()
-            laParametros.Add("lnFormaPago", loDoc.paFormasPago(0).pcForma)
-            mAplicarPagoTotalND(laParametros)
-            If Not Me.plComandoValido Then
-                Return False
-            End If
-        Else
-            laParametros.Clear()
-            laParametros.Add("lnFormaPago", "")
-            mAplicarPagoTotalND(laParametros)
-            If Not Me.plComandoValido Then
-                Return False
-            End If
-        End If
-
-        'Leer Cierre X y passar a datos de cierre...
-        Dim lcArchivoTemporal As String = Guid.NewGuid().ToString("N") + ".txt"
-        Dim lcDirectorioTemporal As String = goConfiguracion.mObtenerCarpetaTemporal()
-        laParametros.Clear()
-        laParametros.Add("lcDirectorioTemporal", lcDirectorioTemporal)
-        laParametros.Add("lcArchivoTemporal", lcArchivoTemporal)
-
-        loDoc.mGuardarImpresoraFiscal(mObtenerSerialImpresora(laParametros))
-        loDoc.mGuardarNumeroFiscal(mObtenerUltimaNotaDebito(laParametros))
-        loDoc.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(laParametros)) + 1).ToString("0000"))
-        loDoc.mGuardarFechaFiscal(mObtenerFechaImpresora(laParametros).ToString("yyyyMMdd HH:mm:ss.000"))
-
-        Return True
+        lcMensaje = "La impresora DASCOM TALLY 1125 no permite imprimir Notas de Débito."
+        Return False
     End Function
 
-    ''' <summary>
-    ''' Works like mAbrirNotaDeCredito; the first failure clears the debit-note flag and stops.
-    ''' </summary>
     Public Sub mAbrirNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
-        'Esta lista solo tendra tantas lineas como hayan sido definidas.
-        Dim laLineasCliente As New ArrayList()
-        Dim lcCliente As String = ""
-        Dim lcCorrelativo As String = ""
-        Dim lnNumeroLineas As Integer = -1
-        llNotaDeDebitoAbierta = True
-
-        'Necesito determiner el numero de lineas de cliente que se debe enviar a la impresora.
-        For lnLinea As Integer = 1 To 12
-            Dim lcLinea As String = "lcLinea" & Format(lnLinea, "00")
-            If loParametros.ContainsKey(lcLinea) Then
-                laLineasCliente.Add(loParametros(lcLinea))
-                lnNumeroLineas = lnLinea
-            Else
-                laLineasCliente.Add("")
-            End If
-        Next
-
-        goServicios.mLog("*******************")
-        goServicios.mLog("mAbrirNotaDeDebito")
-        goServicios.mLog("*******************")
-        For lnLinea As Integer = 0 To lnNumeroLineas
-            'Si este es el ultimo indice no existe y no se necesita procesar
-            If lnLinea = lnNumeroLineas Then
-                Exit For
-            End If
-
-            lcCorrelativo = Format(lnLinea, "00")
-            lcCliente = mValidarCaracteresAdmitidos(laLineasCliente(lnLinea), "")
-            goServicios.mLog("i" & lcCorrelativo & lcCliente)
-            llComandoValido = loImpresora.SendCmd("i" & lcCorrelativo & lcCliente)
-
-            If Not llComandoValido Then
-                llNotaDeDebitoAbierta = False
-                Exit For
-            End If
-        Next lnLinea
+        Throw New NotImplementedException()
     End Sub
 
-    ''' <summary>
-    ''' Debit-note items use "`" followed by the tax digit, and their comment lines "B".
-    ''' </summary>
     Public Sub mRegistrarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mRegistrarArticuloND
-        Dim lnPrecio As Decimal = loParametros("lnPrecio")
-        Dim lnCantidad As Decimal = loParametros("lnCantidad")
-        Dim lcCodigoImpuesto As String = Trim(loParametros("lcCodigoImpuesto")).ToLower()
-        Dim lcDescripcion As String = mValidarCaracteresAdmitidos(loParametros("lcDescripcion"))
-
-        If lnPrecio > ln_PU_Maximo Then
-            Throw New Exception("El precio máximo para un artículo es de " & ln_PU_Maximo.ToString("0,000.00") & "; precio indicado: " & lnPrecio.ToString("0,000.00"))
-        End If
-
-        If lnPrecio < 0.0 Then
-            Throw New Exception("El precio para un artículo no puede ser negativo; precio indicado: " & lnPrecio.ToString())
-        End If
-
-        If lnCantidad > KN_CantidadMaxima Then
-            Throw New Exception("La cantidad máxima para un artículo es de " & KN_CantidadMaxima.ToString("0,000.00") & "; cantidad indicada: " & lnCantidad.ToString("0,000.00"))
-        End If
-
-        If lnCantidad < 0.0 Then
-            Throw New Exception("La cantidad para un artículo no puede ser negativa; cantidad indicado: " & lnCantidad.ToString())
-        End If
-
-        If (lnPrecio * lnCantidad) > ln_PU_Maximo Then
-            Throw New Exception("El monto total (cantidad x precio) máximo para un artículo es de " & ln_PU_Maximo.ToString("0,000.00") & "; monto indicado: " & (lnPrecio * lnCantidad).ToString("0,000.00"))
-        End If
-
-        lnPrecio = Math.Round(lnPrecio, 2)
-        lnCantidad = Math.Round(lnCantidad, 3)
-
-
-        '
-        ' Obteniendo la descripcion y las demas lineas de comentarios
-        '
-        Dim lcPU As String
-        Dim lcCt As String
-        Dim laComentarios As New ArrayList()
-        Dim llComentariosAntesArticulo As Boolean = False
-        If loParametros.ContainsKey("llComentariosAntesArticulo") Then
-            llComentariosAntesArticulo = loParametros("llComentariosAntesArticulo")
-        End If
-        For lnLinea As Integer = 1 To 5
-            Dim lcLinea As String = "lcComentario" & lnLinea.ToString()
-            If loParametros.ContainsKey(lcLinea) Then
-                laComentarios.Add(Left(loParametros(lcLinea), 40))
-            End If
-        Next
-
-        lcPU = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        lcCt = Format(lnCantidad, KC_FormatoCantidadMaxima).Replace(".", "")
-        lcDescripcion = Left(lcDescripcion & Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
-
-        Dim lcCodigoImpuestoArticulo As String
-        ' Rate 0 is always in the cache and maps to "0", so "x" at 0% needs no separate exempt
-        ' case.
-        Select Case lcCodigoImpuesto
-            Case "e"
-                lcCodigoImpuestoArticulo = "`0" & lcPU & lcCt & lcDescripcion
-            Case "1"
-                lcCodigoImpuestoArticulo = "`1" & lcPU & lcCt & lcDescripcion
-            Case "2"
-                lcCodigoImpuestoArticulo = "`2" & lcPU & lcCt & lcDescripcion
-            Case "3"
-                lcCodigoImpuestoArticulo = "`3" & lcPU & lcCt & lcDescripcion
-            Case "x"
-                'Obtenermos el codigo de impuesto perteneciente al valor proporcionado en la factura
-                'Si al calcularlo se obtine un codigo que no existe en la impresora se tiene que generar una excepción.
-                Dim lnPorcentajeImpuesto As Decimal = loParametros("lnPorcentajeImpuesto")
-                Dim lcCodigoDevuelto As Char
-                lcCodigoDevuelto = mObtenerCodigoImpuesto(lnPorcentajeImpuesto,
-                                                                      False, True)
-                If lcCodigoDevuelto = "x"c Then
-                    Throw New Exception("El porcentaje de impuesto indicado no está registrado en la impresora; impuesto indicado: " & lnPorcentajeImpuesto.ToString())
-                End If
-
-                lcCodigoImpuestoArticulo = "`" & lcCodigoDevuelto & lcPU & lcCt & lcDescripcion
-            Case Else
-                Throw New Exception("El código de impuesto indicado no es válido; impuesto indicado: " & lcCodigoImpuesto)
-        End Select
-
-        If llComentariosAntesArticulo Then
-            For Each lcComentario As String In laComentarios
-                goServicios.mLog("B" & lcComentario)
-                llComandoValido = loImpresora.SendCmd("B" & lcComentario)
-                If Not llComandoValido Then
-                    Exit Sub
-                End If
-            Next
-        End If
-
-        goServicios.mLog(lcCodigoImpuestoArticulo)
-        llComandoValido = loImpresora.SendCmd(lcCodigoImpuestoArticulo)
-        If llComandoValido AndAlso (Not llComentariosAntesArticulo) Then
-            For Each lcComentario As String In laComentarios
-                goServicios.mLog("B" & lcComentario)
-                llComandoValido = loImpresora.SendCmd("B" & lcComentario)
-
-                If Not llComandoValido Then
-                    Exit Sub
-                End If
-            Next
-        End If
-
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAnularUltimoArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularUltimoArticuloND
-        ' Igual que en la nota de crédito.
-        mAnularUltimoArticuloNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mEliminarArticuloND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mEliminarArticuloND
-        Throw New Exception("FALTA PROGRAMAR!!!")
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAnularNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularNotaDeDebito
-        llComandoValido = loImpresora.SendCmd("7")
-        If llComandoValido Then
-            llNotaDeDebitoAbierta = False
-        Else
-            'Mensaje de advertencia
-        End If
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mImprimirSubTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
-        ' Igual que en la nota de crédito.
-        mImprimirSubTotalNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarPagoParcialND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialND
-        ' Igual que en la nota de crédito.
-        mAplicarPagoParcialNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarPagoTotalND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoTotalND
-
-        Dim lnFormaPago As Integer = 1
-        If loParametros.ContainsKey("lnFormaPago") Then
-            Dim lcFormaPagoParametro As String = loParametros("lnFormaPago")
-            If reEntero.IsMatch(lcFormaPagoParametro) Then
-                lnFormaPago = lcFormaPagoParametro
-            End If
-            If lnFormaPago < 1 OrElse lnFormaPago > 16 Then
-                lnFormaPago = 1
-            End If
-        End If
-        Dim lcFormaPago As String = Format(lnFormaPago, "00")
-        goServicios.mLog("f" & lcFormaPago)
-        llComandoValido = loImpresora.SendCmd("f" & lcFormaPago)
-        If llComandoValido Then
-            llNotaDeDebitoAbierta = False
-        Else
-            'Mensaje de advertencia
-        End If
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mCerrarNotaDeDebito(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarNotaDeDebito
-
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarDescuentoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarDescuentoND
-        ' Igual que en la nota de crédito.
-        mAplicarDescuentoNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Sub mAplicarRecargoND(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoND
-        ' Igual que en la nota de crédito.
-        mAplicarRecargoNC(loParametros)
+        Throw New NotImplementedException()
     End Sub
 
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
-        Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String
-        lcNumero = laStatusData.LastDebitNoteNumber.ToString("00000000")
-        Return lcNumero
+        Throw New NotImplementedException()
     End Function
 
     ''' <summary>

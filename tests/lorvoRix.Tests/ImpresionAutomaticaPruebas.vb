@@ -61,8 +61,8 @@ Public Class ImpresionAutomaticaPruebas
 
     <Theory>
     <InlineData("HKA-04/2022", True)>
-    <InlineData("BIXOLON", True)>
-    <InlineData("DASCOM TALLY 1125", True)>
+    <InlineData("BIXOLON", False)>
+    <InlineData("DASCOM TALLY 1125", False)>
     <InlineData("BIXOLON SRP812", False)>
     <InlineData("OKI MICROLINE 1120", False)>
     Public Sub NotaDebitoSeImprimeSoloDondeElModeloLasAdmite(lcModelo As String, llAdmite As Boolean)
