@@ -70,10 +70,13 @@ Public Class frmConfiguracion
             If goConfiguracion.plCerrarPuertoAuto = True Then
                 loImpresora.mConectarImpresoraAuto()
             End If
-            lcTextoRelease = loImpresora.mObtenerSerialImpresora(loParametros)
-            If goConfiguracion.plCerrarPuertoAuto = True Then
-                loImpresora.mDesconectarImpresora()
-            End If
+            Try
+                lcTextoRelease = loImpresora.mObtenerSerialImpresora(loParametros)
+            Finally
+                If goConfiguracion.plCerrarPuertoAuto = True Then
+                    loImpresora.mDesconectarImpresora()
+                End If
+            End Try
             lcSerialAnterior = goConfiguracion.pcSerialImpresora
             ' The box shows the saved serial, not the detected one, so Aceptar sees no change
             ' until Probar writes the detected value. With saved "A" and detected "B", the box
@@ -524,11 +527,13 @@ Public Class frmConfiguracion
                 End Try
 
             End If
-            ' The test always leaves the port closed, whatever the auto-close setting.
-            loImpresora.mDesconectarImpresora()
         Catch loExcepcion As Exception
+            ' A failure after the connection, such as the paper feed, fails the test.
+            llResultado = False
         Finally
             Me.Cursor = Cursors.Default
+            ' The test always leaves the port closed, whatever the auto-close setting.
+            loImpresora.mDesconectarImpresora()
         End Try
 
         ' Envía el resultado al usuario.

@@ -58,8 +58,8 @@ Public Class frmGuardarCierre
         Dim lIntento As String = lcCierre
         Dim ln As Int32 = 0
         ' TryParse only validates the input. The trimmed text, not ln, is what goes to the
-        ' printer, so leading zeros are kept. A leading sign still passes this check.
-        If Not Int32.TryParse(lIntento, ln) Then
+        ' printer, so leading zeros are kept. NumberStyles.None refuses a sign.
+        If Not Int32.TryParse(lIntento, Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, ln) Then
             MsgBox("El número de Cierre Z debe estar contener solo dígitos del 0 al 9.", MsgBoxStyle.Exclamation)
             Exit Sub
         End If
@@ -190,7 +190,7 @@ Public Class frmGuardarCierre
         MsgBox("El Cierre Z número """ & loUltimoCierre.pcDocumento & """ fue guardado exitosamente.", MsgBoxStyle.Information)
     End Sub
 
-    Private Sub txtDocumento_KeyUp(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles txtDocumento.KeyUp
+    Private Sub txtCargarCierre_KeyUp(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles txtCargarCierre.KeyUp
         ' Enter starts the read by number.
         If e.KeyCode = Keys.Enter Then
             cmdBuscarNumero.PerformClick()

@@ -119,7 +119,7 @@ Public Class frmImprimirPendientes
         Try
             Me.mBuscarArchivosPendientes()
         Catch ex As Exception
-
+            MsgBox("No fue posible actualizar la lista de documentos. Información Adicional: " & vbNewLine & ex.Message)
         Finally
             Me.UseWaitCursor = False
         End Try

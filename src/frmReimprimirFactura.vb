@@ -22,9 +22,11 @@ Public Class frmReimprimirFactura
             If goConfiguracion.plCerrarPuertoAuto Then loImpresora.mConectarImpresoraAuto()
          End If
 
-         lcSerial = loImpresora.mObtenerSerialImpresora(loParametros)
-
-         If goConfiguracion.plCerrarPuertoAuto Then loImpresora.mDesconectarImpresora()
+         Try
+            lcSerial = loImpresora.mObtenerSerialImpresora(loParametros)
+         Finally
+            If goConfiguracion.plCerrarPuertoAuto Then loImpresora.mDesconectarImpresora()
+         End Try
 
          If String.IsNullOrEmpty(lcSerial) Then
             txtSerial.Text = "(no disponible)"
@@ -97,7 +99,8 @@ Public Class frmReimprimirFactura
          mActualizarSerialImpresora()
 
       Catch loExcepcion As Exception
-         'Pass...
+         mDesactivarReimpresion()
+         MsgBox("No fue posible leer el serial de la impresora fiscal. Verifique la configuración e intente de nuevo. Información Adicional: " & vbNewLine & loExcepcion.Message, MsgBoxStyle.Exclamation, "Impresora no Disponible")
 
       Finally
          Me.UseWaitCursor = False
@@ -123,8 +126,10 @@ Public Class frmReimprimirFactura
 
         Dim loImpresora As giFiscalGenerica = goContexto.mObtenerInstancia.loImpresora
         If lcFactura.Length > 7 Then
-            ' Longer input keeps only its first seven characters, so "12345678" becomes "1234567".
-            lcFactura = Strings.Left(lcFactura, 7)
+            ' A number longer than seven characters would name a different invoice if cut.
+            MsgBox("El número de factura fiscal no puede tener más de 7 dígitos")
+            txtFacturaFiscal.Focus()
+            Exit Sub
         Else
             ' Shorter numbers are left-padded with zeros to seven digits, so "42" becomes
             ' "0000042".

@@ -37,12 +37,14 @@ Public Class frmReimprimirFacturasPorFecha
                 End If
             End If
 
-            lcSerial = loImpresora.mObtenerSerialImpresora(loParams)
-
-            'Desconecta la impresora en caso de que la configuración así lo indique
-            If goConfiguracion.plCerrarPuertoAuto Then
-                loImpresora.mDesconectarImpresora()
-            End If
+            Try
+                lcSerial = loImpresora.mObtenerSerialImpresora(loParams)
+            Finally
+                'Desconecta la impresora en caso de que la configuración así lo indique
+                If goConfiguracion.plCerrarPuertoAuto Then
+                    loImpresora.mDesconectarImpresora()
+                End If
+            End Try
 
             ' A null or empty serial is treated as an unusable printer and keeps the date fields
             ' and Aceptar disabled.
@@ -128,9 +130,10 @@ Public Class frmReimprimirFacturasPorFecha
         Try
             Me.mActualizarSerialImpresora()
         Catch ex As Exception
-
+            Me.mDesactivarReimpresion()
+            MsgBox("No fue posible leer el serial de la impresora fiscal. Verifique la configuración e intente de nuevo. Información Adicional: " & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "Impresora no Disponible")
         Finally
-            ' Always restores the cursor. Errors from the refresh are swallowed.
+            ' Always restores the cursor.
             Me.UseWaitCursor = False
         End Try
 

@@ -69,7 +69,7 @@ Partial Public Class goImpresoraFiscalPnP
 
     Public ReadOnly Property plAlgunDocumentoAbierto() As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
-            Return (plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta)
+            Return (plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta OrElse plNotaDeDebitoAbierta)
         End Get
     End Property
 
@@ -235,13 +235,13 @@ Partial Public Class goImpresoraFiscalPnP
 
         If Not String.IsNullOrEmpty(loFacturaInterna.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnMaxCaracteresLinea)
-            Dim lcDireccionClienteLinea2 As String = "          " & Mid("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnMaxCaracteresLinea + 1, lnMaxCaracteresLinea - "          ".Length).Trim
+            Dim lcDireccionClienteLinea2 As String = Mid("DIRECCIÓN:" & loFacturaInterna.pcDireccionCliente, lnMaxCaracteresLinea + 1, lnMaxCaracteresLinea - "          ".Length).Trim
 
             loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), lcDireccionClienteLinea1)
             lnLineaActual += 1
 
             If lcDireccionClienteLinea2.Length > 0 Then
-                loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), lcDireccionClienteLinea2)
+                loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), "          " & lcDireccionClienteLinea2)
                 lnLineaActual += 1
             End If
         End If
@@ -427,11 +427,17 @@ Partial Public Class goImpresoraFiscalPnP
             loParametros.Clear()
             loParametros.Add("lnFormaPago", "")
             mAplicarPagoTotalFF(loParametros)
+
+            If Not plComandoValido Then
+                Return False
+            End If
         End If
 
-        ' Sent after the payment, whether or not the payment succeeded. Its result does not change
-        ' the True return.
         mCerrarFacturaFiscal(Nothing)
+
+        If Not plComandoValido Then
+            Return False
+        End If
 
         Dim lcArchivoTemporal As String = Guid.NewGuid().ToString("N") & ".txt"
         Dim lcDirectorioTemporal As String = goConfiguracion.mObtenerCarpetaTemporal()
@@ -447,10 +453,9 @@ Partial Public Class goImpresoraFiscalPnP
         ' saved as "0042". If the status read failed, pcUltimoCierreZ keeps its default "0000" and
         ' "0001" is saved.
         loFacturaInterna.mGuardarCierreZFiscal((CInt(loEstatus.pcUltimoCierreZ) + 1).ToString("0000"))
-        ' "hh" is the 12-hour field and ".000" is literal text. A printer time of 15:30:05 is
-        ' saved as "03:30:05.000" with no AM/PM marker. If the status read failed, pdFecha is the
-        ' PC clock, not the printer's.
-        loFacturaInterna.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd hh:mm:ss.000"))
+        ' ".000" is literal text. If the status read failed, pdFecha is the PC clock, not the
+        ' printer's.
+        loFacturaInterna.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function
@@ -479,6 +484,26 @@ Partial Public Class goImpresoraFiscalPnP
         goServicios.mLog("*******************")
         goServicios.mLog("mAbrirFacturaFiscal")
         goServicios.mLog("*******************")
+
+        ' The customer name and RIF go first, cut to 40 characters, as in the notes' headers.
+        If Not String.IsNullOrEmpty(lcNombreCliente) Then
+            goServicios.mLog("iS*" & Left(lcNombreCliente, 40))
+            llComandoValido = loImpresora.SendCmd("iS*" & Left(lcNombreCliente, 40))
+            If Not llComandoValido Then
+                llFacturaFiscalAbierta = False
+                Return
+            End If
+        End If
+
+        If Not String.IsNullOrEmpty(lcRifCliente) Then
+            goServicios.mLog("iR*" & Left(lcRifCliente, 40))
+            llComandoValido = loImpresora.SendCmd("iR*" & Left(lcRifCliente, 40))
+            If Not llComandoValido Then
+                llFacturaFiscalAbierta = False
+                Return
+            End If
+        End If
+
         For lnRenglonImprimir As Integer = 0 To lnUltimoRenglonIngresado
             If (lnRenglonImprimir = lnUltimoRenglonIngresado) Then
                 Exit For
@@ -732,6 +757,9 @@ Partial Public Class goImpresoraFiscalPnP
     Sub mAnularFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         goServicios.mLog("7")
         llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then
+            llFacturaFiscalAbierta = False
+        End If
     End Sub
 
     Sub mImprimirSubTotalFF(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalFF
@@ -1087,13 +1115,13 @@ Partial Public Class goImpresoraFiscalPnP
 
         If Not String.IsNullOrEmpty(loDebitoInterno.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnMaxCaracteresLinea)
-            Dim lcDireccionClienteLinea2 As String = "          " & Mid("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnMaxCaracteresLinea + 1, lnMaxCaracteresLinea - "          ".Length).Trim
+            Dim lcDireccionClienteLinea2 As String = Mid("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnMaxCaracteresLinea + 1, lnMaxCaracteresLinea - "          ".Length).Trim
 
             loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), lcDireccionClienteLinea1)
             lnLineaActual += 1
 
             If lcDireccionClienteLinea2.Length > 0 Then
-                loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), lcDireccionClienteLinea2)
+                loParametros.Add("lcLinea" & Format(lnLineaActual, "00"), "          " & lcDireccionClienteLinea2)
                 lnLineaActual += 1
             End If
         End If
@@ -1239,6 +1267,10 @@ Partial Public Class goImpresoraFiscalPnP
 
         mCerrarNotaDeDebito(Nothing)
 
+        If Not plComandoValido Then
+            Return False
+        End If
+
         Dim lcArchivoTemporal As String = Guid.NewGuid().ToString("N") & ".txt"
         Dim lcDirectorioTemporal As String = goConfiguracion.mObtenerCarpetaTemporal()
 
@@ -1251,7 +1283,7 @@ Partial Public Class goImpresoraFiscalPnP
         loDebitoInterno.mGuardarImpresoraFiscal(mObtenerSerialImpresora(loParametros))
         loDebitoInterno.mGuardarNumeroFiscal(mObtenerUltimaNotaDebito(loParametros))
         loDebitoInterno.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParametros)) + 1).ToString("0000"))
-        loDebitoInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDebitoInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function
@@ -1820,6 +1852,10 @@ Partial Public Class goImpresoraFiscalPnP
 
         mCerrarNotaDeCredito(Nothing)
 
+        If Not plComandoValido Then
+            Return False
+        End If
+
         Dim lcArchivoTemporal As String = Guid.NewGuid().ToString("N") & ".txt"
         Dim lcDirectorioTemporal As String = goConfiguracion.mObtenerCarpetaTemporal()
 
@@ -1829,7 +1865,7 @@ Partial Public Class goImpresoraFiscalPnP
         loDevolucionInterno.mGuardarImpresoraFiscal(mObtenerSerialImpresora(loParametros))
         loDevolucionInterno.mGuardarNumeroFiscal(mObtenerUltimaNotaCredito(loParametros))
         loDevolucionInterno.mGuardarCierreZFiscal((CInt(mObtenerUltimoCierreDia(loParametros)) + 1).ToString("0000"))
-        loDevolucionInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd hh:mm:ss.000"))
+        loDevolucionInterno.mGuardarFechaFiscal(mObtenerFechaImpresora(loParametros).ToString("yyyyMMdd HH:mm:ss.000"))
 
         Return True
     End Function
@@ -2245,6 +2281,9 @@ Partial Public Class goImpresoraFiscalPnP
         goServicios.mLog("*******************")
 
         mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = True
+        End If
     End Sub
 
     Public Sub mImprimirTextoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirTextoNoFiscal
@@ -2287,8 +2326,7 @@ Partial Public Class goImpresoraFiscalPnP
             Return
         End If
 
-        ' The closing line differs from mImprimirTextoNoFiscal only in this "1" after the "8". The
-        ' SendCmd result is not stored, so plComandoValido keeps its earlier value.
+        ' The closing line differs from mImprimirTextoNoFiscal only in this "1" after the "8".
         Dim lcPrinterStatus As String = "1"
         Dim lcTipoLinea As String = "0"
 
@@ -2311,8 +2349,10 @@ Partial Public Class goImpresoraFiscalPnP
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
         goServicios.mLog("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
-        ' Result is not stored, so a failed closing line does not change plComandoValido.
-        loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = False
+        End If
     End Sub
 #End Region
 
@@ -2632,6 +2672,7 @@ Partial Public Class goImpresoraFiscalPnP
         loImpresora.UploadReportCmd(lcComandoZ1, lcArchivoTemporalZ1)
 
         Dim lcContenidoReporteZ1 As String = My.Computer.FileSystem.ReadAllText(lcArchivoTemporalZ1)
+        System.IO.File.Delete(lcArchivoTemporalZ1)
         ' LF is removed and the text is then split on CR, so a report with CRLF, LF-only or
         ' CR-only line ends is handled. With LF-only ends the whole report becomes one line and no
         ' label matches except at the start.
@@ -2923,9 +2964,9 @@ Partial Public Class goImpresoraFiscalPnP
             End Select
         Next
 
-        lcCadena = lcCadena.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
+        lcCadena = loBuilder.ToString.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
 
-        Return loBuilder.ToString
+        Return lcCadena
     End Function
 
     ''' <summary>
