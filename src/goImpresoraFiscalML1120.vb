@@ -11,8 +11,8 @@ Public Class goImpresoraFiscalML1120
 
     Private lcPuertoImpresora As String
     ''' <summary>
-    ''' Set True when the header starts and cleared by an accepted total payment or by a refused
-    ''' header line.
+    ''' Set True when the header starts and cleared by an accepted total payment, an accepted
+    ''' cancel or a refused header line.
     ''' </summary>
     Private llFacturaFiscalAbierta As Boolean = False
     Private llNotaDeCreditoAbierta As Boolean = False
@@ -591,6 +591,7 @@ Public Class goImpresoraFiscalML1120
             loParametros.Clear()
             loParametros.Add("lnFormaPago", "")
             mAplicarPagoTotalFF(loParametros)
+            If Not Me.plComandoValido Then Return False
         End If
 
         'Obtener los valores de retorno
@@ -700,10 +701,10 @@ Public Class goImpresoraFiscalML1120
         Next lnIndice
 
         '- Parametros del articulo
-        lcPrecio = Format(lnPrecio, "00000000.00").Replace(".", "")
+        lcPrecio = lnPrecio.ToString("00000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         ' Quantity is 8 digits with 3 implied decimals: 2 becomes "00002000" and 1.5 becomes
         ' "00001500".
-        lcCantidad = Format(lnCantidad, "00000.000").Replace(".", "")
+        lcCantidad = lnCantidad.ToString("00000.000", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         ' The description is always exactly 120 characters, padded with spaces or cut.
         lcDescripcion = Left(lcDescripcion & Space(goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO),
                              goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO)
@@ -802,8 +803,8 @@ Public Class goImpresoraFiscalML1120
 
 
         '- Parametros del articulo
-        lcPrecio = Format(lnPrecio, "00000000.00").Replace(".", "")
-        lcCantidad = Format(lnCantidad, "00000.000").Replace(".", "")
+        lcPrecio = lnPrecio.ToString("00000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+        lcCantidad = lnCantidad.ToString("00000.000", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         lcDescripcion = Left(lcDescripcion & Space(goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO),
                              goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO)
 
@@ -873,8 +874,9 @@ Public Class goImpresoraFiscalML1120
     End Sub
     Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         ' This is the same "7" command that mResetearImpresora sends first. The invoice flag is
-        ' not changed here.
+        ' cleared only when the printer accepted the cancel.
         Me.llComandoValido = Me.loImpresora.SendCmd("7")
+        If Me.llComandoValido Then Me.llFacturaFiscalAbierta = False
     End Sub
 
     ''' <summary>
@@ -892,10 +894,10 @@ Public Class goImpresoraFiscalML1120
 
         If llComentarioAntes AndAlso lcComentario.Length > 0 Then
 
-            ' The comment is split on CR only, and each line is cut to 38 characters. The result
-            ' of each line sent before the subtotal is replaced by the next command's result, so
-            ' the "3" result decides llComandoValido.
-            For Each lcComentarioLinea In lcComentario.Split(ControlChars.Cr)
+            ' The comment is split into lines at CR+LF, CR or LF, and each line is cut to 38
+            ' characters. The result of each line sent before the subtotal is replaced by the next
+            ' command's result, so the "3" result decides llComandoValido.
+            For Each lcComentarioLinea In lcComentario.Split({ControlChars.CrLf, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.None)
                 Me.llComandoValido = Me.loImpresora.SendCmd("@" & Strings.Left(lcComentarioLinea, 38))
             Next
         End If
@@ -904,7 +906,7 @@ Public Class goImpresoraFiscalML1120
         ' Lines after the subtotal are sent only if it was accepted, and stop at the first refused
         ' line.
         If Me.llComandoValido AndAlso Not llComentarioAntes AndAlso lcComentario.Length > 0 Then
-            For Each lcComentarioLinea In lcComentario.Split(ControlChars.Cr)
+            For Each lcComentarioLinea In lcComentario.Split({ControlChars.CrLf, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.None)
                 Me.llComandoValido = Me.loImpresora.SendCmd("@" & Strings.Left(lcComentarioLinea, 38))
                 If Not Me.llComandoValido Then Exit For
             Next
@@ -934,7 +936,7 @@ Public Class goImpresoraFiscalML1120
         lcFormaPago = Format(lnFormaPago, "00")
         ' The amount is 12 digits with 2 implied decimals. 250.75 becomes "000000025075", and with
         ' form 3 the command is "203000000025075".
-        lcMonto = Format(lnMonto, "0000000000.00").Replace(".", "")
+        lcMonto = lnMonto.ToString("0000000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
 
         Me.llComandoValido = Me.loImpresora.SendCmd("2" & lcFormaPago & lcMonto)
     End Sub
@@ -1018,10 +1020,10 @@ Public Class goImpresoraFiscalML1120
         If llEsPorcentaje Then
             ' 12.5% is sent as "p-1250" and an amount of 150 as "q-000015000". "-" is used for
             ' discounts and "+" for surcharges in the same commands.
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("p-" & lcValor)
         Else
-            lcValor = Format(lnValorDescuento, "0000000.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("q-" & lcValor)
         End If
 
@@ -1076,10 +1078,10 @@ Public Class goImpresoraFiscalML1120
         If llEsPorcentaje Then
             ' Same fields as the discount, with "+": 5% is sent as "p+0500" and 150 as
             ' "q+000015000".
-            lcValor = Format(lnValorRecargo, "00.00").Replace(".", "")
+            lcValor = lnValorRecargo.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("p+" & lcValor)
         Else
-            lcValor = Format(lnValorRecargo, "0000000.00").Replace(".", "")
+            lcValor = lnValorRecargo.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("q+" & lcValor)
         End If
 
@@ -1421,8 +1423,8 @@ Public Class goImpresoraFiscalML1120
         Next lnIndice
 
         '- Parametros del articulo
-        lcPrecio = Format(lnPrecio, "00000000.00").Replace(".", "")
-        lcCantidad = Format(lnCantidad, "00000.000").Replace(".", "")
+        lcPrecio = lnPrecio.ToString("00000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+        lcCantidad = lnCantidad.ToString("00000.000", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         lcDescripcion = Left(lcDescripcion & Space(goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO),
                              goImpresoraFiscalML1120.KC_LONGITUD_MAXIMA_ARTICULO)
 
@@ -1511,18 +1513,17 @@ Public Class goImpresoraFiscalML1120
 
         If llComentarioAntes AndAlso lcComentario.Length > 0 Then
 
-            For Each lcComentarioLinea In lcComentario.Split(ControlChars.Cr)
+            For Each lcComentarioLinea In lcComentario.Split({ControlChars.CrLf, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.None)
                 Me.llComandoValido = Me.loImpresora.SendCmd("@" & Strings.Left(lcComentarioLinea, 38))
             Next
         End If
         Me.llComandoValido = Me.loImpresora.SendCmd("3")
         If Me.llComandoValido AndAlso Not llComentarioAntes AndAlso lcComentario.Length > 0 Then
-            For Each lcComentarioLinea In lcComentario.Split(ControlChars.Cr)
+            For Each lcComentarioLinea In lcComentario.Split({ControlChars.CrLf, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.None)
                 Me.llComandoValido = Me.loImpresora.SendCmd("@" & Strings.Left(lcComentarioLinea, 38))
                 If Not Me.llComandoValido Then Exit Sub
             Next
         End If
-        Me.llComandoValido = Me.loImpresora.SendCmd("3")
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarPagoParcialNC
     Sub mAplicarPagoParcialNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialNC
@@ -1544,7 +1545,7 @@ Public Class goImpresoraFiscalML1120
         End If
 
         lcFormaPago = Format(lnFormaPago, "00")
-        lcMonto = Format(lnMonto, "0000000000.00").Replace(".", "")
+        lcMonto = lnMonto.ToString("0000000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
 
         Me.llComandoValido = Me.loImpresora.SendCmd("2" & lcFormaPago & lcMonto)
     End Sub
@@ -1624,10 +1625,10 @@ Public Class goImpresoraFiscalML1120
         End If
         If Not Me.llComandoValido Then Exit Sub
         If llEsPorcentaje Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("p-" & lcValor)
         Else
-            lcValor = Format(lnValorDescuento, "0000000.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("q-" & lcValor)
         End If
 
@@ -1680,10 +1681,10 @@ Public Class goImpresoraFiscalML1120
         End If
         If Not Me.llComandoValido Then Exit Sub
         If llEsPorcentaje Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("p+" & lcValor)
         Else
-            lcValor = Format(lnValorDescuento, "0000000.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("q+" & lcValor)
         End If
 
@@ -1761,7 +1762,7 @@ Public Class goImpresoraFiscalML1120
 
         lcTextoNoFiscal = Me.mValidarCaracteresAdmitidos(lcTextoNoFiscal)
 
-        Me.loImpresora.SendCmd("8" & lcNegrita & lcFormato & lcTextoNoFiscal)
+        Me.llComandoValido = Me.loImpresora.SendCmd("8" & lcNegrita & lcFormato & lcTextoNoFiscal)
     End Sub
 
     'Relacionados CON los cierres 
@@ -2001,6 +2002,7 @@ Public Class goImpresoraFiscalML1120
         Me.loImpresora.UploadReportCmd(lcCmd, lcArchivoZ1)
 
         Dim lcS1Data As String = My.Computer.FileSystem.ReadAllText(lcArchivoZ1)
+        System.IO.File.Delete(lcArchivoZ1)
 
         ' LF characters are removed and the text is split on CR, so CRLF and bare CR line ends
         ' give the same lines.

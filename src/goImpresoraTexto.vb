@@ -35,7 +35,7 @@ Public Class goImpresoraTexto
     '-- Interfase - Estado de documentos abiertos
     Public ReadOnly Property plAlgunDocumentoAbierto As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
-            Return Me.plFacturaFiscalAbierta OrElse Me.plDocumentoNoFiscalAbierto OrElse Me.plNotaDeCreditoAbierta
+            Return Me.plFacturaFiscalAbierta OrElse Me.plDocumentoNoFiscalAbierto OrElse Me.plNotaDeCreditoAbierta OrElse Me.plNotaDeDebitoAbierta
         End Get
     End Property
     Private llFacturaFiscalAbierta As Boolean = False
@@ -301,7 +301,7 @@ Public Class goImpresoraTexto
         ' back as "0046". CType throws if pcUltimoCierreZ is not numeric text.
         loFactura.loDocumentoInterno.mGuardarCierreZFiscal((CType(loEstatus.pcUltimoCierreZ, Integer) + 1).ToString("0000"))
         ' ".000" is literal text, so the milliseconds are always written as zeros.
-        loFactura.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd hh:mm:ss.000"))
+        loFactura.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd HH:mm:ss.000"))
         Return True
     End Function
     ''' <summary>
@@ -529,8 +529,8 @@ Public Class goImpresoraTexto
 
         ' With the default formats, 12.50 becomes "00000012.50" and then "0000001250". Quantity 2
         ' becomes "00002.000" and then "00002000". The decimals are implied by position.
-        lcPU = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        lcCantidad = Format(lnCantidad, lc_FormatoCantidad).Replace(".", "")
+        lcPU = lnPrecio.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+        lcCantidad = lnCantidad.ToString(lc_FormatoCantidad, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         lcDescripcion = Left(lcDescripcion + Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
 
         Dim lcComandoIdentificacionArticulo, lcComandoVenta As String
@@ -600,12 +600,15 @@ Public Class goImpresoraTexto
     Public Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         goServicios.mLog("7")
         Me.llComandoValido = Me.loImpresora.SendCmd("7")
+        If Me.llComandoValido Then
+            Me.llFacturaFiscalAbierta = False
+        End If
     End Sub
     Dim loSalidaImpresora As New Text.StringBuilder()
     ''' <summary>
-    ''' Comment text is split on carriage returns, and each piece is cut to 40 characters. Here
-    ''' llComentarioAntes defaults to True. An empty or all-blank comment sends only the subtotal
-    ''' command.
+    ''' Comment text is split into lines at CR+LF, CR or LF, and each piece is cut to 40
+    ''' characters. Here llComentarioAntes defaults to True. An empty or all-blank comment sends
+    ''' only the subtotal command.
     ''' </summary>
     Public Sub mImprimirSubTotalFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalFF
         Dim llComentarioAntes As Boolean = True
@@ -623,7 +626,7 @@ Public Class goImpresoraTexto
         ' A failure while sending these lines does not stop the sequence. The subtotal's own
         ' result is what remains in llComandoValido.
         If (llComentarioAntes AndAlso lcComentario.Length > 0) Then
-            laComentario = lcComentario.Split(vbCr)
+            laComentario = lcComentario.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
             For Each lcLineaComentario As String In laComentario
                 goServicios.mLog("@" + Left(lcLineaComentario, 40))
@@ -636,7 +639,7 @@ Public Class goImpresoraTexto
 
 
         If (Me.llComandoValido AndAlso (Not llComentarioAntes) AndAlso lcComentario.Length > 0) Then
-            laComentario = lcComentario.Split(vbCr)
+            laComentario = lcComentario.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
             For Each lcLineaComentario As String In laComentario
                 goServicios.mLog("@" + Left(lcLineaComentario, 40))
@@ -665,10 +668,10 @@ Public Class goImpresoraTexto
         End If
 
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
-        ' Form 3 and 150.75 with the initial format give "03" and "0000015075", so the command is
-        ' "2030000015075". The amount width follows lcFormato_FormaPago, which
+        ' Form 3 and 150.75 with the initial format give "03" and "000000015075", so the command
+        ' is "203000000015075". The amount width follows lcFormato_FormaPago, which
         ' mCofigurarFormatoPrecio changes.
-        Dim lcPU As String = Format(lnMontoPago, lcFormato_FormaPago).Replace(".", "")
+        Dim lcPU As String = lnMontoPago.ToString(lcFormato_FormaPago, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         goServicios.mLog("2" + lcFormaPago + lcPU)
         Me.llComandoValido = Me.loImpresora.SendCmd("2" + lcFormaPago + lcPU)
     End Sub
@@ -677,7 +680,7 @@ Public Class goImpresoraTexto
     ''' Declared after its first use. Visual Basic initialises all instance fields at construction,
     ''' so the position makes no difference.
     ''' </summary>
-    Dim lcFormato_FormaPago As String = "00000000.00"
+    Dim lcFormato_FormaPago As String = "0000000000.00"
     Const KN_FORMA_PAGO_MINIMA As Integer = 1
     Const KN_FORMA_PAGO_MAXIMA As Integer = 24
 
@@ -778,12 +781,12 @@ Public Class goImpresoraTexto
 
         If (llPorcentaje) Then
             ' 12.5 percent gives "12.50" and then "1250", sent as "p-1250".
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("p-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("p-" + lcValor)
         Else
             ' Nine digits with two implied decimals: 150 gives "000015000", sent as "q-000015000".
-            lcValor = Format(lnValorDescuento, "0000000.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("q-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("q-" + lcValor)
         End If
@@ -849,11 +852,11 @@ Public Class goImpresoraTexto
         If (Not Me.llComandoValido) Then Return
 
         If (llPorcentaje) Then
-            lcValor = Format(lnValorRecargo, "00.00").Replace(".", "")
+            lcValor = lnValorRecargo.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("p+" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("p+" + lcValor)
         Else
-            lcValor = Format(lnValorRecargo, "0000000.00").Replace(".", "")
+            lcValor = lnValorRecargo.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("q+" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("q+" + lcValor)
         End If
@@ -891,7 +894,7 @@ Public Class goImpresoraTexto
         loDebito.loDocumentoInterno.mGuardarImpresoraFiscal(loEstatus.pcSerialImpresora)
         loDebito.loDocumentoInterno.mGuardarNumeroFiscal(loEstatus.pcUltimaNDB)
         loDebito.loDocumentoInterno.mGuardarCierreZFiscal((CType(loEstatus.pcUltimoCierreZ, Integer) + 1).ToString("0000"))
-        loDebito.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd hh:mm:ss.000"))
+        loDebito.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd HH:mm:ss.000"))
         Return True
     End Function
     ''' <summary>
@@ -1032,8 +1035,8 @@ Public Class goImpresoraTexto
             End If
         Next
 
-        lcPU = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        lcCantidad = Format(lnCantidad, lc_FormatoCantidad).Replace(".", "")
+        lcPU = lnPrecio.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+        lcCantidad = lnCantidad.ToString(lc_FormatoCantidad, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         lcDescripcion = Left(lcDescripcion + Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
 
         Dim lcComandoIdentificacionArticulo, lcComandoVenta As String
@@ -1182,12 +1185,12 @@ Public Class goImpresoraTexto
         If (Not Me.llComandoValido) Then Return
 
         If (llPorcentaje) Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("p-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("p-" + lcValor)
         Else
             ' The amount width follows lc_Formato_PU: by default 150 gives "0000015000".
-            lcValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcValor = lnValorDescuento.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("q-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("q-" + lcValor)
         End If
@@ -1251,7 +1254,7 @@ Public Class goImpresoraTexto
         loDevolucion.loDocumentoInterno.mGuardarImpresoraFiscal(loEstatus.pcSerialImpresora)
         loDevolucion.loDocumentoInterno.mGuardarNumeroFiscal(loEstatus.pcUltimaNCR)
         loDevolucion.loDocumentoInterno.mGuardarCierreZFiscal((CType(loEstatus.pcUltimoCierreZ, Integer) + 1).ToString("0000"))
-        loDevolucion.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd hh:mm:ss.000"))
+        loDevolucion.loDocumentoInterno.mGuardarFechaFiscal(loEstatus.pdFecha.ToString("yyyyMMdd HH:mm:ss.000"))
         Return True
     End Function
     ''' <summary>
@@ -1383,8 +1386,8 @@ Public Class goImpresoraTexto
             End If
         Next
 
-        lcPU = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        lcCantidad = Format(lnCantidad, lc_FormatoCantidad).Replace(".", "")
+        lcPU = lnPrecio.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+        lcCantidad = lnCantidad.ToString(lc_FormatoCantidad, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         lcDescripcion = Left(lcDescripcion + Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
 
         Dim lcComandoIdentificacionArticulo, lcComandoVenta As String
@@ -1483,7 +1486,7 @@ Public Class goImpresoraTexto
         End If
 
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
-        Dim lcPU As String = Format(lnMontoPago, lc_Formato_PU).Replace(".", "")
+        Dim lcPU As String = lnMontoPago.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
         goServicios.mLog("2" + lcFormaPago + lcPU)
         Me.llComandoValido = Me.loImpresora.SendCmd("2" + lcFormaPago + lcPU)
     End Sub
@@ -1566,11 +1569,11 @@ Public Class goImpresoraTexto
         If (Not Me.llComandoValido) Then Return
 
         If (llPorcentaje) Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("p-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("p-" + lcValor)
         Else
-            lcValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcValor = lnValorDescuento.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("q-" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("q-" + lcValor)
         End If
@@ -1635,11 +1638,11 @@ Public Class goImpresoraTexto
         If (Not Me.llComandoValido) Then Return
 
         If (llPorcentaje) Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("p+" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("p+" + lcValor)
         Else
-            lcValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcValor = lnValorDescuento.ToString(lc_Formato_PU, Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             goServicios.mLog("q+" + lcValor)
             Me.llComandoValido = Me.loImpresora.SendCmd("q+" + lcValor)
         End If
@@ -1785,6 +1788,7 @@ Public Class goImpresoraTexto
         loImpresora.UploadReportCmd(lcCommand, lcArchivoTemp)
         Dim lcFileContent As String
         lcFileContent = My.Computer.FileSystem.ReadAllText(lcArchivoTemp)
+        File.Delete(lcArchivoTemp)
 
         ' Line feeds are dropped and lines are split on carriage returns, so CRLF files and bare
         ' CR files give the same lines.
@@ -2133,10 +2137,12 @@ Public Class goImpresoraTexto
     ''' Sets the price width and limit for this instance. "9+1" means nine integer digits and one
     ''' decimal: 1234.56 becomes "000001234.6" and then "0000012346". "10+0" has no decimals. "14+2"
     ''' also widens quantity to fourteen integer and three decimal digits, with a cap of
-    ''' 2,147,483.647. Any other value restores the default price settings but not the quantity
-    ''' settings, so a quantity widened by "14+2" stays widened.
+    ''' 2,147,483.647. Every other value keeps the default quantity settings, and any value not
+    ''' listed restores the default price settings.
     ''' </summary>
     Public Sub mCofigurarFormatoPrecio(ByVal lcFormatoPrecio As String) Implements giFiscalGenerica.mCofigurarFormatoPrecio
+        Me.ln_CantidadMaxima = 99999.999D
+        Me.lc_FormatoCantidad = "00000.000"
         Select Case lcFormatoPrecio
             Case "9+1"
                 Me.lc_Formato_PU = "000000000.0"
