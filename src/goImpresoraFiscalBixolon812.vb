@@ -608,6 +608,7 @@ Public Class goImpresoraFiscalBixolon812
             loAtributos.Clear()
             loAtributos.Add("lnFormaPago", "")
             mAplicarPagoTotalFF(loAtributos)
+            If Not plComandoValido Then Return False
         End If
 
         '--------------------------------------------------------------------------------
@@ -918,6 +919,7 @@ Public Class goImpresoraFiscalBixolon812
     Public Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         mLog("7")
         llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then llFacturaFiscalAbierta = False
     End Sub
 
     ''' <summary>
@@ -942,6 +944,7 @@ Public Class goImpresoraFiscalBixolon812
             For Each lcLinea As String In laLineas
                 mLog("@" & Left(lcLinea, 40))
                 llComandoValido = loImpresora.SendCmd("@" & Left(lcLinea, 40))
+                If Not llComandoValido Then Exit Sub
             Next
         End If
 
@@ -973,9 +976,10 @@ Public Class goImpresoraFiscalBixolon812
         Dim lcFormaPago As String
         Dim lnFormaPago As Integer = 1
         If loParametros.ContainsKey("lnFormaPago") Then
-            ' The value is converted implicitly from the dictionary, so it must be numeric.
-            ' Numbers outside 1 to 16 fall back to method 1.
-            lnFormaPago = loParametros.Item("lnFormaPago")
+            ' As in mAplicarPagoTotalFF, only a string of digits is converted; an empty or
+            ' non-numeric code keeps method 1. Numbers outside 1 to 16 fall back to method 1.
+            Dim lcValor As String = loParametros.Item("lnFormaPago")
+            If reEntero.IsMatch(lcValor) Then lnFormaPago = CInt(lcValor)
             If lnFormaPago < 1 OrElse lnFormaPago > 16 Then lnFormaPago = 1
         End If
         lcFormaPago = Format(lnFormaPago, "00")
@@ -1612,9 +1616,11 @@ Public Class goImpresoraFiscalBixolon812
         End If
     End Sub
 
+    ''' <summary>
+    ''' Same subtotal "3" and optional comment as mImprimirSubTotalFF.
+    ''' </summary>
     Public Sub mImprimirSubTotalNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
-        mLog("3")
-        llComandoValido = loImpresora.SendCmd("3")
+        mImprimirSubTotalFF(loParametros)
     End Sub
 
     ''' <summary>
@@ -1630,7 +1636,8 @@ Public Class goImpresoraFiscalBixolon812
         Dim lcFormaPago As String
         Dim lnFormaPago As Integer = 1
         If loParametros.ContainsKey("lnFormaPago") Then
-            lnFormaPago = loParametros.Item("lnFormaPago")
+            Dim lcValor As String = loParametros.Item("lnFormaPago")
+            If reEntero.IsMatch(lcValor) Then lnFormaPago = CInt(lcValor)
             If lnFormaPago < 1 OrElse lnFormaPago > 16 Then lnFormaPago = 1
         End If
         lcFormaPago = Format(lnFormaPago, "00")
@@ -1810,6 +1817,7 @@ Public Class goImpresoraFiscalBixolon812
         mLog("mAbrirDocumentoNoFiscal")
         mLog("*******************")
         mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
+        If llComandoValido Then llDocumentoNoFiscalAbierto = True
     End Sub
 
     Public Sub mImprimirTextoNoFiscal(lcTextoNoFiscal As String, ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirTextoNoFiscal
@@ -1883,14 +1891,16 @@ Public Class goImpresoraFiscalBixolon812
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
         mLog("8" & lcPrefijoComando & lcAlineacion & lcTextoNoFiscal)
-        loImpresora.SendCmd("8" & lcPrefijoComando & lcAlineacion & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcPrefijoComando & lcAlineacion & lcTextoNoFiscal)
+        If llComandoValido Then llDocumentoNoFiscalAbierto = False
     End Sub
 #End Region
 
 #Region "Reportes Diarios"
     ''' <summary>
     ''' A detailed closing sends "I0X" and a summary one sends "I1X". With
-    ''' llBorrarLuegoDeImprimir, "X1X" follows. Both keys must be present.
+    ''' llBorrarLuegoDeImprimir, "X1X" follows. Both keys must be present. plComandoValido is
+    ''' False when either command is rejected.
     ''' </summary>
     Public Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim llCierreDetallado As Boolean = loParametros.Item("llCierreDetallado")
@@ -1903,10 +1913,10 @@ Public Class goImpresoraFiscalBixolon812
             lcNivelDetalle = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcNivelDetalle & "X")
+        llComandoValido = loImpresora.SendCmd("I" & lcNivelDetalle & "X")
 
         If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1X")
+            llComandoValido = loImpresora.SendCmd("X1X") AndAlso llComandoValido
         End If
     End Sub
 
@@ -1925,10 +1935,10 @@ Public Class goImpresoraFiscalBixolon812
             lcNivelDetalle = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcNivelDetalle & "Z")
+        llComandoValido = loImpresora.SendCmd("I" & lcNivelDetalle & "Z")
 
         If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1Z")
+            llComandoValido = loImpresora.SendCmd("X1Z") AndAlso llComandoValido
         End If
 
     End Sub
@@ -2129,6 +2139,7 @@ Public Class goImpresoraFiscalBixolon812
         loImpresora.UploadReportCmd(lcRq, lcArchivoTexto)
 
         Dim lcTextoReporte As String = My.Computer.FileSystem.ReadAllText(lcArchivoTexto)
+        File.Delete(lcArchivoTexto)
         ' LF characters are removed and the rows are then split on CR, so CRLF line ends give
         ' one entry per row.
         lcTextoReporte = lcTextoReporte.Replace(vbLf, "")
@@ -2145,6 +2156,7 @@ Public Class goImpresoraFiscalBixolon812
         Dim laFilas() As String = lcTextoReporte.Split(Chr(13))
         Dim llPrimeraLineaLeida As Boolean = True
         Dim lcFilaTexto As String
+        Dim lnAjuste As Decimal
 
         For Each lcLinea As String In laFilas
             ' The prefix tests run in order, so each row feeds at most one total.
@@ -2246,21 +2258,22 @@ Public Class goImpresoraFiscalBixolon812
                 'AJ.EXENTO                                            0
                 lcFilaTexto = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
                 ' AJ.EXENTO and AJ.BI rows both add to pnDescuento; AJ.IVA rows go to
-                ' pnIvaDescuento.
-                loDatosCierre.pnDescuento += Decimal.Parse(lcFilaTexto, loCulture)
+                ' pnIvaDescuento. Heading rows such as "AJ.EXENTO VV" or "AJ.IVA" end in text
+                ' rather than an amount and add nothing.
+                If Decimal.TryParse(lcFilaTexto, Globalization.NumberStyles.Number, loCulture, lnAjuste) Then loDatosCierre.pnDescuento += lnAjuste
 
             ElseIf lcLinea.StartsWith("AJ.BI", StringComparison.InvariantCultureIgnoreCase) Then
                 'Ejemplo de fila
                 'AJ.BI N/S N/T                                        0
 
                 lcFilaTexto = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
-                loDatosCierre.pnDescuento += Decimal.Parse(lcFilaTexto, loCulture)
+                If Decimal.TryParse(lcFilaTexto, Globalization.NumberStyles.Number, loCulture, lnAjuste) Then loDatosCierre.pnDescuento += lnAjuste
 
             ElseIf lcLinea.StartsWith("AJ.IVA", StringComparison.InvariantCultureIgnoreCase) Then
                 'Ejemplo de fila
                 'AJ.IVA
                 lcFilaTexto = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
-                loDatosCierre.pnIvaDescuento += Decimal.Parse(lcFilaTexto, loCulture)
+                If Decimal.TryParse(lcFilaTexto, Globalization.NumberStyles.Number, loCulture, lnAjuste) Then loDatosCierre.pnIvaDescuento += lnAjuste
 
             End If
         Next

@@ -62,7 +62,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Private Const KN_FORMA_PAGO_MAXIMA As Integer = 24
     ''' <summary>
     ''' Only ASCII digits match, so an empty or non-numeric payment code keeps the default 1 in
-    ''' the total-payment methods.
+    ''' the payment methods.
     ''' </summary>
     Private Shared reEntero As New Regex("^[0-9]+$", RegexOptions.Compiled)
 
@@ -77,7 +77,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
 
     Public ReadOnly Property plAlgunDocumentoAbierto As Boolean Implements giFiscalGenerica.plAlgunDocumentoAbierto
         Get
-            Return plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta
+            Return plFacturaFiscalAbierta OrElse plDocumentoNoFiscalAbierto OrElse plNotaDeCreditoAbierta OrElse plNotaDeDebitoAbierta
         End Get
     End Property
 
@@ -570,8 +570,8 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             ' skipped.
             If Not loPago.plTotalizar AndAlso loPago.pnMonto > 0 Then 'Pagos parciales
                 loParametros.Clear()
-                ' pcForma reaches CInt in mAplicarPagoParcialFF, which throws on a non-numeric
-                ' code.
+                ' An empty or non-numeric pcForma is sent as payment form 1 by
+                ' mAplicarPagoParcialFF.
                 loParametros.Add("lnFormaPago", loPago.pcForma)
                 loParametros.Add("lnMontoPago", loPago.pnMonto)
                 mAplicarPagoParcialFF(loParametros)
@@ -603,6 +603,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             ' An empty code fails the integer pattern, so payment form 1 is used.
             loParametros.Add("lnFormaPago", "")
             mAplicarPagoTotalFF(loParametros)
+            If Not plComandoValido Then Return False
         End If
 
         '* 5. Cerrar Factura Fiscal
@@ -876,6 +877,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAnularFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         goServicios.mLog("7")
         llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then llFacturaFiscalAbierta = False
     End Sub
 
     '* 4. Imprimir Subtotal en Factura Fiscal o Documento No Fiscal
@@ -896,6 +898,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             For Each laLinea In laComentarios
                 goServicios.mLog("@" & Left(laLinea, 40))
                 llComandoValido = loImpresora.SendCmd("@" & Left(laLinea, 40))
+                If Not llComandoValido Then Exit Sub
             Next
         End If
 
@@ -921,9 +924,10 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         lnMontoPago = Decimal.Round(lnMontoPago, 2)
         Dim lnFormaPago As Integer = 1
         If (loParametros.ContainsKey("lnFormaPago")) Then
-            ' CInt throws on non-numeric text, so a code like that raises here instead of
-            ' falling back to 1.
-            lnFormaPago = CInt(loParametros.Item("lnFormaPago"))
+            ' As in the total payment, only digits are converted; an empty or non-numeric
+            ' code keeps form 1.
+            Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
+            If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
             If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
@@ -1440,10 +1444,9 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         End If
     End Sub
 
-    '* 4. Imprimir Subtotal de Nota de Debito
+    '* 4. Imprimir Subtotal de Nota de Debito (mismo subtotal y comentario que la factura)
     Public Sub mImprimirSubTotalND(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalND
-        goServicios.mLog("3")
-        llComandoValido = loImpresora.SendCmd("3")
+        mImprimirSubTotalFF(loParametros)
     End Sub
 
     '* 6. Aplicar Pago Total a Nota de Debito Fiscal + Cierre de la Nota de Debito Fiscal 
@@ -1929,10 +1932,9 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         End If
     End Sub
 
-    '* 6. Imprimir Subtotal de Nota de Credito
+    '* 6. Imprimir Subtotal de Nota de Credito (mismo subtotal y comentario que la factura)
     Public Sub mImprimirSubTotalNC(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
-        goServicios.mLog("3")
-        llComandoValido = loImpresora.SendCmd("3")
+        mImprimirSubTotalFF(loParametros)
     End Sub
 
     '* 7. Aplicar Pago Parcial en Nota de Credito Fiscal
@@ -1941,7 +1943,8 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         lnMontoPago = Decimal.Round(lnMontoPago, 2)
         Dim lnFormaPago As Integer = 1
         If (loParametros.ContainsKey("lnFormaPago")) Then
-            lnFormaPago = CInt(loParametros.Item("lnFormaPago"))
+            Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
+            If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
             If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
@@ -2100,6 +2103,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         goServicios.mLog("*******************")
 
         Call mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
+        If llComandoValido Then llDocumentoNoFiscalAbierto = True
     End Sub
 
     '* 2. Imprimir Texto No Fiscal
@@ -2179,15 +2183,14 @@ Partial Public Class goImpresoraFiscalHKAx80mm
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
         goServicios.mLog("8" & lcLetraFormato & lcFormato & lcTextoNoFiscal)
-        ' The result of this send is not stored, so plComandoValido still reflects earlier
-        ' commands.
-        loImpresora.SendCmd("8" & lcLetraFormato & lcFormato & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcLetraFormato & lcFormato & lcTextoNoFiscal)
+        If llComandoValido Then llDocumentoNoFiscalAbierto = False
     End Sub
 
     Public Sub mImprimirCierreX(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim lcLetraCierreDetallado As String
         ' Both keys must be present, because Dictionary.Item throws KeyNotFoundException
-        ' otherwise. The send results are not stored in plComandoValido.
+        ' otherwise. plComandoValido is False when either command is rejected.
         Dim llCierreDetallado As Boolean = loParametros.Item("llCierreDetallado")
         Dim llBorrarLuegoDeImprimir As Boolean = loParametros.Item("llBorrarLuegoDeImprimir")
 
@@ -2200,12 +2203,12 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         End If
 
 
-        loImpresora.SendCmd("I" & lcLetraCierreDetallado & "X")
+        llComandoValido = loImpresora.SendCmd("I" & lcLetraCierreDetallado & "X")
 
 
         If llBorrarLuegoDeImprimir Then
             'Borrar
-            loImpresora.SendCmd("X1X")
+            llComandoValido = loImpresora.SendCmd("X1X") AndAlso llComandoValido
         End If
     End Sub
 
@@ -2221,11 +2224,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             lcLetraCierreDetallado = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcLetraCierreDetallado & "Z")
+        llComandoValido = loImpresora.SendCmd("I" & lcLetraCierreDetallado & "Z")
 
         If llBorrarLuegoDeImprimir Then
             'Borrar
-            loImpresora.SendCmd("X1Z")
+            llComandoValido = loImpresora.SendCmd("X1Z") AndAlso llComandoValido
         End If
     End Sub
 
@@ -2411,6 +2414,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         ' ReadAllText throws if the upload produced no file, and that exception leaves this
         ' method.
         Dim lcContenido As String = My.Computer.FileSystem.ReadAllText(lcArchivo)
+        System.IO.File.Delete(lcArchivo)
         ' LF characters are removed and the text is split on CR alone, so CRLF and bare CR
         ' line ends both work. A file that uses only LF collapses into a single line.
         lcContenido = lcContenido.Replace(vbLf, "")
@@ -2424,6 +2428,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         Else
             Dim laLineas As String() = lcContenido.Split(Chr(13))
             Dim lcPendiente As String
+            Dim lnAjuste As Decimal
             Dim llNoHaPasadoPorLineaFecha As Boolean = True
             For Each lcLinea As String In laLineas
                 If llNoHaPasadoPorLineaFecha AndAlso lcLinea.StartsWith("FECHA", StringComparison.InvariantCultureIgnoreCase) Then
@@ -2488,14 +2493,15 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                 ElseIf lcLinea.StartsWith("AJ.EXENTO", StringComparison.InvariantCultureIgnoreCase) Then
                     lcPendiente = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
                     ' AJ.EXENTO and AJ.BI both add into pnDescuento; only AJ.IVA goes to
-                    ' pnIvaDescuento.
-                    loRetorno.pnDescuento += Decimal.Parse(lcPendiente, loCultureInfo)
+                    ' pnIvaDescuento. Heading lines such as "AJ.EXENTO VV" or "AJ.IVA" end in
+                    ' text rather than an amount and add nothing.
+                    If Decimal.TryParse(lcPendiente, Globalization.NumberStyles.Number, loCultureInfo, lnAjuste) Then loRetorno.pnDescuento += lnAjuste
                 ElseIf lcLinea.StartsWith("AJ.BI", StringComparison.InvariantCultureIgnoreCase) Then
                     lcPendiente = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
-                    loRetorno.pnDescuento += Decimal.Parse(lcPendiente, loCultureInfo)
+                    If Decimal.TryParse(lcPendiente, Globalization.NumberStyles.Number, loCultureInfo, lnAjuste) Then loRetorno.pnDescuento += lnAjuste
                 ElseIf lcLinea.StartsWith("AJ.IVA", StringComparison.InvariantCultureIgnoreCase) Then
                     lcPendiente = Mid(lcLinea, lcLinea.LastIndexOf(" "c) + 2)
-                    loRetorno.pnIvaDescuento += Decimal.Parse(lcPendiente, loCultureInfo)
+                    If Decimal.TryParse(lcPendiente, Globalization.NumberStyles.Number, loCultureInfo, lnAjuste) Then loRetorno.pnIvaDescuento += lnAjuste
                 End If
             Next
             Return loRetorno

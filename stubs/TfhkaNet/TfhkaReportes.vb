@@ -106,6 +106,8 @@ Namespace TfhkaNet.IF.VE
                 "AJ.BI / SUBTTL DESCUENTOS " & lfMonto(lnDescuento),
                 "AJ.IVA / IVA DESCUENTOS " & lfMonto(lnIvaDescuento),
                 "MEDIOS DE PAGO"})
+            ' TFHKA_TITULOS_AJUSTE=1 adds the adjustment heading rows that end in text, not in an amount.
+            If Environment.GetEnvironmentVariable("TFHKA_TITULOS_AJUSTE") = "1" Then laLineas.InsertRange(laLineas.IndexOf("DESCUENTOS") + 1, {"AJ.EXENTO VV", "AJ.EXENTO N/S N/T", "AJ.IVA"})
             For Each loForma In laFacturas.SelectMany(Function(d) d.Pagos).GroupBy(Function(p) Math.Max(CInt(Val(p.Forma)), 1)).OrderBy(Function(g) g.Key)
                 Dim lcMonto As String = lfMonto(loForma.Sum(Function(p) p.Monto))
                 laLineas.Add(mNombrePago(loForma.Key) & " " & lcMonto & "  Bs " & lcMonto)
