@@ -79,10 +79,9 @@ Public Class goConfiguracion
 
         ' Obtengo el elemento principal
         Dim loXMLRoot As XmlElement = loDocumento.SelectSingleNode("/configuracion")
-        ' A document whose root is not "configuracion" is rejected with lcMensaje set to an empty
-        ' string.
+        ' A document whose root is not "configuracion" is rejected as not valid.
         If loXMLRoot Is Nothing Then
-            lcMensaje = ""
+            lcMensaje = KC_CONFIGURACION_NO_VALIDA
             Return False
         End If
 

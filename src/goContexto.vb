@@ -142,6 +142,9 @@ Public Class goContexto
                         mActivarVigilancia(goConfiguracion.pcDirectorioEntrada)
                     End If
                 Catch loError As Exception
+                    loTray.ShowBalloonTip(10000, "Impresión Inactiva",
+                                          "La impresión de documentos de galneLin IPOS no está activa. Verifique la configuración para activarla.",
+                                          System.Windows.Forms.ToolTipIcon.Warning)
                 End Try
 
             Else
@@ -401,6 +404,7 @@ Public Class goContexto
         goServicios.mLog("mImprimirCola - Archivos: " & laArchivos.Length)
 
         For Each lcArchivo As String In laArchivos
+            Dim llRta As Boolean = False
 
             Try
                 goServicios.mLog("Procesando:*" & lcArchivo.Split("\").Last & "*")
@@ -442,7 +446,6 @@ Public Class goContexto
                 goServicios.mLog("Tipo de archivo:*" & loDocumento.loDocumentoInterno.pcTipo.ToUpper & "* (" & lcArchivo.Split("\").Last & ")")
 
                 Dim lcMensaje As String = ""
-                Dim llRta As Boolean = False
 
                 Select Case loDocumento.loDocumentoInterno.pcTipo.ToUpper()
                     Case "FACTURA"
@@ -587,6 +590,11 @@ Public Class goContexto
                 End Select
 
             Catch loEx As Exception
+                ' Ya impreso: se mueve como los demás impresos, para no imprimirlo otra vez.
+                If llRta Then
+                    laArchivosImpresosYMovidos.Add(lcArchivo)
+                    loTray.ShowBalloonTip(5000, "Documento Impreso", "El documento """ & IO.Path.GetFileName(lcArchivo) & """ fue impreso, pero no fue posible guardar sus datos fiscales. Información Adicional: " & vbCrLf & loEx.Message, ToolTipIcon.Warning)
+                End If
             End Try
             ' Cuando termina de imprimir los documentos, debe mover los archivos impresos
         Next

@@ -156,9 +156,9 @@ Public Class goDatos
 		If lnFormato = goDatos.enuFormatoFecha.KN_SOLO_FECHA Then
 			' yyyyMMdd with no separators is read the same under any SQL Server language or date
 			' format setting.
-			Return "'" + ldValor.ToString("yyyyMMdd") + "'"
+			Return "'" + ldValor.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) + "'"
 		Else
-			Return "'" + ldValor.ToString("yyyyMMdd HH:mm:ss") + "'"
+			Return "'" + ldValor.ToString("yyyyMMdd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) + "'"
 		End If
 
 	End Function

@@ -68,12 +68,14 @@ Public Class goDatosCierre
         pnBrutoTarjeta = Nothing
         pnBrutoCheque = Nothing
 
+        pnFactura_Exento = Nothing
         pnFactura_Iva = Nothing
         pnFactura_Cantidad = Nothing
         ' Last document numbers reset to "0", not to an empty string.
         pcFactura_Ultima = "0"
 
         pnNcr_Bruto = Nothing
+        pnNcr_Exento = Nothing
         pnNcr_Iva = Nothing
         pnNcr_Cantidad = Nothing
         pcNcr_Ultima = "0"

@@ -533,6 +533,9 @@ Public Class goDocumentoFiscal
 
         Public plActivarIGTF As Boolean
 
+        ' nombre in lowercase for the XPath lookups, as mCargarDesdeXml lowercases it.
+        Private Const KC_NOMBRE_EN_MINUSCULAS As String = "translate(@nombre,'ABCDEFGHIJKLMNOPQRSTUVWXYZ','abcdefghijklmnopqrstuvwxyz')"
+
         ''' <summary>
         ''' Guardar el Nombre de la impresora fiscal donde se imprime el documento
         ''' </summary>
@@ -542,11 +545,11 @@ Public Class goDocumentoFiscal
             paDatos("fiscal1_impresora") = lcImpresoraFiscal
 
             Dim loElement As Xml.XmlElement
-            ' The XPath compares nombre exactly as written, in lowercase, and takes the first
-            ' match. If no dato matches, the call throws after paDatos has already changed. The
+            ' The XPath compares nombre in lowercase, as loading does, and takes the first match,
+            ' so a dato loaded as "Fiscal1_Impresora" is the one written. The
             ' value is appended as a CDATA section after any content the element already holds, so
             ' saving "A" and then "B" reads back as "AB".
-            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[@nombre=""fiscal1_impresora""]")
+            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal1_impresora""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcImpresoraFiscal))
@@ -562,7 +565,7 @@ Public Class goDocumentoFiscal
 
             Dim loElement As Xml.XmlElement
             ' Same lookup and append rules as mGuardarImpresoraFiscal.
-            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[@nombre=""fiscal2_numero""]")
+            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal2_numero""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcNumeroFiscal))
@@ -577,7 +580,7 @@ Public Class goDocumentoFiscal
 
             Dim loElement As Xml.XmlElement
             ' Same lookup and append rules as mGuardarImpresoraFiscal.
-            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[@nombre=""fiscal3_cierrez""]")
+            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal3_cierrez""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcCierreZFiscal))
@@ -592,7 +595,7 @@ Public Class goDocumentoFiscal
 
             Dim loElement As Xml.XmlElement
             ' Same lookup and append rules as mGuardarImpresoraFiscal.
-            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[@nombre=""fiscal4_fecha""]")
+            loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal4_fecha""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcFechaFiscal))
@@ -634,7 +637,7 @@ Public Class goDocumentoFiscal
                         ' Text that fails the pattern, such as "-1" or "1,5", gives "0" instead of
                         ' an error.
                         If Not String.IsNullOrEmpty(lcParametro) AndAlso reDecimal.IsMatch(lcParametro.Trim) Then
-                            Return CDec(lcParametro)
+                            Return Decimal.Parse(lcParametro, Globalization.CultureInfo.InvariantCulture)
                         Else
                             Return 0D
                         End If
@@ -683,7 +686,7 @@ Public Class goDocumentoFiscal
                         End If
                     Case "Decimal"
                         If Not String.IsNullOrEmpty(lcDato) AndAlso reDecimal.IsMatch(lcDato.Trim) Then
-                            Return CDec(lcDato)
+                            Return Decimal.Parse(lcDato, Globalization.CultureInfo.InvariantCulture)
                         Else
                             Return 0D
                         End If

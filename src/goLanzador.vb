@@ -42,6 +42,10 @@ Module goLanzador
 
         End If
 
+        ' Keeps the mutex alive until the program ends; otherwise a release build may collect it
+        ' and let a second instance start.
+        GC.KeepAlive(loMutex)
+
     End Sub
 
     Friend Sub mCerrarPLC()

@@ -230,4 +230,12 @@ Public Class CierresPruebas
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LimpiarUnCierreLeidoPoneEnCeroLosExentos()
+        Dim loCierre As New goDatosCierre With {.pnFactura_Exento = 71D, .pnNcr_Exento = 35.5D}
+        loCierre.mLimpiar()
+        Assert.Equal(0D, loCierre.pnFactura_Exento)
+        Assert.Equal(0D, loCierre.pnNcr_Exento)
+    End Sub
+
 End Class

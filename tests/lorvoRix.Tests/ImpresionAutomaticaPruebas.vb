@@ -136,4 +136,33 @@ Public Class ImpresionAutomaticaPruebas
         Assert.DoesNotContain("FACTURA", mRollo())
     End Sub
 
+    <Fact>
+    Public Sub DatoFiscalConMayusculasRecibeElSerialYLaFacturaSeImprimeUnaVez()
+        lcCarpeta = mPrepararCarpeta("BIXOLON")
+        Dim loXml As New XmlDocument()
+        loXml.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "datos", "ipos_DEMO_Factura_0000123_202512161030.xml"))
+        Dim loDato As XmlElement = loXml.CreateElement("dato")
+        loDato.SetAttribute("nombre", "Fiscal1_Impresora")
+        loXml.SelectSingleNode("//datos").AppendChild(loDato)
+        loXml.Save(Path.Combine(lcCarpeta, "entrada", "ipos_DEMO_Factura_0000123_202512161030.xml"))
+        mIniciar()
+
+        Assert.Equal(KC_SERIAL, mDato(mProcesado("ipos_DEMO_Factura_0000123_202512161030.xml"), "Fiscal1_Impresora"))
+        Threading.Thread.Sleep(4000)
+        Assert.Single(mRollo().Split({"Lote 2231 vence 05/2026"}, StringSplitOptions.None).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub ParametroYDatoDecimalConPuntoSeLeenIgualEnCulturaDeComaDecimal()
+        Dim loCultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture("es-VE")
+        Try
+            Dim loDocumento As New goDocumentoFiscal("<documento_ipos><encabezado><tipo>OTRO</tipo></encabezado><datos><dato nombre='pnTasa'>36.5</dato></datos><parametros><parametro nombre='pnTasa'>36.5</parametro></parametros></documento_ipos>")
+            Assert.Equal(36.5D, CDec(loDocumento.loDocumentoInterno.mParametro("pnTasa", "Decimal")))
+            Assert.Equal(36.5D, CDec(loDocumento.loDocumentoInterno.mDato("pnTasa", "Decimal")))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCultura
+        End Try
+    End Sub
+
 End Class
