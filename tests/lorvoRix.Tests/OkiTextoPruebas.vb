@@ -36,8 +36,7 @@ Public Class OkiTextoPruebas
         Assert.Contains(lcTotal, mRollo())
     End Sub
 
-    ''' <summary>The stamped time is the clock's, on a 24-hour clock: a run in the afternoon (or in
-    ''' the hour after midnight) tells it from a 12-hour one.</summary>
+    ''' <summary>The stamped time is the clock's, on a 24-hour clock: the run takes a time zone where it is 15:xx now.</summary>
     <Theory>
     <InlineData("ipos_DEMO_Factura_0000123_202512161030.xml")>
     <InlineData("ipos_DEMO_NotaDebito_0000012_202512161050.xml")>
@@ -46,18 +45,26 @@ Public Class OkiTextoPruebas
         Dim loDocumento As goDocumentoFiscal = mDocumento(lcMuestra)
         Dim loTexto As New goImpresoraTexto()
         Dim lcMensaje As String = ""
+        Dim lnDesfase As Integer = (15 - DateTime.UtcNow.Hour + 24) Mod 24
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(lnDesfase > 12, "+" & (24 - lnDesfase), "-" & lnDesfase))
+        TimeZoneInfo.ClearCachedData()
         Dim ldAntes As DateTime = DateTime.Now.AddSeconds(-1)
 
-        If lcMuestra.Contains("Factura") Then
-            Assert.True(loTexto.mImprimirFacturaFiscal(loDocumento, lcMensaje))
-        ElseIf lcMuestra.Contains("NotaDebito") Then
-            Assert.True(loTexto.mImprimirNDBFiscal(loDocumento, lcMensaje))
-        Else
-            Assert.True(loTexto.mImprimirDevolucionFiscal(loDocumento, lcMensaje))
-        End If
+        Try
+            If lcMuestra.Contains("Factura") Then
+                Assert.True(loTexto.mImprimirFacturaFiscal(loDocumento, lcMensaje))
+            ElseIf lcMuestra.Contains("NotaDebito") Then
+                Assert.True(loTexto.mImprimirNDBFiscal(loDocumento, lcMensaje))
+            Else
+                Assert.True(loTexto.mImprimirDevolucionFiscal(loDocumento, lcMensaje))
+            End If
+        Finally
+            Environment.SetEnvironmentVariable("TZ", Nothing)
+            TimeZoneInfo.ClearCachedData()
+        End Try
 
         Dim ldFecha As DateTime = DateTime.ParseExact(loDocumento.loDocumentoInterno.paDatos("fiscal4_fecha"), "yyyyMMdd HH:mm:ss.000", CultureInfo.InvariantCulture)
-        Assert.InRange(ldFecha, ldAntes, DateTime.Now)
+        Assert.InRange(ldFecha, ldAntes, ldAntes.AddMinutes(1))
     End Sub
 
 End Class
