@@ -51,9 +51,10 @@ Public Class goImpresoraFiscalBixolon
     Private lc_Formato_PU As String = "00000000.00"
 
     ''' <summary>
-    ''' Default payment width of 10 digits; mCofigurarFormatoPrecio replaces it.
+    ''' Default payment width of 12 digits, the same one the default case of
+    ''' mCofigurarFormatoPrecio sets.
     ''' </summary>
-    Private lcFormato_FormaPago As String = "00000000.00"
+    Private lcFormato_FormaPago As String = "0000000000.00"
 
     ''' <summary>
     ''' Matches ASCII digits only; it is used to accept payment form numbers.
@@ -584,6 +585,7 @@ Public Class goImpresoraFiscalBixolon
                 loParam.Clear()
                 loParam.Add("lnFormaPago", "")
                 mAplicarPagoTotalFF(loParam)
+                If Not plComandoValido Then Return False
             End If
 
             ''
@@ -873,6 +875,9 @@ Public Class goImpresoraFiscalBixolon
     Public Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         goServicios.mLog("7")
         llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then
+            llFacturaFiscalAbierta = False
+        End If
     End Sub
 
 
@@ -938,8 +943,8 @@ Public Class goImpresoraFiscalBixolon
 
         '' Obtener las formas de pago
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
-        ' Example with the default format: 150.5 gives "0000015050", so form 1 sends
-        ' "2010000015050". The width follows lcFormato_FormaPago, which mCofigurarFormatoPrecio
+        ' Example with the default format: 150.5 gives "000000015050", so form 1 sends
+        ' "201000000015050". The width follows lcFormato_FormaPago, which mCofigurarFormatoPrecio
         ' can change.
         Dim lcImporte As String = Format(lnMontoPago, lcFormato_FormaPago).Replace(".", "")
 
@@ -1587,12 +1592,20 @@ Public Class goImpresoraFiscalBixolon
     End Sub
 
     ''' <summary>
-    ''' Sends only "3"; no comment lines are printed here.
+    ''' Sends "3", then, when the printer accepted it, the lcComentario lines split at CR and cut to
+    ''' 40 characters; the first rejected line stops the rest.
     ''' </summary>
     Public Sub mImprimirSubTotalNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
         goServicios.mLog("3")
         llComandoValido = loImpresora.SendCmd("3")
 
+        If llComandoValido AndAlso loParametros.ContainsKey("lcComentario") AndAlso Trim(loParametros.Item("lcComentario")).Length > 0 Then
+            For Each lcLinea As String In Trim(loParametros.Item("lcComentario")).Split(Chr(13))
+                goServicios.mLog("@" & Left(lcLinea, 40))
+                llComandoValido = loImpresora.SendCmd("@" & Left(lcLinea, 40))
+                If Not llComandoValido Then Exit Sub
+            Next
+        End If
     End Sub
 
     ''' <summary>
@@ -1831,7 +1844,9 @@ Public Class goImpresoraFiscalBixolon
         goServicios.mLog("*******************")
 
         Me.mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
-
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = True
+        End If
     End Sub
 
     ''' <summary>
@@ -1922,13 +1937,16 @@ Public Class goImpresoraFiscalBixolon
         lcTextoNoFiscal = Me.mValidarCaracteresAdmitidos(lcTextoNoFiscal)
 
         '' Cerramos el documento No Fiscal
-        loImpresora.SendCmd("8" & lcD & lcI & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcD & lcI & lcTextoNoFiscal)
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = False
+        End If
     End Sub
 
     ''' <summary>
     ''' Both keys are required, and a missing one throws before any command is sent. A detailed
     ''' closure sends "I0X", otherwise "I1X"; "X1X" follows only when llBorrarLuegoDeImprimir is
-    ''' set.
+    ''' set and the report was accepted. The last result is kept in plComandoValido.
     ''' </summary>
     Public Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim llCierreDetallado As Boolean = CBool(loParametros.Item("llCierreDetallado"))
@@ -1941,10 +1959,10 @@ Public Class goImpresoraFiscalBixolon
             lcTipoCierre = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcTipoCierre & "X")
+        llComandoValido = loImpresora.SendCmd("I" & lcTipoCierre & "X")
 
-        If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1X")
+        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1X")
         End If
     End Sub
 
@@ -1963,10 +1981,10 @@ Public Class goImpresoraFiscalBixolon
             lcTipoCierre = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcTipoCierre & "Z")
+        llComandoValido = loImpresora.SendCmd("I" & lcTipoCierre & "Z")
 
-        If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1Z")
+        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1Z")
         End If
     End Sub
 
@@ -2139,6 +2157,7 @@ Public Class goImpresoraFiscalBixolon
         ' Start and end are the same number, so the report covers exactly one closure.
         loImpresora.UploadReportCmd(lcComando, lcArchivo)
         Dim lcContenidoX1 As String = My.Computer.FileSystem.ReadAllText(lcArchivo)
+        My.Computer.FileSystem.DeleteFile(lcArchivo)
         ' LF is removed and lines are split on CR, so both CRLF and CR-only reports split into
         ' lines.
         lcContenidoX1 = lcContenidoX1.Replace(vbLf, "")
@@ -2425,7 +2444,7 @@ Public Class goImpresoraFiscalBixolon
     ''' <summary>
     ''' The name gives integer plus decimal digits of the price. Without the point the price field
     ''' is 10 digits for "9+1", "10+0" and the default, 14 for "12+2" and 16 for "14+2". The default
-    ''' case sets a 12-digit payment field, while the initial value gives 10.
+    ''' case sets a 12-digit payment field, the same as the initial value.
     ''' </summary>
     Public Sub mCofigurarFormatoPrecio(lcFormatoPrecio As String) Implements giFiscalGenerica.mCofigurarFormatoPrecio
         Select Case lcFormatoPrecio

@@ -70,9 +70,10 @@ Public Class goImpresoraFiscalDascomT1125
     Private ln_PU_Maximo As Decimal = 99999999.99D
     Private lc_Formato_PU As String = "00000000.00"
     ''' <summary>
-    ''' Payment amount format; once the dot is removed, this default gives 10 digits.
+    ''' Payment amount format; once the dot is removed, this default gives 12 digits, as the default
+    ''' case of mCofigurarFormatoPrecio does.
     ''' </summary>
-    Private lcFormato_FormaPago As String = "00000000.00"
+    Private lcFormato_FormaPago As String = "0000000000.00"
 
     Public Property pcPuertoImpresora As String Implements giFiscalGenerica.pcPuertoImpresora
         Get
@@ -649,6 +650,9 @@ Public Class goImpresoraFiscalDascomT1125
             laParametros.Clear()
             laParametros.Add("lnFormaPago", "")
             mAplicarPagoTotalFF(laParametros)
+            If Not plComandoValido Then
+                Return False
+            End If
         End If
 
         'Leer Cierre X y passar a datos de cierre...
@@ -943,6 +947,7 @@ Public Class goImpresoraFiscalDascomT1125
         If llComandoValido AndAlso (Not llComentariosAntesArticulo) Then
             For Each lcComentario As String In laComentarios
                 goServicios.mLog("@" & lcComentario)
+                llComandoValido = loImpresora.SendCmd("@" & lcComentario)
                 If Not llComandoValido Then
                     Exit Sub
                 End If
@@ -959,6 +964,9 @@ Public Class goImpresoraFiscalDascomT1125
 
     Public Sub mAnularFacturaFiscal(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAnularFacturaFiscal
         llComandoValido = loImpresora.SendCmd("7")
+        If llComandoValido Then
+            llFacturaFiscalAbierta = False
+        End If
     End Sub
 
     ''' <summary>
@@ -1008,7 +1016,7 @@ Public Class goImpresoraFiscalDascomT1125
 
     ''' <summary>
     ''' Builds "2", a two-digit form number and the amount with implied decimals. With the default
-    ''' format, form 3 and 150.75 give "203" followed by "0000015075". Form numbers outside 1–16
+    ''' format, form 3 and 150.75 give "203" followed by "000000015075". Form numbers outside 1–16
     ''' fall back to 1. The form is converted from Object by late binding, so non-numeric text
     ''' throws.
     ''' </summary>
@@ -1905,6 +1913,9 @@ Public Class goImpresoraFiscalDascomT1125
         goServicios.mLog("mAbrirDocumentoNoFiscal")
         goServicios.mLog("*******************")
         mImprimirTextoNoFiscal(lcTextoNoFiscal, loParametros)
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = True
+        End If
     End Sub
 
     ''' <summary>
@@ -1979,12 +1990,15 @@ Public Class goImpresoraFiscalDascomT1125
             End Select
         End If
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal, "")
-        loImpresora.SendCmd("8" & lcDocumentoInternoAsociado & lcFormatoLetra & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcDocumentoInternoAsociado & lcFormatoLetra & lcTextoNoFiscal)
+        If llComandoValido Then
+            llDocumentoNoFiscalAbierto = False
+        End If
     End Sub
 
     ''' <summary>
-    ''' llCierreDetallado True sends "I0X" and False sends "I1X". The second command follows
-    ''' whatever the first returned, and neither result is stored in plComandoValido.
+    ''' llCierreDetallado True sends "I0X" and False sends "I1X". The second command follows only
+    ''' when the first was accepted, and the last result is stored in plComandoValido.
     ''' </summary>
     Public Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim llCierreDetallado As Boolean = loParametros("llCierreDetallado")
@@ -1997,9 +2011,9 @@ Public Class goImpresoraFiscalDascomT1125
             lcDetallado = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcDetallado & "X")
-        If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1X")
+        llComandoValido = loImpresora.SendCmd("I" & lcDetallado & "X")
+        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1X")
         End If
     End Sub
 
@@ -2017,9 +2031,9 @@ Public Class goImpresoraFiscalDascomT1125
             lcDetallado = "1"
         End If
 
-        loImpresora.SendCmd("I" & lcDetallado & "Z")
-        If llBorrarLuegoDeImprimir Then
-            loImpresora.SendCmd("X1Z")
+        llComandoValido = loImpresora.SendCmd("I" & lcDetallado & "Z")
+        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1Z")
         End If
 
     End Sub
@@ -2182,6 +2196,7 @@ Public Class goImpresoraFiscalDascomT1125
 
         ' ReadAllText throws when the upload wrote no file.
         lcContenidoArchivo = My.Computer.FileSystem.ReadAllText(lcPathname)
+        My.Computer.FileSystem.DeleteFile(lcPathname)
         ' LF is dropped and lines are split on CR, so both CrLf and bare CR endings separate
         ' lines.
         lcContenidoArchivo = lcContenidoArchivo.Replace(ControlChars.Lf, "")
