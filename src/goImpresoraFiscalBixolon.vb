@@ -1592,20 +1592,10 @@ Public Class goImpresoraFiscalBixolon
     End Sub
 
     ''' <summary>
-    ''' Sends "3", then, when the printer accepted it, the lcComentario lines split at CR and cut to
-    ''' 40 characters; the first rejected line stops the rest.
+    ''' Same subtotal "3" and optional comment as mImprimirSubTotalFF.
     ''' </summary>
     Public Sub mImprimirSubTotalNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirSubTotalNC
-        goServicios.mLog("3")
-        llComandoValido = loImpresora.SendCmd("3")
-
-        If llComandoValido AndAlso loParametros.ContainsKey("lcComentario") AndAlso Trim(loParametros.Item("lcComentario")).Length > 0 Then
-            For Each lcLinea As String In Trim(loParametros.Item("lcComentario")).Split(Chr(13))
-                goServicios.mLog("@" & Left(lcLinea, 40))
-                llComandoValido = loImpresora.SendCmd("@" & Left(lcLinea, 40))
-                If Not llComandoValido Then Exit Sub
-            Next
-        End If
+        mImprimirSubTotalFF(loParametros)
     End Sub
 
     ''' <summary>
@@ -1946,7 +1936,7 @@ Public Class goImpresoraFiscalBixolon
     ''' <summary>
     ''' Both keys are required, and a missing one throws before any command is sent. A detailed
     ''' closure sends "I0X", otherwise "I1X"; "X1X" follows only when llBorrarLuegoDeImprimir is
-    ''' set and the report was accepted. The last result is kept in plComandoValido.
+    ''' set. plComandoValido is False when either command is rejected.
     ''' </summary>
     Public Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim llCierreDetallado As Boolean = CBool(loParametros.Item("llCierreDetallado"))
@@ -1961,8 +1951,8 @@ Public Class goImpresoraFiscalBixolon
 
         llComandoValido = loImpresora.SendCmd("I" & lcTipoCierre & "X")
 
-        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
-            llComandoValido = loImpresora.SendCmd("X1X")
+        If llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1X") AndAlso llComandoValido
         End If
     End Sub
 
@@ -1983,8 +1973,8 @@ Public Class goImpresoraFiscalBixolon
 
         llComandoValido = loImpresora.SendCmd("I" & lcTipoCierre & "Z")
 
-        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
-            llComandoValido = loImpresora.SendCmd("X1Z")
+        If llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1Z") AndAlso llComandoValido
         End If
     End Sub
 

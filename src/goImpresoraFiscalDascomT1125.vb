@@ -1997,8 +1997,8 @@ Public Class goImpresoraFiscalDascomT1125
     End Sub
 
     ''' <summary>
-    ''' llCierreDetallado True sends "I0X" and False sends "I1X". The second command follows only
-    ''' when the first was accepted, and the last result is stored in plComandoValido.
+    ''' llCierreDetallado True sends "I0X" and False sends "I1X". The second command follows
+    ''' whatever the first returned, and plComandoValido is False when either is rejected.
     ''' </summary>
     Public Sub mImprimirCierreX(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mImprimirCierreX
         Dim llCierreDetallado As Boolean = loParametros("llCierreDetallado")
@@ -2012,8 +2012,8 @@ Public Class goImpresoraFiscalDascomT1125
         End If
 
         llComandoValido = loImpresora.SendCmd("I" & lcDetallado & "X")
-        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
-            llComandoValido = loImpresora.SendCmd("X1X")
+        If llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1X") AndAlso llComandoValido
         End If
     End Sub
 
@@ -2032,8 +2032,8 @@ Public Class goImpresoraFiscalDascomT1125
         End If
 
         llComandoValido = loImpresora.SendCmd("I" & lcDetallado & "Z")
-        If llComandoValido AndAlso llBorrarLuegoDeImprimir Then
-            llComandoValido = loImpresora.SendCmd("X1Z")
+        If llBorrarLuegoDeImprimir Then
+            llComandoValido = loImpresora.SendCmd("X1Z") AndAlso llComandoValido
         End If
 
     End Sub

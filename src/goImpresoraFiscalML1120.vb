@@ -1524,6 +1524,7 @@ Public Class goImpresoraFiscalML1120
                 If Not Me.llComandoValido Then Exit Sub
             Next
         End If
+        Me.llComandoValido = Me.loImpresora.SendCmd("3")
     End Sub
     '#m goImpresoraFiscalGENERICA.mAplicarPagoParcialNC
     Sub mAplicarPagoParcialNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialNC
