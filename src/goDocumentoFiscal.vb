@@ -546,12 +546,13 @@ Public Class goDocumentoFiscal
 
             Dim loElement As Xml.XmlElement
             ' The XPath compares nombre in lowercase, as loading does, and takes the first match,
-            ' so a dato loaded as "Fiscal1_Impresora" is the one written. The
-            ' value is appended as a CDATA section after any content the element already holds, so
-            ' saving "A" and then "B" reads back as "AB".
+            ' so a dato loaded as "Fiscal1_Impresora" is the one written. Its former content is
+            ' removed and the value goes in as a CDATA section, so saving "A" and then "B" reads
+            ' back as "B", as in paDatos.
             loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal1_impresora""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
+            loElement.IsEmpty = True
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcImpresoraFiscal))
 
         End Sub
@@ -564,10 +565,11 @@ Public Class goDocumentoFiscal
             paDatos("fiscal2_numero") = lcNumeroFiscal
 
             Dim loElement As Xml.XmlElement
-            ' Same lookup and append rules as mGuardarImpresoraFiscal.
+            ' Same lookup and write rules as mGuardarImpresoraFiscal.
             loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal2_numero""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
+            loElement.IsEmpty = True
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcNumeroFiscal))
         End Sub
 
@@ -579,10 +581,11 @@ Public Class goDocumentoFiscal
             paDatos("fiscal3_cierrez") = lcCierreZFiscal
 
             Dim loElement As Xml.XmlElement
-            ' Same lookup and append rules as mGuardarImpresoraFiscal.
+            ' Same lookup and write rules as mGuardarImpresoraFiscal.
             loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal3_cierrez""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
+            loElement.IsEmpty = True
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcCierreZFiscal))
         End Sub
 
@@ -594,10 +597,11 @@ Public Class goDocumentoFiscal
             paDatos("fiscal4_fecha") = lcFechaFiscal
 
             Dim loElement As Xml.XmlElement
-            ' Same lookup and append rules as mGuardarImpresoraFiscal.
+            ' Same lookup and write rules as mGuardarImpresoraFiscal.
             loElement = loDocumentoXml.SelectSingleNode("/documento_ipos/datos/dato[" & KC_NOMBRE_EN_MINUSCULAS & "=""fiscal4_fecha""]")
 
             'El siguiente codigo sucio es porque el Innertext y SelectSingleNode de Xml.XmlElement, afecta a todos los elementos de ese nombre, lo que en una impresora Epson borra los especificos de las demas impresoras
+            loElement.IsEmpty = True
             loElement.AppendChild(loDocumentoXml.CreateCDataSection(lcFechaFiscal))
         End Sub
 
