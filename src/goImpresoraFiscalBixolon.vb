@@ -2018,8 +2018,7 @@ Public Class goImpresoraFiscalBixolon
         lcDesdeFecha = ldDesdeFecha.ToString("0yyMMdd")
         lcHastaFecha = ldHastaFecha.ToString("0yyMMdd")
 
-        Dim lcCMD As String = "Rf" & lcDesdeFecha & lcHastaFecha
-        llComandoValido = loImpresora.SendCmd(lcCMD)
+        llComandoValido = loImpresora.SendCmd("Rf" & lcDesdeFecha & lcHastaFecha)
     End Sub
 
     Public Sub mReimprimirFacturaFiscalNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirFacturaFiscalNumero
@@ -2062,8 +2061,7 @@ Public Class goImpresoraFiscalBixolon
         lcDesdeFecha = ldDesdeFecha.ToString("0yyMMdd")
         lcHastaFecha = ldHastaFecha.ToString("0yyMMdd")
 
-        Dim lcCMD As String = "Rc" & lcDesdeFecha & lcHastaFecha
-        llComandoValido = loImpresora.SendCmd(lcCMD)
+        llComandoValido = loImpresora.SendCmd("Rc" & lcDesdeFecha & lcHastaFecha)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero
@@ -2101,14 +2099,10 @@ Public Class goImpresoraFiscalBixolon
     ''' through mLeerCierreDiaPorNumero.
     ''' </summary>
     Public Function mLeerUltimoCierreDia() As goDatosCierre Implements giFiscalGenerica.mLeerUltimoCierreDia
-        Dim loDevolver As New goDatosCierre()
-
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
         Dim lnNumeroCierreZ As Integer = loEstatusConsulta.DailyClosureCounter
 
-        loDevolver = Me.mLeerCierreDiaPorNumero(lnNumeroCierreZ.ToString())
-
-        Return loDevolver
+        Return Me.mLeerCierreDiaPorNumero(lnNumeroCierreZ.ToString())
     End Function
 
     Public Function mLeerCierreDiaPorNumero(lcNumeroCierreZ As String) As goDatosCierre Implements giFiscalGenerica.mLeerCierreDiaPorNumero
@@ -2380,27 +2374,21 @@ Public Class goImpresoraFiscalBixolon
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
         ' Zero-padded to 8 digits, so 123 becomes "00000123".
-        Dim lcUltimaFactura As String = loEstatusConsulta.LastInvoiceNumber.ToString("00000000")
-
-        Return lcUltimaFactura
+        Return loEstatusConsulta.LastInvoiceNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         ''
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
-        Dim lcUltimaFactura As String = loEstatusConsulta.LastCreditNoteNumber.ToString("00000000")
-
-        Return lcUltimaFactura
+        Return loEstatusConsulta.LastCreditNoteNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         ''
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
-        Dim lcUltimoDocumentoNoFiscal As String = loEstatusConsulta.LastNonFiscalDocNumber.ToString("00000000")
-
-        Return lcUltimoDocumentoNoFiscal
+        Return loEstatusConsulta.LastNonFiscalDocNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
@@ -2408,27 +2396,21 @@ Public Class goImpresoraFiscalBixolon
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
         ' Zero-padded to 4 digits; mImprimirFacturaFiscal adds 1 to this value.
-        Dim lcCierreDia As String = loEstatusConsulta.DailyClosureCounter.ToString("0000")
-
-        Return lcCierreDia
+        Return loEstatusConsulta.DailyClosureCounter.ToString("0000")
     End Function
 
     Public Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         ''
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
-        Dim lcNumeroSerial As String = loEstatusConsulta.RegisteredMachineNumber
-
-        Return lcNumeroSerial
+        Return loEstatusConsulta.RegisteredMachineNumber
     End Function
 
     Public Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         ''
         '' Obtenemos los datos
         Dim loEstatusConsulta As TfhkaNet.[IF].VE.S1PrinterData = Me.loImpresora.GetS1PrinterData()
-        Dim ldFechaImpresora As Date = loEstatusConsulta.CurrentPrinterDateTime
-
-        Return ldFechaImpresora
+        Return loEstatusConsulta.CurrentPrinterDateTime
     End Function
 
     ''' <summary>
