@@ -1741,14 +1741,14 @@ Public Class goImpresoraFiscalBixolon
     End Sub
 
     ''' <summary>
-    ''' Same layout and rules as mAplicarRecargoFF. lnValorDescuento here holds the surcharge value.
+    ''' Same layout and rules as mAplicarRecargoFF.
     ''' </summary>
     Public Sub mAplicarRecargoNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarRecargoNC
         Dim llComentarioAntes As Boolean = True
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
         Dim llEsPorcentaje As Boolean = loParametros.Item("llEsPorcentaje")
-        Dim lnValorDescuento As Decimal = loParametros.Item("lnValorRecargo")
+        Dim lnValorRecargo As Decimal = loParametros.Item("lnValorRecargo")
         Dim lcComando As String = ""
 
         ''
@@ -1770,12 +1770,12 @@ Public Class goImpresoraFiscalBixolon
         '' Validamos el valor del recargo y formatesmos el valor
         ''
         If llEsPorcentaje Then
-            If lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorDescuento.ToString())
+            If lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorRecargo.ToString())
         Else
-            If lnValorDescuento < 0 OrElse lnValorDescuento > ln_PU_Maximo Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorDescuento.ToString("0,000.00"))
+            If lnValorRecargo < 0 OrElse lnValorRecargo > ln_PU_Maximo Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorRecargo.ToString("0,000.00"))
         End If
 
-        lnValorDescuento = Decimal.Round(lnValorDescuento, 2)
+        lnValorRecargo = Decimal.Round(lnValorRecargo, 2)
 
         ''
         '' mImprimir el subtotal si necesario
@@ -1804,11 +1804,11 @@ Public Class goImpresoraFiscalBixolon
         '' Aplicar el recargo
         ''
         If llEsPorcentaje Then
-            lcComando = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcComando = Format(lnValorRecargo, "00.00").Replace(".", "")
             goServicios.mLog("p+" & lcComando)
             llComandoValido = loImpresora.SendCmd("p+" & lcComando)
         Else
-            lcComando = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcComando = Format(lnValorRecargo, lc_Formato_PU).Replace(".", "")
             goServicios.mLog("q+" & lcComando)
             llComandoValido = loImpresora.SendCmd("q+" & lcComando)
         End If
