@@ -408,8 +408,7 @@ Public Class goImpresoraFiscalBixolon
             Dim lnLongitudMaximaLinea As Integer = 55
 
             If Not String.IsNullOrEmpty(.pcRifCliente) Then
-                Dim loLinea As String = "CI\RIF   :" & Left(.pcRifCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), "CI\RIF   :" & Left(.pcRifCliente, lnLongitudMaximaLinea - 10))
                 lnRenglon = lnRenglon + 1
             End If
 
@@ -420,12 +419,10 @@ Public Class goImpresoraFiscalBixolon
                 ' Anything past 90 characters is dropped, and the continuation is indented 10
                 ' spaces under the label.
                 Dim lcSegundoRenglon = Mid(.pcNombreCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), lcEtiqueta & lcPrimerRenglon)
                 lnRenglon = lnRenglon + 1
                 If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
+                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), Space(10) & lcSegundoRenglon)
                     lnRenglon = lnRenglon + 1
 
                 End If
@@ -435,20 +432,17 @@ Public Class goImpresoraFiscalBixolon
                 Dim lcEtiqueta = "DIRECCIÓN:"
                 Dim lcPrimerRenglon = Left(.pcDireccionCliente, lnLongitudMaximaLinea - 10)
                 Dim lcSegundoRenglon = Mid(.pcDireccionCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), lcEtiqueta & lcPrimerRenglon)
                 lnRenglon = lnRenglon + 1
                 If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
+                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), Space(10) & lcSegundoRenglon)
                     lnRenglon = lnRenglon + 1
                 End If
             End If
 
 
             If Not String.IsNullOrEmpty(.pcTelefonoCliente) Then
-                Dim loLinea As String = "TELÉFONO :" & Left(.pcTelefonoCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), "TELÉFONO :" & Left(.pcTelefonoCliente, lnLongitudMaximaLinea - 10))
                 lnRenglon = lnRenglon + 1
             End If
 
@@ -1264,8 +1258,7 @@ Public Class goImpresoraFiscalBixolon
             Dim lnLongitudMaximaLinea As Integer = 55
 
             If Not String.IsNullOrEmpty(.pcRifCliente) Then
-                Dim loLinea As String = "CI\RIF   :" & Left(.pcRifCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), "CI\RIF   :" & Left(.pcRifCliente, lnLongitudMaximaLinea - 10))
                 lnRenglon = lnRenglon + 1
             End If
 
@@ -1273,12 +1266,10 @@ Public Class goImpresoraFiscalBixolon
                 Dim lcEtiqueta = "NOMBRE   :"
                 Dim lcPrimerRenglon = Left(.pcNombreCliente, lnLongitudMaximaLinea - 10)
                 Dim lcSegundoRenglon = Mid(.pcNombreCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), lcEtiqueta & lcPrimerRenglon)
                 lnRenglon = lnRenglon + 1
                 If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
+                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), Space(10) & lcSegundoRenglon)
                     lnRenglon = lnRenglon + 1
 
                 End If
@@ -1288,20 +1279,17 @@ Public Class goImpresoraFiscalBixolon
                 Dim lcEtiqueta = "DIRECCIÓN:"
                 Dim lcPrimerRenglon = Left(.pcDireccionCliente, lnLongitudMaximaLinea - 10)
                 Dim lcSegundoRenglon = Mid(.pcDireccionCliente, lnLongitudMaximaLinea - 10 + 1, lnLongitudMaximaLinea - 10)
-                Dim loLinea As String = lcEtiqueta & lcPrimerRenglon
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), lcEtiqueta & lcPrimerRenglon)
                 lnRenglon = lnRenglon + 1
                 If lcSegundoRenglon.Length > 0 Then
-                    Dim loNuevaLinea As String = Space(10) & lcSegundoRenglon
-                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), loNuevaLinea)
+                    loParam.Add("lcLinea" & Format(lnRenglon, "00"), Space(10) & lcSegundoRenglon)
                     lnRenglon = lnRenglon + 1
                 End If
             End If
 
 
             If Not String.IsNullOrEmpty(.pcTelefonoCliente) Then
-                Dim loLinea As String = "TELÉFONO :" & Left(.pcTelefonoCliente, lnLongitudMaximaLinea - 10)
-                loParam.Add("lcLinea" & Format(lnRenglon, "00"), loLinea)
+                loParam.Add("lcLinea" & Format(lnRenglon, "00"), "TELÉFONO :" & Left(.pcTelefonoCliente, lnLongitudMaximaLinea - 10))
                 lnRenglon = lnRenglon + 1
             End If
 
