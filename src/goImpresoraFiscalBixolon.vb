@@ -2529,10 +2529,10 @@ Public Class goImpresoraFiscalBixolon
             ' If the S3 file does not appear, an empty array is returned and the table stays
             ' empty. The next call to either method then tries again.
             If File.Exists(lcArchivoTemporal) Then
-                Dim lcContenido As StreamReader = File.OpenText(lcArchivoTemporal)
+                Dim loLector As StreamReader = File.OpenText(lcArchivoTemporal)
                 Dim lcLineaS3 As String
-                lcLineaS3 = lcContenido.ReadToEnd
-                lcContenido.Close()
+                lcLineaS3 = loLector.ReadToEnd
+                loLector.Close()
                 ' Variables de uso temporal para almacenar el porcentaje de impuesto
                 Dim Tiva0 As Decimal
                 ' Mid is 1-based. Characters 4-7, 9-12 and 14-17 each hold a rate as four digits
