@@ -1991,9 +1991,8 @@ Public Class goImpresoraFiscalBixolon812
         ' characters: a 0 followed by yyMMdd.
         Dim lcDesdeFecha As String = ldDesdeFecha.ToString("0yyMMdd")
         Dim lcHastaFecha As String = ldHastaFecha.ToString("0yyMMdd")
-        Dim lcCadena As String = "Rf" & lcDesdeFecha & lcHastaFecha
 
-        llComandoValido = loImpresora.SendCmd(lcCadena)
+        llComandoValido = loImpresora.SendCmd("Rf" & lcDesdeFecha & lcHastaFecha)
     End Sub
 
     ''' <summary>
@@ -2034,9 +2033,8 @@ Public Class goImpresoraFiscalBixolon812
         Dim ldHastaFecha As Date = loParametros.Item("ldHastaFecha")
         Dim lcDesdeFecha As String = ldDesdeFecha.ToString("0yyMMdd")
         Dim lcHastaFecha As String = ldHastaFecha.ToString("0yyMMdd")
-        Dim lcCadena As String = "Rc" & lcDesdeFecha & lcHastaFecha
 
-        llComandoValido = loImpresora.SendCmd(lcCadena)
+        llComandoValido = loImpresora.SendCmd("Rc" & lcDesdeFecha & lcHastaFecha)
     End Sub
 
     Public Sub mReimprimirNotaDeCreditoNumero(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mReimprimirNotaDeCreditoNumero
@@ -2087,7 +2085,6 @@ Public Class goImpresoraFiscalBixolon812
     ''' padding.
     ''' </summary>
     Public Function mLeerUltimoCierreDia() As goDatosCierre Implements giFiscalGenerica.mLeerUltimoCierreDia
-        Dim loDatosCierre As New goDatosCierre
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
 
         Dim lnNumeroCierre As Integer = oRegistro.DailyClosureCounter
@@ -2109,13 +2106,11 @@ Public Class goImpresoraFiscalBixolon812
         'Obtener las lineas de respuesta
         Dim loCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("es-VE")
         Dim oRegistro As S1PrinterData
-        Dim lcRegisteredMachineNumber As String
 
         'Aqui se manda la instruccion para leer el último
         oRegistro = loImpresora.GetS1PrinterData()
         ' The serial comes from the S1 data, not from the report.
-        lcRegisteredMachineNumber = oRegistro.RegisteredMachineNumber
-        loDatosCierre.pcImpresora = lcRegisteredMachineNumber
+        loDatosCierre.pcImpresora = oRegistro.RegisteredMachineNumber
 
         ' The stored document number is four characters: "41" becomes "0041". A longer value
         ' keeps its first four characters.
@@ -2135,8 +2130,7 @@ Public Class goImpresoraFiscalBixolon812
 
         ' From and to are the same closure, so the upload covers exactly one Z report. Closure
         ' 41 requests "U4Z00000410000041".
-        Dim lcRq = "U4Z" & lcNumeroCierreZ & lcNumeroCierreZ
-        loImpresora.UploadReportCmd(lcRq, lcArchivoTexto)
+        loImpresora.UploadReportCmd("U4Z" & lcNumeroCierreZ & lcNumeroCierreZ, lcArchivoTexto)
 
         Dim lcTextoReporte As String = My.Computer.FileSystem.ReadAllText(lcArchivoTexto)
         File.Delete(lcArchivoTexto)
@@ -2310,8 +2304,7 @@ Public Class goImpresoraFiscalBixolon812
                 loImpresora.OpenFpCtrl(pcPuertoImpresora)
             End If
             ' Connected means the port is open and the printer answers.
-            Dim llResult As Boolean = loImpresora.StatusPort AndAlso loImpresora.CheckFPrinter
-            Return llResult
+            Return loImpresora.StatusPort AndAlso loImpresora.CheckFPrinter
         Catch ex As Exception
             ' Any exception while opening counts as not connected. The printer object is kept
             ' for the next try.
@@ -2419,20 +2412,17 @@ Public Class goImpresoraFiscalBixolon812
     ''' </summary>
     Public Function mObtenerUltimaFactura(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim lc3 As String = oRegistro.LastInvoiceNumber.ToString("00000000")
-        Return lc3
+        Return oRegistro.LastInvoiceNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim lc3 As String = oRegistro.LastCreditNoteNumber.ToString("00000000")
-        Return lc3
+        Return oRegistro.LastCreditNoteNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim lc3 As String = oRegistro.LastNonFiscalDocNumber.ToString("00000000")
-        Return lc3
+        Return oRegistro.LastNonFiscalDocNumber.ToString("00000000")
     End Function
 
     ''' <summary>
@@ -2440,14 +2430,12 @@ Public Class goImpresoraFiscalBixolon812
     ''' </summary>
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim lcDailyClosureCounter As String = oRegistro.DailyClosureCounter.ToString("0000")
-        Return lcDailyClosureCounter
+        Return oRegistro.DailyClosureCounter.ToString("0000")
     End Function
 
     Public Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim lcRegisteredMachineNumber As String = oRegistro.RegisteredMachineNumber
-        Return lcRegisteredMachineNumber
+        Return oRegistro.RegisteredMachineNumber
     End Function
 
     ''' <summary>
@@ -2455,8 +2443,7 @@ Public Class goImpresoraFiscalBixolon812
     ''' </summary>
     Public Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As DateTime Implements giFiscalGenerica.mObtenerFechaImpresora
         Dim oRegistro As S1PrinterData = loImpresora.GetS1PrinterData
-        Dim ldFechaImpresora As DateTime = oRegistro.CurrentPrinterDateTime
-        Return ldFechaImpresora
+        Return oRegistro.CurrentPrinterDateTime
     End Function
 
     ''' <summary>
