@@ -859,7 +859,7 @@ Public Class goImpresoraFiscalBixolon812
         'Coratar la cantidad para que tenga 5 digitos
         lcTextoCantidad = Format(lnCantidad, lc_FormatoCantidad).Replace(".", "")
         'Ajustar el texto del articulo para el impresora
-        lcTextoArticulo = Left(lcTextoArticulo & Space(38), 38)
+        lcTextoArticulo = Left(lcTextoArticulo & Space(KC_LONGITUD_MAXIMA_ARTICULO), KC_LONGITUD_MAXIMA_ARTICULO)
 
         Dim lcComando As String
 
