@@ -647,16 +647,16 @@ Public Class goImpresoraFiscalBixolon812
         Dim lnUltimaLinea As Integer = -1
         Dim laLineas As New ArrayList
         Dim i As Integer
-        Dim lcDireccion As String
+        Dim lcIndice As String
 
         llFacturaFiscalAbierta = True
 
         ' Missing keys are stored as empty strings, so list positions keep matching line
         ' numbers.
         For i = 1 To 12
-            lcDireccion = "lcLinea" & Format(i, "00")
-            If loParametros.ContainsKey(lcDireccion) Then
-                laLineas.Add(loParametros.Item(lcDireccion))
+            lcIndice = "lcLinea" & Format(i, "00")
+            If loParametros.ContainsKey(lcIndice) Then
+                laLineas.Add(loParametros.Item(lcIndice))
                 lnUltimaLinea = i
             Else
                 laLineas.Add("")
@@ -1409,7 +1409,7 @@ Public Class goImpresoraFiscalBixolon812
         Dim lnUltimaLinea As Integer = -1
         Dim laLineas As New ArrayList
         Dim i As Integer
-        Dim lcDireccion As String
+        Dim lcIndice As String
 
         llNotaDeCreditoAbierta = True
 
@@ -1464,9 +1464,9 @@ Public Class goImpresoraFiscalBixolon812
 
         'Agrega las lineas de texto iniciales
         For i = 1 To 12
-            lcDireccion = "lcLinea" & Format(i, "00")
-            If loParametros.ContainsKey(lcDireccion) Then
-                laLineas.Add(loParametros.Item(lcDireccion))
+            lcIndice = "lcLinea" & Format(i, "00")
+            If loParametros.ContainsKey(lcIndice) Then
+                laLineas.Add(loParametros.Item(lcIndice))
                 lnUltimaLinea = i
             Else
                 laLineas.Add("")
