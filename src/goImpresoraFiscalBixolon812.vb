@@ -969,8 +969,8 @@ Public Class goImpresoraFiscalBixolon812
     ''' </summary>
     Public Sub mAplicarPagoParcialFF(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialFF
 
-        Dim lnPrecio As Decimal = loParametros.Item("lnMontoPago")
-        lnPrecio = Decimal.Round(lnPrecio, 2)
+        Dim lnMontoPago As Decimal = loParametros.Item("lnMontoPago")
+        lnMontoPago = Decimal.Round(lnMontoPago, 2)
 
         ' Revisar si hay valor por defecto para la forma de pago y si esta, la cambia
         Dim lcFormaPago As String
@@ -986,9 +986,9 @@ Public Class goImpresoraFiscalBixolon812
 
         ' With the default payment format, 150.50 paid with method 2 becomes "0000015050", and
         ' the command is "2020000015050".
-        Dim lcTextoPrecio As String = Format(lnPrecio, lcFormato_FormaPago).Replace(".", "")
-        mLog("2" & lcFormaPago & lcTextoPrecio)
-        llComandoValido = loImpresora.SendCmd("2" & lcFormaPago & lcTextoPrecio)
+        Dim lcTextoMonto As String = Format(lnMontoPago, lcFormato_FormaPago).Replace(".", "")
+        mLog("2" & lcFormaPago & lcTextoMonto)
+        llComandoValido = loImpresora.SendCmd("2" & lcFormaPago & lcTextoMonto)
     End Sub
 
     ''' <summary>
@@ -1629,8 +1629,8 @@ Public Class goImpresoraFiscalBixolon812
     ''' </summary>
     Public Sub mAplicarPagoParcialNC(ByRef loParametros As Dictionary(Of String, Object)) Implements giFiscalGenerica.mAplicarPagoParcialNC
 
-        Dim lnPrecio As Decimal = loParametros.Item("lnMontoPago")
-        lnPrecio = Decimal.Round(lnPrecio, 2)
+        Dim lnMontoPago As Decimal = loParametros.Item("lnMontoPago")
+        lnMontoPago = Decimal.Round(lnMontoPago, 2)
 
         ' Revisar si hay valor por defecto para la forma de pago y si esta, la cambia
         Dim lcFormaPago As String
@@ -1642,9 +1642,9 @@ Public Class goImpresoraFiscalBixolon812
         End If
         lcFormaPago = Format(lnFormaPago, "00")
 
-        Dim lcTextoPrecio As String = Format(lnPrecio, lc_Formato_PU).Replace(".", "")
-        mLog("2" & lcFormaPago & lcTextoPrecio)
-        llComandoValido = loImpresora.SendCmd("2" & lcFormaPago & lcTextoPrecio)
+        Dim lcTextoMonto As String = Format(lnMontoPago, lc_Formato_PU).Replace(".", "")
+        mLog("2" & lcFormaPago & lcTextoMonto)
+        llComandoValido = loImpresora.SendCmd("2" & lcFormaPago & lcTextoMonto)
     End Sub
 
     ''' <summary>
