@@ -1973,11 +1973,9 @@ Public Class goImpresoraFiscalML1120
 
         'Obtener el serial y registro de la impresora
         Dim loDatos As S1PrinterData
-        Dim lcSerial As String
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcSerial = loDatos.RegisteredMachineNumber
-        loRetorno.pcImpresora = lcSerial
+        loRetorno.pcImpresora = loDatos.RegisteredMachineNumber
 
         ' pcDocumento is always 4 characters. "12" becomes "0012", and longer input keeps its
         ' first four characters, so "12345" becomes "1234".
@@ -2295,12 +2293,9 @@ Public Class goImpresoraFiscalML1120
     ''' <remarks></remarks>
     Function mObtenerUltimaFactura(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
         Dim loDatos As S1PrinterData
-        Dim lcRetorno As String
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcRetorno = loDatos.LastInvoiceNumber.ToString("00000000")
-
-        Return lcRetorno
+        Return loDatos.LastInvoiceNumber.ToString("00000000")
 
     End Function
     ''' <summary>
@@ -2311,12 +2306,9 @@ Public Class goImpresoraFiscalML1120
     ''' <remarks></remarks>
     Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         Dim loDatos As S1PrinterData
-        Dim lcRetorno As String
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcRetorno = loDatos.LastCreditNoteNumber.ToString("00000000")
-
-        Return lcRetorno
+        Return loDatos.LastCreditNoteNumber.ToString("00000000")
 
     End Function
     ''' <summary>
@@ -2327,13 +2319,10 @@ Public Class goImpresoraFiscalML1120
     ''' <remarks></remarks>
     Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         Dim loDatos As S1PrinterData
-        Dim lcRetorno As String
 
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcRetorno = loDatos.LastNonFiscalDocNumber.ToString("00000000")
-
-        Return lcRetorno
+        Return loDatos.LastNonFiscalDocNumber.ToString("00000000")
 
     End Function
     ''' <summary>
@@ -2344,13 +2333,10 @@ Public Class goImpresoraFiscalML1120
     ''' <remarks></remarks>
     Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
         Dim loDatos As S1PrinterData
-        Dim lcRetorno As String
 
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcRetorno = loDatos.DailyClosureCounter.ToString("0000")
-
-        Return lcRetorno
+        Return loDatos.DailyClosureCounter.ToString("0000")
 
     End Function
     ''' <summary>
@@ -2361,23 +2347,17 @@ Public Class goImpresoraFiscalML1120
     ''' <remarks></remarks>
     Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         Dim loDatos As S1PrinterData
-        Dim lcRetorno As String
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        lcRetorno = loDatos.RegisteredMachineNumber
-
-        Return lcRetorno
+        Return loDatos.RegisteredMachineNumber
 
     End Function
     Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
 
         Dim loDatos As S1PrinterData
-        Dim ldRetorno As Date
 
         loDatos = Me.loImpresora.GetS1PrinterData()
-        ldRetorno = CDate(loDatos.CurrentPrinterDateTime)
-
-        Return ldRetorno
+        Return loDatos.CurrentPrinterDateTime
     End Function
 
     Sub mCofigurarFormatoPrecio(ByVal lcFormatoPrecio As String) Implements giFiscalGenerica.mCofigurarFormatoPrecio
