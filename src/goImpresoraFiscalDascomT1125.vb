@@ -2171,9 +2171,8 @@ Public Class goImpresoraFiscalDascomT1125
         Dim loCultura As Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture("es-VE")
 
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumeroMaquina As String = laStatusData.RegisteredMachineNumber
 
-        loRetorno.pcImpresora = lcNumeroMaquina
+        loRetorno.pcImpresora = laStatusData.RegisteredMachineNumber
         If lcNumeroCierreZ.Length > 4 Then
             loRetorno.pcDocumento = Left(lcNumeroCierreZ, 4)
         Else
@@ -2413,23 +2412,17 @@ Public Class goImpresoraFiscalDascomT1125
     ''' </summary>
     Public Function mObtenerUltimaFactura(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String
-        lcNumero = laStatusData.LastInvoiceNumber.ToString("00000000")
-        Return lcNumero
+        Return laStatusData.LastInvoiceNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String
-        lcNumero = laStatusData.LastCreditNoteNumber.ToString("00000000")
-        Return lcNumero
+        Return laStatusData.LastCreditNoteNumber.ToString("00000000")
     End Function
 
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String
-        lcNumero = laStatusData.LastNonFiscalDocNumber.ToString("00000000")
-        Return lcNumero
+        Return laStatusData.LastNonFiscalDocNumber.ToString("00000000")
     End Function
 
     ''' <summary>
@@ -2437,22 +2430,17 @@ Public Class goImpresoraFiscalDascomT1125
     ''' </summary>
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String
-        lcNumero = laStatusData.DailyClosureCounter.ToString("0000")
-        Return lcNumero
+        Return laStatusData.DailyClosureCounter.ToString("0000")
     End Function
 
     Public Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumero As String = laStatusData.RegisteredMachineNumber
-
-        Return lcNumero
+        Return laStatusData.RegisteredMachineNumber
     End Function
 
     Public Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         Dim laStatusData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim ldFecha As Date = laStatusData.CurrentPrinterDateTime
-        Return ldFecha
+        Return laStatusData.CurrentPrinterDateTime
     End Function
 
     ''' <summary>
