@@ -414,7 +414,7 @@ Public Class goImpresoraFiscalML1120
         Dim laLineas() As String
         Dim lcLineaEncabezado As String
         Dim loLineasEncabezado As ArrayList
-        Dim lc As String
+        Dim lcTrozo As String
 
         ' Splitting on both CR and LF while removing empty entries means CRLF pairs and blank
         ' lines produce no empty pieces.
@@ -429,9 +429,9 @@ Public Class goImpresoraFiscalML1120
                 If lnCantidadLineasEncabezado > 5 Then Exit Do
                 ' These pieces are not sent in the header. They are printed as comment lines after
                 ' the subtotal.
-                lc = Mid(lcLineaEncabezado, 1, lnLongitudLinea - 2)
+                lcTrozo = Mid(lcLineaEncabezado, 1, lnLongitudLinea - 2)
                 lcLineaEncabezado = Mid(lcLineaEncabezado, lnLongitudLinea - 2 + 1)
-                loLineasEncabezado.Add(lc)
+                loLineasEncabezado.Add(lcTrozo)
                 lnCantidadLineasEncabezado = lnCantidadLineasEncabezado + 1
                 lnIndice = lcLineaEncabezado.Length
             Loop
@@ -552,36 +552,36 @@ Public Class goImpresoraFiscalML1120
         End If
 
         'Realizar los pagos parciales
-        Dim laFormasPago As goDocumentoFiscal.strFormaPago
+        Dim loFormaPago As goDocumentoFiscal.strFormaPago
         ' Partial payments come first, one for each form that does not totalize and has a positive
         ' amount. Zero and negative amounts are skipped.
-        For Each laFormasPago In loDatosDoc.paFormasPago
-            If Not laFormasPago.plTotalizar Then
-                If laFormasPago.pnMonto > 0 Then
+        For Each loFormaPago In loDatosDoc.paFormasPago
+            If Not loFormaPago.plTotalizar Then
+                If loFormaPago.pnMonto > 0 Then
                     loParametros.Clear()
-                    loParametros.Add("lnFormaPago", laFormasPago.pcForma)
-                    loParametros.Add("lnMontoPago", laFormasPago.pnMonto)
+                    loParametros.Add("lnFormaPago", loFormaPago.pcForma)
+                    loParametros.Add("lnMontoPago", loFormaPago.pnMonto)
                     mAplicarPagoParcialFF(loParametros)
                     If Not Me.plComandoValido Then Return False
                 End If
             End If
-        Next laFormasPago
+        Next loFormaPago
 
 
         'Realizar el pago total
         Dim llTotalizoEnALgunaFormaDePago As Boolean = False
         ' Only the first form marked plTotalizar closes the invoice. Any later totalizing form is
         ' ignored.
-        For Each laFormasPago In loDatosDoc.paFormasPago
-            If laFormasPago.plTotalizar Then
+        For Each loFormaPago In loDatosDoc.paFormasPago
+            If loFormaPago.plTotalizar Then
                 llTotalizoEnALgunaFormaDePago = True
                 loParametros.Clear()
-                loParametros.Add("lnFormaPago", laFormasPago.pcForma)
+                loParametros.Add("lnFormaPago", loFormaPago.pcForma)
                 mAplicarPagoTotalFF(loParametros)
                 If Not Me.plComandoValido Then Return False
                 Exit For
             End If
-        Next laFormasPago
+        Next loFormaPago
 
 
         '+ Si ninguna de las formas de pago totaliza, entonces procesar una forma de pago "general"
@@ -1005,10 +1005,10 @@ Public Class goImpresoraFiscalML1120
         If llAplicarGlobal Then
             ' With llAplicarGlobal, a plain subtotal "3" is sent first through an empty
             ' dictionary, so the discount applies to the subtotal.
-            Dim llComando As New Dictionary(Of String, Object)
+            Dim loParametrosSubTotal As New Dictionary(Of String, Object)
 
             'Aplicando el descuento/recargo al subtotal
-            mImprimirSubTotalFF(llComando)
+            mImprimirSubTotalFF(loParametrosSubTotal)
         End If
         If Not Me.llComandoValido Then Exit Sub
 
@@ -1064,10 +1064,10 @@ Public Class goImpresoraFiscalML1120
 
         lnValorRecargo = Math.Round(lnValorRecargo, 2)
         If llAplicarGlobal Then
-            Dim llComando As New Dictionary(Of String, Object)
+            Dim loParametrosSubTotal As New Dictionary(Of String, Object)
 
             'Aplicando el descuento/recargo al subtotal
-            mImprimirSubTotalFF(llComando)
+            mImprimirSubTotalFF(loParametrosSubTotal)
         End If
         If Not Me.llComandoValido Then Exit Sub
         '- Imprimir el comentario
@@ -1215,7 +1215,7 @@ Public Class goImpresoraFiscalML1120
         Dim laLineas() As String
         Dim lcLineaEncabezado As String
         Dim loLineasEncabezado As ArrayList
-        Dim lc As String
+        Dim lcTrozo As String
 
         laLineas = lcEncabezado.Split({ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries)
         loLineasEncabezado = New ArrayList
@@ -1223,9 +1223,9 @@ Public Class goImpresoraFiscalML1120
             lnIndice = lcLineaEncabezado.Length
             Do While lnIndice > 0
                 If lnCantidadLineasEncabezado > 5 Then Exit Do
-                lc = Mid(lcLineaEncabezado, 1, lnLongitudLinea - 2)
+                lcTrozo = Mid(lcLineaEncabezado, 1, lnLongitudLinea - 2)
                 lcLineaEncabezado = Mid(lcLineaEncabezado, lnLongitudLinea - 2 + 1)
-                loLineasEncabezado.Add(lc)
+                loLineasEncabezado.Add(lcTrozo)
                 lnCantidadLineasEncabezado = lnCantidadLineasEncabezado + 1
                 lnIndice = lcLineaEncabezado.Length
             Loop
@@ -1613,10 +1613,10 @@ Public Class goImpresoraFiscalML1120
 
         lnValorDescuento = Math.Round(lnValorDescuento, 2)
         If llAplicarGlobal Then
-            Dim llComando As New Dictionary(Of String, Object)
+            Dim loParametrosSubTotal As New Dictionary(Of String, Object)
 
             'Aplicando el descuento/recargo al subtotal
-            mImprimirSubTotalNC(llComando)
+            mImprimirSubTotalNC(loParametrosSubTotal)
         End If
         If Not Me.llComandoValido Then Exit Sub
 
@@ -1645,7 +1645,7 @@ Public Class goImpresoraFiscalML1120
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
         Dim llEsPorcentaje As Boolean = CType(loParametros("llEsPorcentaje"), Boolean)
-        Dim lnValorDescuento As Decimal = CType(loParametros("lnValorRecargo"), Decimal)
+        Dim lnValorRecargo As Decimal = CType(loParametros("lnValorRecargo"), Decimal)
         Dim lcValor As String = ""
 
         If loParametros.ContainsKey("llAplicarGlobal") Then
@@ -1659,21 +1659,21 @@ Public Class goImpresoraFiscalML1120
         End If
 
         If llEsPorcentaje Then
-            If lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D Then
-                Throw New System.Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorDescuento.ToString)
+            If lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D Then
+                Throw New System.Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorRecargo.ToString)
             End If
         Else
-            If lnValorDescuento < 0 OrElse lnValorDescuento > 9999999.99D Then
-                Throw New System.Exception("El monto de recargo debe estar en el rango de 0.00 a 9999999.99; Monto indicado: " & lnValorDescuento.ToString)
+            If lnValorRecargo < 0 OrElse lnValorRecargo > 9999999.99D Then
+                Throw New System.Exception("El monto de recargo debe estar en el rango de 0.00 a 9999999.99; Monto indicado: " & lnValorRecargo.ToString)
             End If
         End If
 
-        lnValorDescuento = Math.Round(lnValorDescuento, 2)
+        lnValorRecargo = Math.Round(lnValorRecargo, 2)
         If llAplicarGlobal Then
-            Dim llComando As New Dictionary(Of String, Object)
+            Dim loParametrosSubTotal As New Dictionary(Of String, Object)
 
             'Aplicando el descuento/recargo al subtotal
-            mImprimirSubTotalNC(llComando)
+            mImprimirSubTotalNC(loParametrosSubTotal)
         End If
         If Not Me.llComandoValido Then Exit Sub
         '- Imprimir el comentario
@@ -1682,10 +1682,10 @@ Public Class goImpresoraFiscalML1120
         End If
         If Not Me.llComandoValido Then Exit Sub
         If llEsPorcentaje Then
-            lcValor = lnValorDescuento.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+            lcValor = lnValorRecargo.ToString("00.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("p+" & lcValor)
         Else
-            lcValor = lnValorDescuento.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
+            lcValor = lnValorRecargo.ToString("0000000.00", Globalization.CultureInfo.InvariantCulture).Replace(".", "")
             Me.llComandoValido = Me.loImpresora.SendCmd("q+" & lcValor)
         End If
 
@@ -2000,23 +2000,23 @@ Public Class goImpresoraFiscalML1120
         ' "U4Z00000120000012".
         Me.loImpresora.UploadReportCmd(lcCmd, lcArchivoZ1)
 
-        Dim lcS1Data As String = My.Computer.FileSystem.ReadAllText(lcArchivoZ1)
+        Dim lcReporteZ1 As String = My.Computer.FileSystem.ReadAllText(lcArchivoZ1)
         System.IO.File.Delete(lcArchivoZ1)
 
         ' LF characters are removed and the text is split on CR, so CRLF and bare CR line ends
         ' give the same lines.
-        lcS1Data = lcS1Data.Replace(vbLf, "")
+        lcReporteZ1 = lcReporteZ1.Replace(vbLf, "")
 
         ' An empty or almost empty report wraps pcDocumento in brackets, for example "[0012]", and
         ' takes pdFecha from the PC clock. All totals stay at their defaults.
-        If System.String.IsNullOrWhiteSpace(lcS1Data) OrElse lcS1Data.Length < 3 Then
+        If System.String.IsNullOrWhiteSpace(lcReporteZ1) OrElse lcReporteZ1.Length < 3 Then
             loRetorno.pcDocumento = "[" & loRetorno.pcDocumento & "]"
             loRetorno.pdFecha = System.DateTime.Now
 
             Return loRetorno
         End If
 
-        Dim laZ1Lines() As String = lcS1Data.Split(Chr(13))
+        Dim laZ1Lines() As String = lcReporteZ1.Split(Chr(13))
         Dim llBuscandoFechaYHoraZ As Boolean = True
         Dim lcFecha As String
         Dim ldFecha As DateTime
