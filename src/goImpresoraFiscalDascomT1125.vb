@@ -818,13 +818,13 @@ Public Class goImpresoraFiscalDascomT1125
             Case "x"
                 'Obtenermos el codigo de impuesto perteneciente al valor proporcionado en la factura
                 'Si al calcularlo se obtine un codigo que no existe en la impresora se tiene que generar una excepción.
-                Dim lcCodigoServidor As Char = mObtenerCodigoImpuesto(lnPorcentajeImpuesto,
+                Dim lcCodigoDevuelto As Char = mObtenerCodigoImpuesto(lnPorcentajeImpuesto,
                                                                           True, True)
-                If lcCodigoServidor = "x"c Then
+                If lcCodigoDevuelto = "x"c Then
                     Throw New Exception("El porcentaje de impuesto indicado no está registrado en la impresora; impuesto indicado: " & lnPorcentajeImpuesto.ToString())
                 End If
 
-                lcCodigoImpuestoArticulo = lcCodigoServidor & lcPU & lcCt & lcDescripcion
+                lcCodigoImpuestoArticulo = lcCodigoDevuelto & lcPU & lcCt & lcDescripcion
             Case Else
                 Throw New Exception("El código de impuesto indicado no es válido; impuesto indicado: " & lcCodigoImpuesto)
         End Select
