@@ -662,7 +662,7 @@ Public Class goImpresoraTexto
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros("lnFormaPago")
 
-            If (lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
+            If (lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
                 lnFormaPago = 1
             End If
         End If
@@ -1480,7 +1480,7 @@ Public Class goImpresoraTexto
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros("lnFormaPago")
 
-            If (lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
+            If (lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
                 lnFormaPago = 1
             End If
         End If
