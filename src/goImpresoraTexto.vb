@@ -2247,7 +2247,7 @@ Public Class goImpresoraTexto
 
             If File.Exists(lcTempFileName) Then
                 Dim loreader As StreamReader = File.OpenText(lcTempFileName)
-                Dim lcContenido As String = CType(loreader.ReadToEnd(), String)
+                Dim lcContenido As String = loreader.ReadToEnd()
                 loreader.Close()
                 Dim lnExento As Decimal = 0
                 ' Characters 4–7, 9–12 and 14–17 hold the three rates in hundredths: "1600"
