@@ -1230,12 +1230,9 @@ Public Class goImpresoraTexto
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
         Try
             Dim loDatosS1 As S1PrinterData
-            Dim lcDocumento As String
 
             loDatosS1 = Me.loImpresora.GetS1PrinterData()
-            lcDocumento = loDatosS1.LastDebitNoteNumber.ToString("00000000")
-
-            Return lcDocumento
+            Return loDatosS1.LastDebitNoteNumber.ToString("00000000")
 
         Catch ex As Exception
             Return String.Empty
@@ -1760,11 +1757,9 @@ Public Class goImpresoraTexto
         Dim lcTempFileName As String = goConfiguracion.mObtenerCarpetaTemporal() & "/~" & System.Guid.NewGuid().ToString("N").ToUpper.Substring(0, 10)
         Dim lcArchivoTemp As String = lcTempFileName + "-Z1.txt"
         Dim loDatosS1 As S1PrinterData
-        Dim lcNumeroSerial As String
 
         loDatosS1 = loImpresora.GetS1PrinterData()
-        lcNumeroSerial = loDatosS1.RegisteredMachineNumber
-        loData.pcImpresora = lcNumeroSerial
+        loData.pcImpresora = loDatosS1.RegisteredMachineNumber
 
         ' pcDocumento is always four characters. "12" becomes "0012", and a longer number keeps
         ' its first four characters, so "123456" becomes "1234".
@@ -2087,29 +2082,23 @@ Public Class goImpresoraTexto
     ''' read in separate calls can come from different seconds.
     ''' </summary>
     Public Function mObtenerReporteEstatus(ByRef loParametros As Dictionary(Of String, Object)) As strEstatusImpresora
-        Dim loEstatus As strEstatusImpresora = strEstatusImpresora.mObtenerEstatus()
-        Return loEstatus
+        Return strEstatusImpresora.mObtenerEstatus()
     End Function
 
     Public Function mObtenerUltimaFactura(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimaFactura
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimaFactura
     End Function
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimaNCR
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimaNCR
     End Function
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimoDocumentoNoFiscal
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimoDocumentoNoFiscal
     End Function
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimoCierreZ
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimoCierreZ
     End Function
     Public Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcSerialImpresora
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcSerialImpresora
     End Function
     ''' <summary>
     ''' Falls back to the local clock on any exception, so callers cannot tell a printer date from a
@@ -2117,18 +2106,12 @@ Public Class goImpresoraTexto
     ''' </summary>
     Public Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         Dim loDatosS1 As S1PrinterData
-        Dim ldFecha As Date
 
         Try
             loDatosS1 = Me.loImpresora.GetS1PrinterData()
-            ldFecha = loDatosS1.CurrentPrinterDateTime
-
-            Return ldFecha
+            Return loDatosS1.CurrentPrinterDateTime
         Catch ex2 As Exception
-            Dim ldHoy As Date = DateTime.Now
-
-            Return ldHoy
-
+            Return DateTime.Now
         End Try
     End Function
 
