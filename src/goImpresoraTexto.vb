@@ -1797,13 +1797,13 @@ Public Class goImpresoraTexto
             Return loData
         End If
 
-        Dim lcLines As String() = lcFileContent.Split(vbCr)
+        Dim laLineas As String() = lcFileContent.Split(vbCr)
         Dim llPrimeraLinea As Boolean = True
         Dim lcTemp As String
 
         ' Branches are tested in order by prefix. A new prefix must come before any shorter prefix
         ' that it starts with, or the shorter branch takes its lines.
-        For Each lcLinea As String In lcLines
+        For Each lcLinea As String In laLineas
             ' Only the first FECHA line sets the date. Characters 8–17 hold the date with day,
             ' month and year at fixed places (dd?MM?yyyy), and the last five characters hold the
             ' time as HH?mm. Any other layout makes Integer.Parse throw, and an impossible day or
@@ -1930,7 +1930,7 @@ Public Class goImpresoraTexto
         Dim loTextoSeguro As New System.Text.StringBuilder
         ' Used only by the Case for the ten acute vowels. A character in that Case without a key
         ' here would throw KeyNotFoundException, so the two lists must stay in step.
-        Dim r As New Dictionary(Of String, String) From
+        Dim loVocalesSinAcento As New Dictionary(Of String, String) From
             {
                 {"á", "a"},
                 {"é", "e"},
@@ -1946,15 +1946,15 @@ Public Class goImpresoraTexto
 
         ' AscW gives a UTF-16 code unit, so a character outside the basic plane arrives as two
         ' surrogates and each becomes a space.
-        For Each llChar As Char In lcCadena
-            Dim lnCode As Integer = AscW(llChar)
+        For Each lcCaracter As Char In lcCadena
+            Dim lnCode As Integer = AscW(lcCaracter)
             ' 127 is inside the range and passes through unchanged.
             If (lnCode >= 32 AndAlso lnCode <= 127) Then
                 ' Chars within this range are standard & should be passed through.
-                loTextoSeguro.Append(llChar)
+                loTextoSeguro.Append(lcCaracter)
             Else
                 ' Chars outside of this range need to be converted to an equivalent, if possible.
-                Select Case (llChar)
+                Select Case (lcCaracter)
                     ' Other accents that do not decompose to <char> followed by unicode
                     ' combining char, and are not a suitable security approximation.
                     Case "ç"
@@ -1963,7 +1963,7 @@ Public Class goImpresoraTexto
                         loTextoSeguro.Append("C")
 
                     Case "Á", "É", "Í", "Ó", "Ú", "á", "é", "í", "ó", "ú"
-                        loTextoSeguro.Append(r(llChar))
+                        loTextoSeguro.Append(loVocalesSinAcento(lcCaracter))
 
                     Case "ù", "û", "ü"
                         loTextoSeguro.Append("u")
@@ -2011,8 +2011,8 @@ Public Class goImpresoraTexto
     Public Function mQuitarAcentos(ByVal lcCadena As String) As String
         Dim lcSinAcentos As New Text.StringBuilder()
 
-        For Each llChar As Char In lcCadena
-            Select Case llChar
+        For Each lcCaracter As Char In lcCadena
+            Select Case lcCaracter
                 Case "á"
                     lcSinAcentos.Append("a")
                 Case "é"
@@ -2034,7 +2034,7 @@ Public Class goImpresoraTexto
                 Case "Ú"
                     lcSinAcentos.Append("U")
                 Case Else
-                    lcSinAcentos.Append(llChar)
+                    lcSinAcentos.Append(lcCaracter)
             End Select
         Next
 
