@@ -928,7 +928,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             ' code keeps form 1.
             Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
             If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
         Dim lcMontoPago As String = Format(lnMontoPago, lcFormato_FormaPago).Replace(".", "")
@@ -947,7 +947,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
@@ -1457,7 +1457,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
@@ -1945,7 +1945,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (loParametros.ContainsKey("lnFormaPago")) Then
             Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
             If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
         ' The amount uses lc_Formato_PU rather than lcFormato_FormaPago, so with the defaults
@@ -1964,7 +1964,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
