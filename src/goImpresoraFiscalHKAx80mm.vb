@@ -1562,8 +1562,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastDebitNoteNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastDebitNoteNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2728,8 +2727,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaFactura(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastInvoiceNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastInvoiceNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2738,8 +2736,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastCreditNoteNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastCreditNoteNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2748,8 +2745,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastNonFiscalDocNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastNonFiscalDocNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2758,8 +2754,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.DailyClosureCounter.ToString("0000")
-            Return lcNumeroDoc
+            Return lrReporte.DailyClosureCounter.ToString("0000")
         Catch ex As Exception
             ' Returning "0000" rather than an empty string keeps the CInt at the callers
             ' valid; they then store closure "0001".
@@ -2770,8 +2765,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerSerialImpresora(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.RegisteredMachineNumber
-            Return lcNumeroDoc
+            Return lrReporte.RegisteredMachineNumber
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2780,8 +2774,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerFechaImpresora(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lnFechaYhora As Date = lrReporte.CurrentPrinterDateTime
-            Return lnFechaYhora
+            Return lrReporte.CurrentPrinterDateTime
         Catch ex As Exception
             ' Falls back to the PC clock when the printer cannot be read.
             Return Date.Now
