@@ -633,7 +633,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirFacturaFiscal
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         ' The flag is set before anything is sent and cleared again if a line is rejected.
@@ -671,14 +671,14 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             ' Header text is reduced to the characters mValidarCaracteresAdmitidos admits
             ' before it is sent.
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
 
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llFacturaFiscalAbierta = False
@@ -1284,7 +1284,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         llNotaDeDebitoAbierta = True
@@ -1345,12 +1345,12 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
             lcCommandoEnviado = mQuitarAcentos(lcCommandoEnviado)
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llNotaDeDebitoAbierta = False
@@ -1749,7 +1749,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirNotaDeCredito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeCredito
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         llNotaDeCreditoAbierta = True
@@ -1810,12 +1810,12 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
             lcCommandoEnviado = mQuitarAcentos(lcCommandoEnviado)
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llNotaDeCreditoAbierta = False
