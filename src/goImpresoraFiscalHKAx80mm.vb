@@ -2367,11 +2367,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mLeerUltimoCierreDia() As goDatosCierre Implements giFiscalGenerica.mLeerUltimoCierreDia
         Dim loRetorno As New goDatosCierre()
         Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumeroDoc As Integer = lrReporte.DailyClosureCounter
+        Dim lnNumeroCierre As Integer = lrReporte.DailyClosureCounter
 
         ' The counter is passed as plain digits, for example 41 as "41", and
         ' mLeerCierreDiaPorNumero pads it.
-        Return mLeerCierreDiaPorNumero(lcNumeroDoc.ToString())
+        Return mLeerCierreDiaPorNumero(lnNumeroCierre.ToString())
     End Function
 
     Public Function mLeerCierreDiaPorNumero(lcNumeroCierreZ As String) As goDatosCierre Implements giFiscalGenerica.mLeerCierreDiaPorNumero
@@ -2435,17 +2435,17 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                     ' read as day (1-2), month (4-5) and year (7-10) of that slice. Only the
                     ' first line starting with FECHA is used, and later ones match no branch.
                     lcPendiente = Mid(lcLinea, 8, 10)
-                    Dim lnPedazo1 As Integer = Integer.Parse(Right(lcPendiente, 4))
-                    Dim lnPedazo2 As Integer = Integer.Parse(Mid(lcPendiente, 4, 2))
-                    Dim lnPedazo3 As Integer = Integer.Parse(Left(lcPendiente, 2))
+                    Dim lnAno As Integer = Integer.Parse(Right(lcPendiente, 4))
+                    Dim lnMes As Integer = Integer.Parse(Mid(lcPendiente, 4, 2))
+                    Dim lnDia As Integer = Integer.Parse(Left(lcPendiente, 2))
                     ' The time is the last five characters of the same line, with hours in the
                     ' first two and minutes in the last two, and seconds are always 0.
                     ' Integer.Parse throws if any slice is not numeric, and New Date throws on
                     ' an impossible day, month or hour.
                     lcPendiente = Right(lcLinea, 5)
-                    Dim lnPedazo4 As Integer = Integer.Parse(Left(lcPendiente, 2))
-                    Dim lnPedazo5 As Integer = Integer.Parse(Right(lcPendiente, 2))
-                    loRetorno.pdFecha = New Date(lnPedazo1, lnPedazo2, lnPedazo3, lnPedazo4, lnPedazo5, 0)
+                    Dim lnHora As Integer = Integer.Parse(Left(lcPendiente, 2))
+                    Dim lnMinutos As Integer = Integer.Parse(Right(lcPendiente, 2))
+                    loRetorno.pdFecha = New Date(lnAno, lnMes, lnDia, lnHora, lnMinutos, 0)
                     llNoHaPasadoPorLineaFecha = False
                 ElseIf lcLinea.StartsWith("EFECTIVO", StringComparison.InvariantCultureIgnoreCase) Then
                     ' LastIndexOf counts from zero while Mid counts from one, so adding 2
