@@ -2041,7 +2041,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
         Dim llEsPorcentaje As Boolean = loParametros.Item("llEsPorcentaje")
-        Dim lnValorDescuento As Decimal = loParametros.Item("lnValorRecargo")
+        Dim lnValorRecargo As Decimal = loParametros.Item("lnValorRecargo")
         Dim lcValor As String = ""
         If (loParametros.ContainsKey("llAplicarGlobal")) Then llAplicarGlobal = loParametros.Item("llAplicarGlobal")
         If (loParametros.ContainsKey("llComentarioAntes")) Then llComentarioAntes = CBool(loParametros.Item("llComentarioAntes"))
@@ -2049,11 +2049,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
 
 
         If (llEsPorcentaje) Then
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D) Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorDescuento.ToString())
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D) Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorRecargo.ToString())
         Else
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > ln_PU_Maximo) Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorDescuento.ToString("0,000.00"))
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > ln_PU_Maximo) Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorRecargo.ToString("0,000.00"))
         End If
-        lnValorDescuento = Decimal.Round(lnValorDescuento, 2)
+        lnValorRecargo = Decimal.Round(lnValorRecargo, 2)
 
         If (llAplicarGlobal) Then
             Dim loParams As New System.Collections.Generic.Dictionary(Of String, Object)()
@@ -2072,11 +2072,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If Not llComandoValido Then Exit Sub
 
         If (llEsPorcentaje) Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = Format(lnValorRecargo, "00.00").Replace(".", "")
             goServicios.mLog("p+" & lcValor)
             llComandoValido = loImpresora.SendCmd("p+" & lcValor)
         Else
-            lcValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcValor = Format(lnValorRecargo, lc_Formato_PU).Replace(".", "")
             goServicios.mLog("q+" & lcValor)
             llComandoValido = loImpresora.SendCmd("q+" & lcValor)
         End If
