@@ -633,7 +633,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirFacturaFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirFacturaFiscal
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         ' The flag is set before anything is sent and cleared again if a line is rejected.
@@ -671,14 +671,14 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             ' Header text is reduced to the characters mValidarCaracteresAdmitidos admits
             ' before it is sent.
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
 
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llFacturaFiscalAbierta = False
@@ -928,7 +928,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             ' code keeps form 1.
             Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
             If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
         Dim lcMontoPago As String = Format(lnMontoPago, lcFormato_FormaPago).Replace(".", "")
@@ -947,7 +947,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
@@ -1284,7 +1284,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirNotaDeDebito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeDebito
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         llNotaDeDebitoAbierta = True
@@ -1345,12 +1345,12 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
             lcCommandoEnviado = mQuitarAcentos(lcCommandoEnviado)
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llNotaDeDebitoAbierta = False
@@ -1457,7 +1457,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
@@ -1562,8 +1562,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastDebitNoteNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastDebitNoteNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -1750,7 +1749,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Sub mAbrirNotaDeCredito(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mAbrirNotaDeCredito
         Dim laCommandos As ArrayList = New ArrayList()
         Dim lcCommandoEnviado As String = ""
-        Dim lcIndexad0 As String = ""
+        Dim lcIndice As String = ""
         Dim lnPosicionEnComando As Integer = -1
 
         llNotaDeCreditoAbierta = True
@@ -1811,12 +1810,12 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         For i As Integer = 0 To lnPosicionEnComando
             If (i = lnPosicionEnComando) Then Exit For
 
-            lcIndexad0 = Format(i, "00")
+            lcIndice = Format(i, "00")
             lcCommandoEnviado = mValidarCaracteresAdmitidos(laCommandos.Item(i))
             lcCommandoEnviado = mQuitarAcentos(lcCommandoEnviado)
 
-            goServicios.mLog("i" & lcIndexad0 & lcCommandoEnviado)
-            llComandoValido = loImpresora.SendCmd("i" & lcIndexad0 & lcCommandoEnviado)
+            goServicios.mLog("i" & lcIndice & lcCommandoEnviado)
+            llComandoValido = loImpresora.SendCmd("i" & lcIndice & lcCommandoEnviado)
 
             If Not llComandoValido Then
                 llNotaDeCreditoAbierta = False
@@ -1945,7 +1944,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If (loParametros.ContainsKey("lnFormaPago")) Then
             Dim lcFormaPagoRecibida As String = loParametros.Item("lnFormaPago")
             If reEntero.IsMatch(lcFormaPagoRecibida) Then lnFormaPago = CInt(lcFormaPagoRecibida)
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
         ' The amount uses lc_Formato_PU rather than lcFormato_FormaPago, so with the defaults
@@ -1964,7 +1963,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
             If reEntero.IsMatch(lcFormaPagoRecibida) Then
                 lnFormaPago = CInt(lcFormaPagoRecibida)
             End If
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then lnFormaPago = 1
         End If
         Dim lcFormaPago As String = Format(lnFormaPago, "00")
 
@@ -2042,7 +2041,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         Dim lcComentario As String = ""
         Dim llAplicarGlobal As Boolean = False
         Dim llEsPorcentaje As Boolean = loParametros.Item("llEsPorcentaje")
-        Dim lnValorDescuento As Decimal = loParametros.Item("lnValorRecargo")
+        Dim lnValorRecargo As Decimal = loParametros.Item("lnValorRecargo")
         Dim lcValor As String = ""
         If (loParametros.ContainsKey("llAplicarGlobal")) Then llAplicarGlobal = loParametros.Item("llAplicarGlobal")
         If (loParametros.ContainsKey("llComentarioAntes")) Then llComentarioAntes = CBool(loParametros.Item("llComentarioAntes"))
@@ -2050,11 +2049,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
 
 
         If (llEsPorcentaje) Then
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D) Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorDescuento.ToString())
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D) Then Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " & lnValorRecargo.ToString())
         Else
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > ln_PU_Maximo) Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorDescuento.ToString("0,000.00"))
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > ln_PU_Maximo) Then Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " & lnValorRecargo.ToString("0,000.00"))
         End If
-        lnValorDescuento = Decimal.Round(lnValorDescuento, 2)
+        lnValorRecargo = Decimal.Round(lnValorRecargo, 2)
 
         If (llAplicarGlobal) Then
             Dim loParams As New System.Collections.Generic.Dictionary(Of String, Object)()
@@ -2073,11 +2072,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
         If Not llComandoValido Then Exit Sub
 
         If (llEsPorcentaje) Then
-            lcValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcValor = Format(lnValorRecargo, "00.00").Replace(".", "")
             goServicios.mLog("p+" & lcValor)
             llComandoValido = loImpresora.SendCmd("p+" & lcValor)
         Else
-            lcValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcValor = Format(lnValorRecargo, lc_Formato_PU).Replace(".", "")
             goServicios.mLog("q+" & lcValor)
             llComandoValido = loImpresora.SendCmd("q+" & lcValor)
         End If
@@ -2368,11 +2367,11 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mLeerUltimoCierreDia() As goDatosCierre Implements giFiscalGenerica.mLeerUltimoCierreDia
         Dim loRetorno As New goDatosCierre()
         Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcNumeroDoc As Integer = lrReporte.DailyClosureCounter
+        Dim lnNumeroCierre As Integer = lrReporte.DailyClosureCounter
 
         ' The counter is passed as plain digits, for example 41 as "41", and
         ' mLeerCierreDiaPorNumero pads it.
-        Return mLeerCierreDiaPorNumero(lcNumeroDoc.ToString())
+        Return mLeerCierreDiaPorNumero(lnNumeroCierre.ToString())
     End Function
 
     Public Function mLeerCierreDiaPorNumero(lcNumeroCierreZ As String) As goDatosCierre Implements giFiscalGenerica.mLeerCierreDiaPorNumero
@@ -2436,17 +2435,17 @@ Partial Public Class goImpresoraFiscalHKAx80mm
                     ' read as day (1-2), month (4-5) and year (7-10) of that slice. Only the
                     ' first line starting with FECHA is used, and later ones match no branch.
                     lcPendiente = Mid(lcLinea, 8, 10)
-                    Dim lnPedazo1 As Integer = Integer.Parse(Right(lcPendiente, 4))
-                    Dim lnPedazo2 As Integer = Integer.Parse(Mid(lcPendiente, 4, 2))
-                    Dim lnPedazo3 As Integer = Integer.Parse(Left(lcPendiente, 2))
+                    Dim lnAno As Integer = Integer.Parse(Right(lcPendiente, 4))
+                    Dim lnMes As Integer = Integer.Parse(Mid(lcPendiente, 4, 2))
+                    Dim lnDia As Integer = Integer.Parse(Left(lcPendiente, 2))
                     ' The time is the last five characters of the same line, with hours in the
                     ' first two and minutes in the last two, and seconds are always 0.
                     ' Integer.Parse throws if any slice is not numeric, and New Date throws on
                     ' an impossible day, month or hour.
                     lcPendiente = Right(lcLinea, 5)
-                    Dim lnPedazo4 As Integer = Integer.Parse(Left(lcPendiente, 2))
-                    Dim lnPedazo5 As Integer = Integer.Parse(Right(lcPendiente, 2))
-                    loRetorno.pdFecha = New Date(lnPedazo1, lnPedazo2, lnPedazo3, lnPedazo4, lnPedazo5, 0)
+                    Dim lnHora As Integer = Integer.Parse(Left(lcPendiente, 2))
+                    Dim lnMinutos As Integer = Integer.Parse(Right(lcPendiente, 2))
+                    loRetorno.pdFecha = New Date(lnAno, lnMes, lnDia, lnHora, lnMinutos, 0)
                     llNoHaPasadoPorLineaFecha = False
                 ElseIf lcLinea.StartsWith("EFECTIVO", StringComparison.InvariantCultureIgnoreCase) Then
                     ' LastIndexOf counts from zero while Mid counts from one, so adding 2
@@ -2728,8 +2727,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaFactura(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastInvoiceNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastInvoiceNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2738,8 +2736,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastCreditNoteNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastCreditNoteNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2748,8 +2745,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.LastNonFiscalDocNumber.ToString("00000000")
-            Return lcNumeroDoc
+            Return lrReporte.LastNonFiscalDocNumber.ToString("00000000")
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2758,8 +2754,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.DailyClosureCounter.ToString("0000")
-            Return lcNumeroDoc
+            Return lrReporte.DailyClosureCounter.ToString("0000")
         Catch ex As Exception
             ' Returning "0000" rather than an empty string keeps the CInt at the callers
             ' valid; they then store closure "0001".
@@ -2770,8 +2765,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerSerialImpresora(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lcNumeroDoc As String = lrReporte.RegisteredMachineNumber
-            Return lcNumeroDoc
+            Return lrReporte.RegisteredMachineNumber
         Catch ex As Exception
             Return String.Empty
         End Try
@@ -2780,8 +2774,7 @@ Partial Public Class goImpresoraFiscalHKAx80mm
     Public Function mObtenerFechaImpresora(ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         Try
             Dim lrReporte As S1PrinterData = loImpresora.GetS1PrinterData()
-            Dim lnFechaYhora As Date = lrReporte.CurrentPrinterDateTime
-            Return lnFechaYhora
+            Return lrReporte.CurrentPrinterDateTime
         Catch ex As Exception
             ' Falls back to the PC clock when the printer cannot be read.
             Return Date.Now

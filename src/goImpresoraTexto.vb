@@ -662,7 +662,7 @@ Public Class goImpresoraTexto
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros("lnFormaPago")
 
-            If (lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
+            If (lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
                 lnFormaPago = 1
             End If
         End If
@@ -1230,12 +1230,9 @@ Public Class goImpresoraTexto
     Public Function mObtenerUltimaNotaDebito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaDebito
         Try
             Dim loDatosS1 As S1PrinterData
-            Dim lcDocumento As String
 
             loDatosS1 = Me.loImpresora.GetS1PrinterData()
-            lcDocumento = loDatosS1.LastDebitNoteNumber.ToString("00000000")
-
-            Return lcDocumento
+            Return loDatosS1.LastDebitNoteNumber.ToString("00000000")
 
         Catch ex As Exception
             Return String.Empty
@@ -1480,7 +1477,7 @@ Public Class goImpresoraTexto
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros("lnFormaPago")
 
-            If (lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
+            If (lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA) Then
                 lnFormaPago = 1
             End If
         End If
@@ -1760,11 +1757,9 @@ Public Class goImpresoraTexto
         Dim lcTempFileName As String = goConfiguracion.mObtenerCarpetaTemporal() & "/~" & System.Guid.NewGuid().ToString("N").ToUpper.Substring(0, 10)
         Dim lcArchivoTemp As String = lcTempFileName + "-Z1.txt"
         Dim loDatosS1 As S1PrinterData
-        Dim lcNumeroSerial As String
 
         loDatosS1 = loImpresora.GetS1PrinterData()
-        lcNumeroSerial = loDatosS1.RegisteredMachineNumber
-        loData.pcImpresora = lcNumeroSerial
+        loData.pcImpresora = loDatosS1.RegisteredMachineNumber
 
         ' pcDocumento is always four characters. "12" becomes "0012", and a longer number keeps
         ' its first four characters, so "123456" becomes "1234".
@@ -1802,13 +1797,13 @@ Public Class goImpresoraTexto
             Return loData
         End If
 
-        Dim lcLines As String() = lcFileContent.Split(vbCr)
+        Dim laLineas As String() = lcFileContent.Split(vbCr)
         Dim llPrimeraLinea As Boolean = True
         Dim lcTemp As String
 
         ' Branches are tested in order by prefix. A new prefix must come before any shorter prefix
         ' that it starts with, or the shorter branch takes its lines.
-        For Each lcLinea As String In lcLines
+        For Each lcLinea As String In laLineas
             ' Only the first FECHA line sets the date. Characters 8–17 hold the date with day,
             ' month and year at fixed places (dd?MM?yyyy), and the last five characters hold the
             ' time as HH?mm. Any other layout makes Integer.Parse throw, and an impossible day or
@@ -1935,7 +1930,7 @@ Public Class goImpresoraTexto
         Dim loTextoSeguro As New System.Text.StringBuilder
         ' Used only by the Case for the ten acute vowels. A character in that Case without a key
         ' here would throw KeyNotFoundException, so the two lists must stay in step.
-        Dim r As New Dictionary(Of String, String) From
+        Dim loVocalesSinAcento As New Dictionary(Of String, String) From
             {
                 {"á", "a"},
                 {"é", "e"},
@@ -1951,15 +1946,15 @@ Public Class goImpresoraTexto
 
         ' AscW gives a UTF-16 code unit, so a character outside the basic plane arrives as two
         ' surrogates and each becomes a space.
-        For Each llChar As Char In lcCadena
-            Dim lnCode As Integer = AscW(llChar)
+        For Each lcCaracter As Char In lcCadena
+            Dim lnCode As Integer = AscW(lcCaracter)
             ' 127 is inside the range and passes through unchanged.
             If (lnCode >= 32 AndAlso lnCode <= 127) Then
                 ' Chars within this range are standard & should be passed through.
-                loTextoSeguro.Append(llChar)
+                loTextoSeguro.Append(lcCaracter)
             Else
                 ' Chars outside of this range need to be converted to an equivalent, if possible.
-                Select Case (llChar)
+                Select Case (lcCaracter)
                     ' Other accents that do not decompose to <char> followed by unicode
                     ' combining char, and are not a suitable security approximation.
                     Case "ç"
@@ -1968,7 +1963,7 @@ Public Class goImpresoraTexto
                         loTextoSeguro.Append("C")
 
                     Case "Á", "É", "Í", "Ó", "Ú", "á", "é", "í", "ó", "ú"
-                        loTextoSeguro.Append(r(llChar))
+                        loTextoSeguro.Append(loVocalesSinAcento(lcCaracter))
 
                     Case "ù", "û", "ü"
                         loTextoSeguro.Append("u")
@@ -2016,8 +2011,8 @@ Public Class goImpresoraTexto
     Public Function mQuitarAcentos(ByVal lcCadena As String) As String
         Dim lcSinAcentos As New Text.StringBuilder()
 
-        For Each llChar As Char In lcCadena
-            Select Case llChar
+        For Each lcCaracter As Char In lcCadena
+            Select Case lcCaracter
                 Case "á"
                     lcSinAcentos.Append("a")
                 Case "é"
@@ -2039,7 +2034,7 @@ Public Class goImpresoraTexto
                 Case "Ú"
                     lcSinAcentos.Append("U")
                 Case Else
-                    lcSinAcentos.Append(llChar)
+                    lcSinAcentos.Append(lcCaracter)
             End Select
         Next
 
@@ -2087,29 +2082,23 @@ Public Class goImpresoraTexto
     ''' read in separate calls can come from different seconds.
     ''' </summary>
     Public Function mObtenerReporteEstatus(ByRef loParametros As Dictionary(Of String, Object)) As strEstatusImpresora
-        Dim loEstatus As strEstatusImpresora = strEstatusImpresora.mObtenerEstatus()
-        Return loEstatus
+        Return strEstatusImpresora.mObtenerEstatus()
     End Function
 
     Public Function mObtenerUltimaFactura(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaFactura
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimaFactura
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimaFactura
     End Function
     Public Function mObtenerUltimaNotaCredito(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimaNotaCredito
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimaNCR
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimaNCR
     End Function
     Public Function mObtenerUltimoDocumentoNoFiscal(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoDocumentoNoFiscal
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimoDocumentoNoFiscal
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimoDocumentoNoFiscal
     End Function
     Public Function mObtenerUltimoCierreDia(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerUltimoCierreDia
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcUltimoCierreZ
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcUltimoCierreZ
     End Function
     Public Function mObtenerSerialImpresora(ByRef loParametros As Dictionary(Of String, Object)) As String Implements giFiscalGenerica.mObtenerSerialImpresora
-        Dim loEstatusImpresora As strEstatusImpresora = mObtenerReporteEstatus(New Dictionary(Of String, Object))
-        Return loEstatusImpresora.pcSerialImpresora
+        Return mObtenerReporteEstatus(New Dictionary(Of String, Object)).pcSerialImpresora
     End Function
     ''' <summary>
     ''' Falls back to the local clock on any exception, so callers cannot tell a printer date from a
@@ -2117,18 +2106,12 @@ Public Class goImpresoraTexto
     ''' </summary>
     Public Function mObtenerFechaImpresora(ByRef loParametros As Dictionary(Of String, Object)) As Date Implements giFiscalGenerica.mObtenerFechaImpresora
         Dim loDatosS1 As S1PrinterData
-        Dim ldFecha As Date
 
         Try
             loDatosS1 = Me.loImpresora.GetS1PrinterData()
-            ldFecha = loDatosS1.CurrentPrinterDateTime
-
-            Return ldFecha
+            Return loDatosS1.CurrentPrinterDateTime
         Catch ex2 As Exception
-            Dim ldHoy As Date = DateTime.Now
-
-            Return ldHoy
-
+            Return DateTime.Now
         End Try
     End Function
 
@@ -2247,7 +2230,7 @@ Public Class goImpresoraTexto
 
             If File.Exists(lcTempFileName) Then
                 Dim loreader As StreamReader = File.OpenText(lcTempFileName)
-                Dim lcContenido As String = CType(loreader.ReadToEnd(), String)
+                Dim lcContenido As String = loreader.ReadToEnd()
                 loreader.Close()
                 Dim lnExento As Decimal = 0
                 ' Characters 4–7, 9–12 and 14–17 hold the three rates in hundredths: "1600"
