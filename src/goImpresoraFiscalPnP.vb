@@ -2204,7 +2204,7 @@ Partial Public Class goImpresoraFiscalPnP
         Dim llAplicarGlobal As Boolean = False
 
         Dim llEsPorcentaje As Boolean = loParametros.Item("llEsPorcentaje")
-        Dim lnValorDescuento As Decimal = loParametros.Item("lnValorRecargo")
+        Dim lnValorRecargo As Decimal = loParametros.Item("lnValorRecargo")
         Dim lcTextoValor As String = ""
 
         If loParametros.ContainsKey("llAplicarGlobal") Then
@@ -2220,16 +2220,16 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         If llEsPorcentaje Then
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D) Then
-                Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " + lnValorDescuento.ToString())
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D) Then
+                Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " + lnValorRecargo.ToString())
             End If
         Else
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > ln_PU_Maximo) Then
-                Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " + lnValorDescuento.ToString("0,000.00"))
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > ln_PU_Maximo) Then
+                Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " + lnValorRecargo.ToString("0,000.00"))
             End If
         End If
 
-        lnValorDescuento = Math.Round(lnValorDescuento, 2)
+        lnValorRecargo = Math.Round(lnValorRecargo, 2)
 
         If llAplicarGlobal Then
             Dim loDummy As New Dictionary(Of String, Object)
@@ -2250,11 +2250,11 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         If llEsPorcentaje Then
-            lcTextoValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcTextoValor = Format(lnValorRecargo, "00.00").Replace(".", "")
             goServicios.mLog("p+" & lcTextoValor)
             llComandoValido = loImpresora.SendCmd("p+" & lcTextoValor)
         Else
-            lcTextoValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcTextoValor = Format(lnValorRecargo, lc_Formato_PU).Replace(".", "")
             goServicios.mLog("q+" & lcTextoValor)
             llComandoValido = loImpresora.SendCmd("q+" & lcTextoValor)
         End If
