@@ -3180,27 +3180,27 @@ Partial Public Class goImpresoraFiscalPnP
                 Dim lcContenidoS3 As String = loArchivo.ReadToEnd
                 loArchivo.Close()
 
-                Dim ldImpuesto1 As Decimal, ldImpuesto2 As Decimal, ldImpuesto3 As Decimal, ldImpuesto4 As Decimal
-                ldImpuesto1 = 0
+                Dim lnImpuesto1 As Decimal, lnImpuesto2 As Decimal, lnImpuesto3 As Decimal, lnImpuesto4 As Decimal
+                lnImpuesto1 = 0
                 ' Each rate is four digits in hundredths at a fixed position in the S3 text.
                 ' Characters 4 to 7, 9 to 12 and 14 to 17 of "1600" give 16.00. Text shorter than
                 ' that, or with non-digits there, throws.
-                ldImpuesto2 = Decimal.Parse(Mid(lcContenidoS3, 4, 4)) / 100
-                ldImpuesto3 = Decimal.Parse(Mid(lcContenidoS3, 9, 4)) / 100
-                ldImpuesto4 = Decimal.Parse(Mid(lcContenidoS3, 14, 4)) / 100
+                lnImpuesto2 = Decimal.Parse(Mid(lcContenidoS3, 4, 4)) / 100
+                lnImpuesto3 = Decimal.Parse(Mid(lcContenidoS3, 9, 4)) / 100
+                lnImpuesto4 = Decimal.Parse(Mid(lcContenidoS3, 14, 4)) / 100
                 System.IO.File.Delete(lcArchivoTemporal)
 
-                laCodigoImpuestoRegistrado.Add(ldImpuesto1, {" "c, ChrW(160), "0"c, "0"c})
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto2) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto2, {"!"c, "¡"c, "1"c, "1"c})
+                laCodigoImpuestoRegistrado.Add(lnImpuesto1, {" "c, ChrW(160), "0"c, "0"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto2) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto2, {"!"c, "¡"c, "1"c, "1"c})
                 End If
 
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto3) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto3, {""""c, "¢"c, "2"c, "2"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto3) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto3, {""""c, "¢"c, "2"c, "2"c})
                 End If
 
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto4) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto4, {"#"c, "£"c, "3"c, "3"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto4) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto4, {"#"c, "£"c, "3"c, "3"c})
                 End If
             Else
                 ' When the S3 file is missing, an empty array is returned and the cache stays
