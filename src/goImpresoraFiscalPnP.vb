@@ -2293,7 +2293,7 @@ Partial Public Class goImpresoraFiscalPnP
             Return
         End If
 
-        Dim lcPrinterStatus As String = "0"
+        Dim lcIndicadorCierre As String = "0"
         Dim lcTipoLinea As String = "0"
 
         If loParametros.ContainsKey("lcFormato") Then
@@ -2317,8 +2317,8 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
-        goServicios.mLog("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
-        llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        goServicios.mLog("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
     End Sub
 
     Public Sub mCerrarDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarDocumentoNoFiscal
@@ -2327,7 +2327,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         ' The closing line differs from mImprimirTextoNoFiscal only in this "1" after the "8".
-        Dim lcPrinterStatus As String = "1"
+        Dim lcIndicadorCierre As String = "1"
         Dim lcTipoLinea As String = "0"
 
         If loParametros.ContainsKey("lcFormato") Then
@@ -2348,8 +2348,8 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
-        goServicios.mLog("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
-        llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        goServicios.mLog("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
         If llComandoValido Then
             llDocumentoNoFiscalAbierto = False
         End If
