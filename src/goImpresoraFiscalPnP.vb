@@ -1100,18 +1100,17 @@ Partial Public Class goImpresoraFiscalPnP
         loParametros.Add("lcImpresoraOrigen", Left(loDebitoInterno.paDatos("impresora_origen"), 36))
 
         Dim lcDateFactura As String = Left(loDebitoInterno.paDatos("fecha_fiscal_origen"), 8)
-        Dim loDateFactura As Date
+        Dim ldFechaFactura As Date
 
         ' The origin date must be yyyyMMdd in its first eight characters. If it is not, the debit
         ' note stops before any command with a message. If the date is stored in the form this
         ' class passes to mGuardarFechaFiscal, those eight characters are its date part.
-        If Not Date.TryParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, loDateFactura) Then
+        If Not Date.TryParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, ldFechaFactura) Then
             lcMensaje = "El documento de origen no tiene una fecha de emisión fiscal válida. Verifique si este ya ha sido impreso."
             Return False
         End If
 
-        Dim lcFechaFacturaOrigen As String = loDateFactura.ToString("dd-MM-yyyy")
-        loParametros.Add("lcFechaOrigen", lcFechaFacturaOrigen)
+        loParametros.Add("lcFechaOrigen", ldFechaFactura.ToString("dd-MM-yyyy"))
 
         If Not String.IsNullOrEmpty(loDebitoInterno.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnMaxCaracteresLinea)
@@ -1696,9 +1695,8 @@ Partial Public Class goImpresoraFiscalPnP
         Dim lcDateFactura As String = Left(loDevolucionInterno.paDatos("fecha_fiscal_origen"), 8)
         ' Unlike the debit note, a missing or malformed origin date here throws FormatException
         ' from ParseExact instead of returning False with a message.
-        Dim loDateFactura As Date = Date.ParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture)
-        Dim lcFechaFacturaOrigen As String = loDateFactura.ToString("dd-MM-yyyy")
-        loParametros.Add("lcFechaOrigen", lcFechaFacturaOrigen)
+        Dim ldFechaFactura As Date = Date.ParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture)
+        loParametros.Add("lcFechaOrigen", ldFechaFactura.ToString("dd-MM-yyyy"))
 
         If Not String.IsNullOrEmpty(loDevolucionInterno.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loDevolucionInterno.pcDireccionCliente, lnMaxCaracteresLinea)
