@@ -815,7 +815,7 @@ Partial Public Class goImpresoraFiscalPnP
             lnFormaPago = loParametros.Item("lnFormaPago")
             ' A payment form outside 1 to 24 is silently replaced by form 01. Two digits are sent,
             ' so form 3 with 100.00 gives "2" & "03" & "0000010000" with the default format.
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -839,7 +839,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -1489,7 +1489,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -2082,7 +2082,7 @@ Partial Public Class goImpresoraFiscalPnP
 
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros.Item("lnFormaPago")
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -2104,7 +2104,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
