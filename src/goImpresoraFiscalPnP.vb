@@ -2645,8 +2645,7 @@ Partial Public Class goImpresoraFiscalPnP
 
 
         Dim loS1PrinterData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcSerial As String = loS1PrinterData.RegisteredMachineNumber
-        loDatosCierre.pcImpresora = lcSerial
+        loDatosCierre.pcImpresora = loS1PrinterData.RegisteredMachineNumber
 
         ' pcDocumento is four characters. Short numbers are left-padded ("42" gives "0042"), and
         ' longer ones keep their first four characters ("12345" gives "1234").
@@ -2795,8 +2794,7 @@ Partial Public Class goImpresoraFiscalPnP
             ' Every non-digit is removed from the port name, so "COM3" is passed to the DLL as
             ' "3". A name with no digits becomes "".
             Dim lcPuerto As String = reLimpiarPuerto.Replace(pcPuertoImpresora, "")
-            Dim retornoc As IntPtr = goPnp.PFabrepuerto(lcPuerto)
-            Dim retorno As String = Marshal.PtrToStringAnsi(retornoc)
+            Dim retorno As String = Marshal.PtrToStringAnsi(goPnp.PFabrepuerto(lcPuerto))
 
             ' Success means the DLL returned exactly "OK". Any other code or an exception gives
             ' False. An exception also shows a message box, so this call can block on user input.
@@ -2812,7 +2810,7 @@ Partial Public Class goImpresoraFiscalPnP
     ''' </summary>
     Public Sub mDesconectarImpresora() Implements giFiscalGenerica.mDesconectarImpresora
         Try
-            Dim retornoc As IntPtr = goPnp.PFcierrapuerto()
+            goPnp.PFcierrapuerto()
             Return
         Catch exc As Exception
             Return
@@ -2840,8 +2838,7 @@ Partial Public Class goImpresoraFiscalPnP
         Try
             mConectarImpresoraAuto()
             retornoc = goPnp.PFCancelaDoc("C", "0")
-            Dim retorno As String = Marshal.PtrToStringAnsi(retornoc)
-            Console.WriteLine("PFCancelaDoc: .{0}.", retorno)
+            Console.WriteLine("PFCancelaDoc: .{0}.", Marshal.PtrToStringAnsi(retornoc))
         Catch exc As Exception
             Console.WriteLine("mResetearImpresora: {0}", exc)
         End Try
@@ -2962,9 +2959,7 @@ Partial Public Class goImpresoraFiscalPnP
             End Select
         Next
 
-        lcCadena = loBuilder.ToString.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
-
-        Return lcCadena
+        Return loBuilder.ToString.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
     End Function
 
     ''' <summary>
