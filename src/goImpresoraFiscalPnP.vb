@@ -815,7 +815,7 @@ Partial Public Class goImpresoraFiscalPnP
             lnFormaPago = loParametros.Item("lnFormaPago")
             ' A payment form outside 1 to 24 is silently replaced by form 01. Two digits are sent,
             ' so form 3 with 100.00 gives "2" & "03" & "0000010000" with the default format.
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -839,7 +839,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -1100,18 +1100,17 @@ Partial Public Class goImpresoraFiscalPnP
         loParametros.Add("lcImpresoraOrigen", Left(loDebitoInterno.paDatos("impresora_origen"), 36))
 
         Dim lcDateFactura As String = Left(loDebitoInterno.paDatos("fecha_fiscal_origen"), 8)
-        Dim loDateFactura As Date
+        Dim ldFechaFactura As Date
 
         ' The origin date must be yyyyMMdd in its first eight characters. If it is not, the debit
         ' note stops before any command with a message. If the date is stored in the form this
         ' class passes to mGuardarFechaFiscal, those eight characters are its date part.
-        If Not Date.TryParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, loDateFactura) Then
+        If Not Date.TryParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, ldFechaFactura) Then
             lcMensaje = "El documento de origen no tiene una fecha de emisión fiscal válida. Verifique si este ya ha sido impreso."
             Return False
         End If
 
-        Dim lcFechaFacturaOrigen As String = loDateFactura.ToString("dd-MM-yyyy")
-        loParametros.Add("lcFechaOrigen", lcFechaFacturaOrigen)
+        loParametros.Add("lcFechaOrigen", ldFechaFactura.ToString("dd-MM-yyyy"))
 
         If Not String.IsNullOrEmpty(loDebitoInterno.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loDebitoInterno.pcDireccionCliente, lnMaxCaracteresLinea)
@@ -1490,7 +1489,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -1696,9 +1695,8 @@ Partial Public Class goImpresoraFiscalPnP
         Dim lcDateFactura As String = Left(loDevolucionInterno.paDatos("fecha_fiscal_origen"), 8)
         ' Unlike the debit note, a missing or malformed origin date here throws FormatException
         ' from ParseExact instead of returning False with a message.
-        Dim loDateFactura As Date = Date.ParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture)
-        Dim lcFechaFacturaOrigen As String = loDateFactura.ToString("dd-MM-yyyy")
-        loParametros.Add("lcFechaOrigen", lcFechaFacturaOrigen)
+        Dim ldFechaFactura As Date = Date.ParseExact(lcDateFactura, "yyyyMMdd", Globalization.CultureInfo.CurrentCulture)
+        loParametros.Add("lcFechaOrigen", ldFechaFactura.ToString("dd-MM-yyyy"))
 
         If Not String.IsNullOrEmpty(loDevolucionInterno.pcDireccionCliente) Then
             Dim lcDireccionClienteLinea1 As String = Left("DIRECCIÓN:" & loDevolucionInterno.pcDireccionCliente, lnMaxCaracteresLinea)
@@ -2084,7 +2082,7 @@ Partial Public Class goImpresoraFiscalPnP
 
         If loParametros.ContainsKey("lnFormaPago") Then
             lnFormaPago = loParametros.Item("lnFormaPago")
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -2106,7 +2104,7 @@ Partial Public Class goImpresoraFiscalPnP
                 lnFormaPago = CType(lcFormaPago, Integer)
             End If
 
-            If lnFormaPago < 1 OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
+            If lnFormaPago < KN_FORMA_PAGO_MINIMA OrElse lnFormaPago > KN_FORMA_PAGO_MAXIMA Then
                 lnFormaPago = 1
             End If
         End If
@@ -2204,7 +2202,7 @@ Partial Public Class goImpresoraFiscalPnP
         Dim llAplicarGlobal As Boolean = False
 
         Dim llEsPorcentaje As Boolean = loParametros.Item("llEsPorcentaje")
-        Dim lnValorDescuento As Decimal = loParametros.Item("lnValorRecargo")
+        Dim lnValorRecargo As Decimal = loParametros.Item("lnValorRecargo")
         Dim lcTextoValor As String = ""
 
         If loParametros.ContainsKey("llAplicarGlobal") Then
@@ -2220,16 +2218,16 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         If llEsPorcentaje Then
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > 99.99D) Then
-                Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " + lnValorDescuento.ToString())
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > 99.99D) Then
+                Throw New Exception("El porcentaje de recargo debe estar en el rango de 0.00 a 99.99; Porcentaje indicado: " + lnValorRecargo.ToString())
             End If
         Else
-            If (lnValorDescuento < 0 OrElse lnValorDescuento > ln_PU_Maximo) Then
-                Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " + lnValorDescuento.ToString("0,000.00"))
+            If (lnValorRecargo < 0 OrElse lnValorRecargo > ln_PU_Maximo) Then
+                Throw New Exception("El monto de recargo debe estar en el rango de 0.00 a " & ln_PU_Maximo.ToString("0,000.00") & "; Monto indicado: " + lnValorRecargo.ToString("0,000.00"))
             End If
         End If
 
-        lnValorDescuento = Math.Round(lnValorDescuento, 2)
+        lnValorRecargo = Math.Round(lnValorRecargo, 2)
 
         If llAplicarGlobal Then
             Dim loDummy As New Dictionary(Of String, Object)
@@ -2250,11 +2248,11 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         If llEsPorcentaje Then
-            lcTextoValor = Format(lnValorDescuento, "00.00").Replace(".", "")
+            lcTextoValor = Format(lnValorRecargo, "00.00").Replace(".", "")
             goServicios.mLog("p+" & lcTextoValor)
             llComandoValido = loImpresora.SendCmd("p+" & lcTextoValor)
         Else
-            lcTextoValor = Format(lnValorDescuento, lc_Formato_PU).Replace(".", "")
+            lcTextoValor = Format(lnValorRecargo, lc_Formato_PU).Replace(".", "")
             goServicios.mLog("q+" & lcTextoValor)
             llComandoValido = loImpresora.SendCmd("q+" & lcTextoValor)
         End If
@@ -2293,7 +2291,7 @@ Partial Public Class goImpresoraFiscalPnP
             Return
         End If
 
-        Dim lcPrinterStatus As String = "0"
+        Dim lcIndicadorCierre As String = "0"
         Dim lcTipoLinea As String = "0"
 
         If loParametros.ContainsKey("lcFormato") Then
@@ -2317,8 +2315,8 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
-        goServicios.mLog("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
-        llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        goServicios.mLog("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
     End Sub
 
     Public Sub mCerrarDocumentoNoFiscal(ByVal lcTextoNoFiscal As String, ByRef loParametros As System.Collections.Generic.Dictionary(Of String, Object)) Implements giFiscalGenerica.mCerrarDocumentoNoFiscal
@@ -2327,7 +2325,7 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         ' The closing line differs from mImprimirTextoNoFiscal only in this "1" after the "8".
-        Dim lcPrinterStatus As String = "1"
+        Dim lcIndicadorCierre As String = "1"
         Dim lcTipoLinea As String = "0"
 
         If loParametros.ContainsKey("lcFormato") Then
@@ -2348,8 +2346,8 @@ Partial Public Class goImpresoraFiscalPnP
         End If
 
         lcTextoNoFiscal = mValidarCaracteresAdmitidos(lcTextoNoFiscal)
-        goServicios.mLog("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
-        llComandoValido = loImpresora.SendCmd("8" & lcPrinterStatus & lcTipoLinea & lcTextoNoFiscal)
+        goServicios.mLog("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
+        llComandoValido = loImpresora.SendCmd("8" & lcIndicadorCierre & lcTipoLinea & lcTextoNoFiscal)
         If llComandoValido Then
             llDocumentoNoFiscalAbierto = False
         End If
@@ -2647,8 +2645,7 @@ Partial Public Class goImpresoraFiscalPnP
 
 
         Dim loS1PrinterData As S1PrinterData = loImpresora.GetS1PrinterData()
-        Dim lcSerial As String = loS1PrinterData.RegisteredMachineNumber
-        loDatosCierre.pcImpresora = lcSerial
+        loDatosCierre.pcImpresora = loS1PrinterData.RegisteredMachineNumber
 
         ' pcDocumento is four characters. Short numbers are left-padded ("42" gives "0042"), and
         ' longer ones keep their first four characters ("12345" gives "1234").
@@ -2797,8 +2794,7 @@ Partial Public Class goImpresoraFiscalPnP
             ' Every non-digit is removed from the port name, so "COM3" is passed to the DLL as
             ' "3". A name with no digits becomes "".
             Dim lcPuerto As String = reLimpiarPuerto.Replace(pcPuertoImpresora, "")
-            Dim retornoc As IntPtr = goPnp.PFabrepuerto(lcPuerto)
-            Dim retorno As String = Marshal.PtrToStringAnsi(retornoc)
+            Dim retorno As String = Marshal.PtrToStringAnsi(goPnp.PFabrepuerto(lcPuerto))
 
             ' Success means the DLL returned exactly "OK". Any other code or an exception gives
             ' False. An exception also shows a message box, so this call can block on user input.
@@ -2814,7 +2810,7 @@ Partial Public Class goImpresoraFiscalPnP
     ''' </summary>
     Public Sub mDesconectarImpresora() Implements giFiscalGenerica.mDesconectarImpresora
         Try
-            Dim retornoc As IntPtr = goPnp.PFcierrapuerto()
+            goPnp.PFcierrapuerto()
             Return
         Catch exc As Exception
             Return
@@ -2842,8 +2838,7 @@ Partial Public Class goImpresoraFiscalPnP
         Try
             mConectarImpresoraAuto()
             retornoc = goPnp.PFCancelaDoc("C", "0")
-            Dim retorno As String = Marshal.PtrToStringAnsi(retornoc)
-            Console.WriteLine("PFCancelaDoc: .{0}.", retorno)
+            Console.WriteLine("PFCancelaDoc: .{0}.", Marshal.PtrToStringAnsi(retornoc))
         Catch exc As Exception
             Console.WriteLine("mResetearImpresora: {0}", exc)
         End Try
@@ -2964,9 +2959,7 @@ Partial Public Class goImpresoraFiscalPnP
             End Select
         Next
 
-        lcCadena = loBuilder.ToString.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
-
-        Return lcCadena
+        Return loBuilder.ToString.Replace(Chr(13) & Chr(10), " ").Replace(Chr(10), " ").Replace(Chr(13), " ")
     End Function
 
     ''' <summary>
@@ -3180,27 +3173,27 @@ Partial Public Class goImpresoraFiscalPnP
                 Dim lcContenidoS3 As String = loArchivo.ReadToEnd
                 loArchivo.Close()
 
-                Dim ldImpuesto1 As Decimal, ldImpuesto2 As Decimal, ldImpuesto3 As Decimal, ldImpuesto4 As Decimal
-                ldImpuesto1 = 0
+                Dim lnImpuesto1 As Decimal, lnImpuesto2 As Decimal, lnImpuesto3 As Decimal, lnImpuesto4 As Decimal
+                lnImpuesto1 = 0
                 ' Each rate is four digits in hundredths at a fixed position in the S3 text.
                 ' Characters 4 to 7, 9 to 12 and 14 to 17 of "1600" give 16.00. Text shorter than
                 ' that, or with non-digits there, throws.
-                ldImpuesto2 = Decimal.Parse(Mid(lcContenidoS3, 4, 4)) / 100
-                ldImpuesto3 = Decimal.Parse(Mid(lcContenidoS3, 9, 4)) / 100
-                ldImpuesto4 = Decimal.Parse(Mid(lcContenidoS3, 14, 4)) / 100
+                lnImpuesto2 = Decimal.Parse(Mid(lcContenidoS3, 4, 4)) / 100
+                lnImpuesto3 = Decimal.Parse(Mid(lcContenidoS3, 9, 4)) / 100
+                lnImpuesto4 = Decimal.Parse(Mid(lcContenidoS3, 14, 4)) / 100
                 System.IO.File.Delete(lcArchivoTemporal)
 
-                laCodigoImpuestoRegistrado.Add(ldImpuesto1, {" "c, ChrW(160), "0"c, "0"c})
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto2) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto2, {"!"c, "¡"c, "1"c, "1"c})
+                laCodigoImpuestoRegistrado.Add(lnImpuesto1, {" "c, ChrW(160), "0"c, "0"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto2) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto2, {"!"c, "¡"c, "1"c, "1"c})
                 End If
 
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto3) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto3, {""""c, "¢"c, "2"c, "2"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto3) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto3, {""""c, "¢"c, "2"c, "2"c})
                 End If
 
-                If Not laCodigoImpuestoRegistrado.ContainsKey(ldImpuesto4) Then
-                    laCodigoImpuestoRegistrado.Add(ldImpuesto4, {"#"c, "£"c, "3"c, "3"c})
+                If Not laCodigoImpuestoRegistrado.ContainsKey(lnImpuesto4) Then
+                    laCodigoImpuestoRegistrado.Add(lnImpuesto4, {"#"c, "£"c, "3"c, "3"c})
                 End If
             Else
                 ' When the S3 file is missing, an empty array is returned and the cache stays
