@@ -68,13 +68,13 @@ Public Class goDocumentoFiscal
         ' The structure keeps the caller's XmlDocument itself, so the mGuardar* methods write into
         ' that same object.
         loDocumentoInterno.loDocumentoXml = loDocumento
-        Dim loEncabezadoX As Xml.XmlElement
+        Dim loRaiz As Xml.XmlElement
         Dim loEncabezado As Xml.XmlElement
         Dim loDato As Xml.XmlElement
         Dim loAtributo As Xml.XmlAttribute
 
-        loEncabezadoX = loDocumento.SelectSingleNode("/documento_ipos")
-        If loEncabezadoX Is Nothing Then
+        loRaiz = loDocumento.SelectSingleNode("/documento_ipos")
+        If loRaiz Is Nothing Then
             llDocumentoValido = False
             Return
         End If
@@ -82,7 +82,7 @@ Public Class goDocumentoFiscal
 
         ' Only header fields come from encabezado. Renglones, descuento, recargo, formas_pago,
         ' textos, datos and parametros are looked up directly under documento_ipos.
-        loEncabezado = loEncabezadoX.SelectSingleNode("encabezado")
+        loEncabezado = loRaiz.SelectSingleNode("encabezado")
         If loEncabezado Is Nothing Then
             llDocumentoValido = False
             Return
@@ -165,7 +165,7 @@ Public Class goDocumentoFiscal
                 If loDato IsNot Nothing Then loDocumentoInterno.pcTipoDocumento = loDato.InnerText
 
                 'Obtenemos los textos a imprimir
-                Dim loTextos As Xml.XmlNodeList = loEncabezadoX.SelectNodes("textos/texto")
+                Dim loTextos As Xml.XmlNodeList = loRaiz.SelectNodes("textos/texto")
                 ' A plain text document needs at least one textos/texto, otherwise it is invalid.
                 If loTextos.Count = 0 Then
                     llDocumentoValido = False
@@ -186,7 +186,7 @@ Public Class goDocumentoFiscal
 
             'Obtenemos todos los renglones
             Dim laRenglones As New List(Of strRenglonesDocumento)
-            Dim loRenglones As Xml.XmlNodeList = loEncabezadoX.SelectNodes("renglones/renglon")
+            Dim loRenglones As Xml.XmlNodeList = loRaiz.SelectNodes("renglones/renglon")
             If loRenglones.Count = 0 Then
                 llDocumentoValido = False
                 Return
@@ -296,7 +296,7 @@ Public Class goDocumentoFiscal
             loDocumentoInterno.paRenglones = laRenglones
 
             'Extraemos el descuento
-            loDato = loEncabezadoX.SelectSingleNode("descuento")
+            loDato = loRaiz.SelectSingleNode("descuento")
             ' The descuento element is optional. When it is absent, poDescuento keeps zeros and
             ' plGlobal False. When it is present, all three attributes are required.
             If loDato IsNot Nothing Then
@@ -330,7 +330,7 @@ Public Class goDocumentoFiscal
             End If
 
             'Extraemos el recargo
-            loDato = loEncabezadoX.SelectSingleNode("recargo")
+            loDato = loRaiz.SelectSingleNode("recargo")
             ' Same rules as descuento.
             If loDato IsNot Nothing Then
                 Dim loRecargo As New strDescuentoRecargo
@@ -364,7 +364,7 @@ Public Class goDocumentoFiscal
 
             'Empieza extraer las formas de pago
             Dim laFormasPago As New List(Of strFormaPago)
-            Dim loFormasPago As Xml.XmlNodeList = loEncabezadoX.SelectNodes("formas_pago/forma_pago")
+            Dim loFormasPago As Xml.XmlNodeList = loRaiz.SelectNodes("formas_pago/forma_pago")
             ' At least one forma_pago is required for the four fiscal types.
             If loFormasPago.Count = 0 Then
                 llDocumentoValido = False
@@ -412,7 +412,7 @@ Public Class goDocumentoFiscal
         Dim loDatos As New Dictionary(Of String, String)
         ' Names are lowercased, and a dato without nombre is skipped. On a repeated name the first
         ' one wins, e.g. "Fiscal2_Numero"="7" followed by "fiscal2_numero"="8" keeps "7".
-        Dim loElementoDatos As Xml.XmlNodeList = loEncabezadoX.SelectNodes("datos/dato")
+        Dim loElementoDatos As Xml.XmlNodeList = loRaiz.SelectNodes("datos/dato")
         For Each loDatoX As Xml.XmlNode In loElementoDatos
 
             loAtributo = loDatoX.Attributes("nombre")
@@ -433,9 +433,9 @@ Public Class goDocumentoFiscal
         ' Only the first datos element receives new entries. If none exists, one is appended to
         ' the root, so the /documento_ipos/datos XPath in the mGuardar* methods can reach the
         ' entries added below.
-        loElementoDatosCabecera = loEncabezadoX.SelectSingleNode("datos")
+        loElementoDatosCabecera = loRaiz.SelectSingleNode("datos")
         If loElementoDatosCabecera Is Nothing Then
-            loElementoDatosCabecera = loEncabezadoX.AppendChild(loDocumentoInterno.loDocumentoXml.CreateElement("datos"))
+            loElementoDatosCabecera = loRaiz.AppendChild(loDocumentoInterno.loDocumentoXml.CreateElement("datos"))
         End If
 
         ' Ensures the four fiscal keys exist in paDatos. For each missing key, an empty dato
@@ -477,7 +477,7 @@ Public Class goDocumentoFiscal
         'Obtenemos los parametros
         Dim loParametros As New Dictionary(Of String, String)
         Dim lcValorAtributo As String
-        Dim loParametrosElements As Xml.XmlNodeList = loEncabezadoX.SelectNodes("parametros/parametro")
+        Dim loParametrosElements As Xml.XmlNodeList = loRaiz.SelectNodes("parametros/parametro")
         ' Same rules as datos: names are lowercased, nameless entries are skipped, and the first
         ' duplicate wins.
         For Each loParametroXml As Xml.XmlNode In loParametrosElements
