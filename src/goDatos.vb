@@ -13,13 +13,13 @@ Public Class goDatos
 	''' </summary>
 	Public Shared Function mProbarConexion(ByVal lcConexion As String) As Boolean
 
-		Dim loTts As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(lcConexion)
+		Dim loConexion As System.Data.SqlClient.SqlConnection = New System.Data.SqlClient.SqlConnection(lcConexion)
 		Dim lbRetorno As Boolean = False
 
 		Try
 
-			loTts.Open()
-			If loTts.State <> ConnectionState.Closed Then
+			loConexion.Open()
+			If loConexion.State <> ConnectionState.Closed Then
 				lbRetorno = True
 			End If
 
@@ -28,7 +28,7 @@ Public Class goDatos
 		Finally
 
 			Try
-				loTts.Close()
+				loConexion.Close()
 			Catch loExcepcion As Exception
 			End Try
 
@@ -45,11 +45,11 @@ Public Class goDatos
 
 		If (String.IsNullOrEmpty(lcBaseDatos)) Then Throw New System.Exception("Debe configurar la cadena de conexión a la base de datos.")
 
-		Dim loTts As New System.Data.SqlClient.SqlConnection(lcBaseDatos)
-		Dim loCmd As New SqlCommand(lcConsulta, loTts)
+		Dim loConexion As New System.Data.SqlClient.SqlConnection(lcBaseDatos)
+		Dim loCmd As New SqlCommand(lcConsulta, loConexion)
 
 		Try
-			loTts.Open()
+			loConexion.Open()
 		Catch loExcepcion As Exception
 			Throw New ArgumentException("No se pudo establecer conexión con la base de datos. Verifique que la cadena y las credenciales de conexión sean correctas y que la base de datos esté disponible.")
 		End Try
@@ -71,7 +71,7 @@ Public Class goDatos
 			Throw loExcepcion
 
 		Finally
-			loTts.Close()
+			loConexion.Close()
 		End Try
 
 		Return loDts
@@ -88,16 +88,16 @@ Public Class goDatos
 
 		If String.IsNullOrWhiteSpace(lcBaseDatos) Then Throw New System.Exception("Debe configurar la cadena de conexión a la base de datos.")
 
-		Dim loTts As New SqlConnection(lcBaseDatos)
+		Dim loConexion As New SqlConnection(lcBaseDatos)
 		Dim loCmd As SqlCommand
 		Dim loTrn As SqlTransaction
 
-		loTts.Open()
+		loConexion.Open()
 
-		loCmd = loTts.CreateCommand()
-		loTrn = loTts.BeginTransaction()
+		loCmd = loConexion.CreateCommand()
+		loTrn = loConexion.BeginTransaction()
 
-		loCmd.Connection = loTts
+		loCmd.Connection = loConexion
 		loCmd.Transaction = loTrn
 
 		Try
@@ -122,7 +122,7 @@ Public Class goDatos
 			Throw loEx
 
 		Finally
-			If loTts.State <> ConnectionState.Closed Then loTts.Close()
+			If loConexion.State <> ConnectionState.Closed Then loConexion.Close()
 		End Try
 
 	End Sub
