@@ -17,7 +17,7 @@ Module goLanzador
         ' is created.
         Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
 
-        Dim lnCreateNew As Boolean = False
+        Dim llCreadoNuevo As Boolean = False
         ' The Global\ prefix makes the mutex visible across all user sessions, so only one
         ' launcher runs per machine.
         Dim lcName As String = "Global\" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
@@ -25,17 +25,17 @@ Module goLanzador
 
 
         Try
-            loMutex = New Threading.Mutex(False, lcName, lnCreateNew)
+            loMutex = New Threading.Mutex(False, lcName, llCreadoNuevo)
 
         Catch loEx As Exception
             MessageBox.Show(loEx.Message & vbCrLf & vbCrLf & loEx.StackTrace & vbCrLf & vbCrLf & "Application Exiting...", "Exception thrown")
-            ' lnCreateNew stays False after a failure, so the check below skips startup and Main
+            ' llCreadoNuevo stays False after a failure, so the check below skips startup and Main
             ' returns.
             Application.Exit()
         End Try
 
         ' A second instance finds the mutex already created and ends without showing anything.
-        If lnCreateNew Then
+        If llCreadoNuevo Then
 
             Application.EnableVisualStyles()
             Application.Run(goContexto.mObtenerInstancia())
@@ -136,7 +136,7 @@ Module goLanzador
     Friend Function mCargarImpresora(lcModelo As String, lcPuerto As String, lcFormatoPrecio As String) As giFiscalGenerica
 
         Dim loImpresoraFiscal As giFiscalGenerica = Nothing
-        Dim lnResultado As Boolean
+        Dim llConectada As Boolean
 
         ' Model names must match the configured text exactly; BIXOLON and HKA80 share one driver,
         ' and an unknown model returns Nothing without trying to connect.
@@ -160,11 +160,11 @@ Module goLanzador
         End Select
 
         'Conectar Impresora 
-        lnResultado = False
+        llConectada = False
         ' An exception while connecting counts as a failed connection.
         Try
 
-            lnResultado = loImpresoraFiscal.mConectarImpresora(lcPuerto)
+            llConectada = loImpresoraFiscal.mConectarImpresora(lcPuerto)
 
         Catch loExcepcionGenerica As Exception
 
@@ -172,7 +172,7 @@ Module goLanzador
 
         ' The price format is applied only to a connected printer; callers get Nothing for an
         ' unknown model or a failed connection and must check for it.
-        If (lnResultado = True) Then
+        If (llConectada = True) Then
             loImpresoraFiscal.mCofigurarFormatoPrecio(lcFormatoPrecio)
             Return loImpresoraFiscal
         Else
