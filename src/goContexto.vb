@@ -1056,14 +1056,14 @@ Public Class goContexto
             lnImpuestosHistorico = Math.Max(lnImpuestosHistorico, lnImpuesto)
         Next
 
-        Dim lnImpuesto1 As Decimal = 0.0
+        Dim lnTotalImpuestos As Decimal = 0.0
         For Each lnPorImpuesto As Decimal In laImpuestos.Keys
             If lnPorImpuesto = 0 Then
                 Continue For
             End If
 
             Dim lnMontoImpuesto As Decimal = (lnPorImpuesto * laImpuestos(lnPorImpuesto)) / 100
-            lnImpuesto1 += lnMontoImpuesto
+            lnTotalImpuestos += lnMontoImpuesto
             lnMontoImpuesto = Math.Round(lnMontoImpuesto, 2)
 
             Dim lcTasa As String
@@ -1089,7 +1089,7 @@ Public Class goContexto
             laRenglones.Add(lcLinea2)
 
         Next
-        lnTotal += Math.Round(lnImpuesto1, 2)
+        lnTotal += Math.Round(lnTotalImpuestos, 2)
 
 
         laRenglones.Add(lcLinea)
@@ -1181,9 +1181,9 @@ Public Class goContexto
 
     Private Sub mnuCerrarTurno_Click(sender As Object, e As EventArgs) Handles mnuCerrarTurno.Click
         Dim lcMensaje As String = "Confirme que desea imprimir un ""Cierre de Turno"" (o Cierre X). "
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
@@ -1227,9 +1227,9 @@ Public Class goContexto
 
     Private Sub mnuCerrarDia_Click(sender As Object, e As EventArgs) Handles mnuCerrarDia.Click
         Dim lcMensaje As String = "Confirme que desea imprimir un ""Cierre de Día"" (o Cierre Z). "
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
@@ -1279,9 +1279,9 @@ Public Class goContexto
                                   "intentará anular cualquier documento que haya quedado abierto debido " &
                                   "a alguna falla mecánica o eléctrica."
 
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
