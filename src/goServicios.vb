@@ -14,9 +14,7 @@ Public Class goServicios
             lcMascara = "0"
         End If
 
-        Dim lcNumeroFormateado As String = lnNumero.ToString(lcMascara, My.Application.Culture)
-
-        Return lcNumeroFormateado
+        Return lnNumero.ToString(lcMascara, My.Application.Culture)
 
     End Function
 
