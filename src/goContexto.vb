@@ -957,8 +957,7 @@ Public Class goContexto
             Dim laRenglon As goDocumentoFiscal.strRenglonesDocumento = laDatos.paRenglones(lnDocRenglon)
             Dim lnTotalRenglon As Decimal = Math.Round(laRenglon.pnCantidad * laRenglon.pnPrecio, 2)
             If laRenglon.pnCantidad <> 1 Then
-                Dim lcLineaCantidad As String = laRenglon.pnCantidad.ToString("0.000").Replace(".", ",") & " x Bs " & Format(laRenglon.pnPrecio, "0.00").Replace(".", ",")
-                laRenglones.Add(lcLineaCantidad)
+                laRenglones.Add(laRenglon.pnCantidad.ToString("0.000").Replace(".", ",") & " x Bs " & Format(laRenglon.pnPrecio, "0.00").Replace(".", ","))
             End If
             If Not String.IsNullOrEmpty(laRenglon.poComentario.pcContenido) Then
                 laRenglones.Add(Left(laRenglon.poComentario.pcContenido & Space(40), 40))
@@ -1146,8 +1145,7 @@ Public Class goContexto
 
     Private Sub loTray_MouseUp(sender As Object, e As MouseEventArgs) Handles loTray.MouseUp
         If e.Button = Windows.Forms.MouseButtons.Left Then
-            Dim loMethod As MethodInfo = GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic)
-            loMethod.Invoke(loTray, Nothing)
+            GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(loTray, Nothing)
         End If
     End Sub
 
