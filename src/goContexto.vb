@@ -957,8 +957,7 @@ Public Class goContexto
             Dim laRenglon As goDocumentoFiscal.strRenglonesDocumento = laDatos.paRenglones(lnDocRenglon)
             Dim lnTotalRenglon As Decimal = Math.Round(laRenglon.pnCantidad * laRenglon.pnPrecio, 2)
             If laRenglon.pnCantidad <> 1 Then
-                Dim lcLineaCantidad As String = laRenglon.pnCantidad.ToString("0.000").Replace(".", ",") & " x Bs " & Format(laRenglon.pnPrecio, "0.00").Replace(".", ",")
-                laRenglones.Add(lcLineaCantidad)
+                laRenglones.Add(laRenglon.pnCantidad.ToString("0.000").Replace(".", ",") & " x Bs " & Format(laRenglon.pnPrecio, "0.00").Replace(".", ","))
             End If
             If Not String.IsNullOrEmpty(laRenglon.poComentario.pcContenido) Then
                 laRenglones.Add(Left(laRenglon.poComentario.pcContenido & Space(40), 40))
@@ -1056,14 +1055,14 @@ Public Class goContexto
             lnImpuestosHistorico = Math.Max(lnImpuestosHistorico, lnImpuesto)
         Next
 
-        Dim lnImpuesto1 As Decimal = 0.0
+        Dim lnTotalImpuestos As Decimal = 0.0
         For Each lnPorImpuesto As Decimal In laImpuestos.Keys
             If lnPorImpuesto = 0 Then
                 Continue For
             End If
 
             Dim lnMontoImpuesto As Decimal = (lnPorImpuesto * laImpuestos(lnPorImpuesto)) / 100
-            lnImpuesto1 += lnMontoImpuesto
+            lnTotalImpuestos += lnMontoImpuesto
             lnMontoImpuesto = Math.Round(lnMontoImpuesto, 2)
 
             Dim lcTasa As String
@@ -1089,7 +1088,7 @@ Public Class goContexto
             laRenglones.Add(lcLinea2)
 
         Next
-        lnTotal += Math.Round(lnImpuesto1, 2)
+        lnTotal += Math.Round(lnTotalImpuestos, 2)
 
 
         laRenglones.Add(lcLinea)
@@ -1146,8 +1145,7 @@ Public Class goContexto
 
     Private Sub loTray_MouseUp(sender As Object, e As MouseEventArgs) Handles loTray.MouseUp
         If e.Button = Windows.Forms.MouseButtons.Left Then
-            Dim loMethod As MethodInfo = GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic)
-            loMethod.Invoke(loTray, Nothing)
+            GetType(NotifyIcon).GetMethod("ShowContextMenu", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(loTray, Nothing)
         End If
     End Sub
 
@@ -1181,9 +1179,9 @@ Public Class goContexto
 
     Private Sub mnuCerrarTurno_Click(sender As Object, e As EventArgs) Handles mnuCerrarTurno.Click
         Dim lcMensaje As String = "Confirme que desea imprimir un ""Cierre de Turno"" (o Cierre X). "
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
@@ -1227,9 +1225,9 @@ Public Class goContexto
 
     Private Sub mnuCerrarDia_Click(sender As Object, e As EventArgs) Handles mnuCerrarDia.Click
         Dim lcMensaje As String = "Confirme que desea imprimir un ""Cierre de Día"" (o Cierre Z). "
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
@@ -1279,9 +1277,9 @@ Public Class goContexto
                                   "intentará anular cualquier documento que haya quedado abierto debido " &
                                   "a alguna falla mecánica o eléctrica."
 
-        Dim llResult As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
+        Dim lnRespuesta As MsgBoxResult = MsgBox(lcMensaje, MsgBoxStyle.OkCancel + vbCritical + vbQuestion, "galneLin TORNENIA - Resetear Impresora")
 
-        If llResult <> MsgBoxResult.Ok Then
+        If lnRespuesta <> MsgBoxResult.Ok Then
             Exit Sub
         End If
 
