@@ -108,7 +108,7 @@ Public Class frmImprimirPendientes
         Return True
     End Function
 
-    Private Sub frmReimprimirFactura_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmImprimirPendientes_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Icon = My.Resources.galneLinIcon
         Me.mBuscarArchivosPendientes()
     End Sub

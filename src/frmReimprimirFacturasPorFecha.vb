@@ -113,7 +113,7 @@ Public Class frmReimprimirFacturasPorFecha
     End Function
 #End Region
 
-    Private Sub frmEnviarDatosFiscales_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub frmReimprimirFacturasPorFecha_Load(sender As Object, e As EventArgs) Handles Me.Load
         Me.Icon = My.Resources.galneLinIcon
         Me.mActualizarSerialImpresora()
         Me.cboTipoDocumento.Items.Add("Factura Fiscal")
