@@ -10,15 +10,15 @@ Public Class frmGuardarCierre
     End Sub
 
     Private Sub cmdCargarUltimo_Click(sender As System.Object, e As System.EventArgs) Handles cmdCargarUltimo.Click
-        Dim lo As giFiscalGenerica = goContexto.mObtenerInstancia().loImpresora
+        Dim loImpresora As giFiscalGenerica = goContexto.mObtenerInstancia().loImpresora
 
         ' With plCerrarPuertoAuto the port is opened for each request. Without it the connection
         ' must already be open, and plConexionAbierta decides.
-        If lo IsNot Nothing AndAlso goConfiguracion.plCerrarPuertoAuto Then
-            lo.mConectarImpresoraAuto()
+        If loImpresora IsNot Nothing AndAlso goConfiguracion.plCerrarPuertoAuto Then
+            loImpresora.mConectarImpresoraAuto()
         End If
 
-        If lo Is Nothing OrElse Not lo.plConexionAbierta Then
+        If loImpresora Is Nothing OrElse Not loImpresora.plConexionAbierta Then
             ' The closing is replaced with an empty one, so a later save cannot use data from an
             ' earlier read.
             loUltimoCierre = New goDatosCierre()
@@ -27,7 +27,7 @@ Public Class frmGuardarCierre
             Cursor = Cursors.WaitCursor
             Try
                 Try
-                    loUltimoCierre = lo.mLeerUltimoCierreDia()
+                    loUltimoCierre = loImpresora.mLeerUltimoCierreDia()
                 Catch ex As Exception
                     ' The same reset applies here, and the empty closing is what mMostrarCierre
                     ' then shows.
@@ -39,7 +39,7 @@ Public Class frmGuardarCierre
                 ' The disconnect happens only under the same setting that opened the port
                 ' automatically, so a port opened elsewhere is left open.
                 If goConfiguracion.plCerrarPuertoAuto Then
-                    lo.mDesconectarImpresora()
+                    loImpresora.mDesconectarImpresora()
                 End If
             End Try
 
@@ -64,20 +64,20 @@ Public Class frmGuardarCierre
             Exit Sub
         End If
 
-        Dim lo As giFiscalGenerica = goContexto.mObtenerInstancia().loImpresora
+        Dim loImpresora As giFiscalGenerica = goContexto.mObtenerInstancia().loImpresora
 
-        If lo IsNot Nothing AndAlso goConfiguracion.plCerrarPuertoAuto Then
-            lo.mConectarImpresoraAuto()
+        If loImpresora IsNot Nothing AndAlso goConfiguracion.plCerrarPuertoAuto Then
+            loImpresora.mConectarImpresoraAuto()
         End If
 
-        If lo Is Nothing OrElse Not lo.plConexionAbierta Then
+        If loImpresora Is Nothing OrElse Not loImpresora.plConexionAbierta Then
             loUltimoCierre = New goDatosCierre()
             MsgBox("No fue posible consultar en Cierre Z solicitado. Información Adicional: No fue posible conectarse a la impresora fiscal.", MsgBoxStyle.Exclamation)
         Else
             Cursor = Cursors.WaitCursor
             Try
                 Try
-                    loUltimoCierre = lo.mLeerCierreDiaPorNumero(lcCierre)
+                    loUltimoCierre = loImpresora.mLeerCierreDiaPorNumero(lcCierre)
                 Catch ex As Exception
                     loUltimoCierre = New goDatosCierre()
                     MsgBox("No fue posible consultar en Cierre Z solicitado. Información Adicional: " & vbNewLine & ex.Message, MsgBoxStyle.Exclamation)
@@ -85,7 +85,7 @@ Public Class frmGuardarCierre
             Finally
                 Cursor = Cursors.Default
                 If goConfiguracion.plCerrarPuertoAuto Then
-                    lo.mDesconectarImpresora()
+                    loImpresora.mDesconectarImpresora()
                 End If
             End Try
 
