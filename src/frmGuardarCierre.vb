@@ -55,11 +55,10 @@ Public Class frmGuardarCierre
             Exit Sub
         End If
 
-        Dim lIntento As String = lcCierre
-        Dim ln As Int32 = 0
-        ' TryParse only validates the input. The trimmed text, not ln, is what goes to the
+        Dim lnCierre As Int32 = 0
+        ' TryParse only validates the input. The trimmed text, not lnCierre, is what goes to the
         ' printer, so leading zeros are kept. NumberStyles.None refuses a sign.
-        If Not Int32.TryParse(lIntento, Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, ln) Then
+        If Not Int32.TryParse(lcCierre, Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, lnCierre) Then
             MsgBox("El número de Cierre Z debe estar contener solo dígitos del 0 al 9.", MsgBoxStyle.Exclamation)
             Exit Sub
         End If
