@@ -570,10 +570,9 @@ Public Class frmConfiguracion
 
     Private Sub lnkVersion_LinkClicked_1(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkVersion.LinkClicked
 
-        Dim Url = "https://www.ayuda-impresion.example/opciones-tornenia.html"
         lnkVersion.LinkVisited = True
         ' On .NET Framework, Process.Start with a web address opens it in the default browser.
-        goLanzador.AbrirUrl(Url)
+        goLanzador.AbrirUrl("https://www.ayuda-impresion.example/opciones-tornenia.html")
 
     End Sub
 
