@@ -568,7 +568,7 @@ Public Class frmConfiguracion
 
     End Sub
 
-    Private Sub lnkVersion_LinkClicked_1(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkVersion.LinkClicked
+    Private Sub lnkVersion_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkVersion.LinkClicked
 
         lnkVersion.LinkVisited = True
         ' On .NET Framework, Process.Start with a web address opens it in the default browser.

@@ -112,7 +112,7 @@ Public Class VentanasPruebas
         Assert.Null(loContexto.loImpresora)
 
         Assert.Single(mPulsar(loVentana.cmdSeleccionarEntrada))
-        GetType(frmConfiguracion).GetMethod("lnkVersion_LinkClicked_1", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loVentana, {Nothing, New LinkLabelLinkClickedEventArgs(Nothing)})
+        GetType(frmConfiguracion).GetMethod("lnkVersion_LinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(loVentana, {Nothing, New LinkLabelLinkClickedEventArgs(Nothing)})
         Assert.True(loVentana.lnkVersion.LinkVisited)
         mPulsar(loVentana.cmdCancelar)
 
