@@ -848,7 +848,7 @@ Partial Public Class goImpresoraFiscalPnP
         goServicios.mLog("1" & lcTextoFormaPago)
         llComandoValido = loImpresora.SendCmd("1" & lcTextoFormaPago)
 
-        ' On failure the debit note stays marked open, and plComandoValido is False for the
+        ' On failure the invoice stays marked open, and plComandoValido is False for the
         ' caller.
         If Not llComandoValido Then
             Return
