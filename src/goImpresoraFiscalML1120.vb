@@ -2401,22 +2401,22 @@ Public Class goImpresoraFiscalML1120
 
             ' When two printer slots hold the same rate, the first slot keeps the entry. The later
             ' slot's codes are then never returned for that rate.
-            Dim ldTasa As Decimal = loDatos.Tax1
+            Dim lnTasa As Decimal = loDatos.Tax1
 
-            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa) Then
-                Me.laCodigoImpuestoRegistrado.Add(ldTasa, {"!"c, "¡"c, "1"c, "1"c})
+            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa) Then
+                Me.laCodigoImpuestoRegistrado.Add(lnTasa, {"!"c, "¡"c, "1"c, "1"c})
             End If
 
-            ldTasa = loDatos.Tax2
+            lnTasa = loDatos.Tax2
 
-            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa) Then
-                Me.laCodigoImpuestoRegistrado.Add(ldTasa, {""""c, "¢"c, "2"c, "2"c})
+            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa) Then
+                Me.laCodigoImpuestoRegistrado.Add(lnTasa, {""""c, "¢"c, "2"c, "2"c})
             End If
 
-            ldTasa = loDatos.Tax3
+            lnTasa = loDatos.Tax3
 
-            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa) Then
-                Me.laCodigoImpuestoRegistrado.Add(ldTasa, {"#"c, "£"c, "3"c, "3"c})
+            If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa) Then
+                Me.laCodigoImpuestoRegistrado.Add(lnTasa, {"#"c, "£"c, "3"c, "3"c})
             End If
 
         End If
@@ -2477,27 +2477,27 @@ Public Class goImpresoraFiscalML1120
                 lcData = loFile.ReadToEnd
                 loFile.Close()
 
-                Dim ldTasa0 As Decimal = 0D
+                Dim lnTasa0 As Decimal = 0D
                 ' Each rate is four digits at a fixed position (4, 9 and 14) in hundredths. "1600"
                 ' gives 16 and "0800" gives 8. A non-digit in these positions makes Decimal.Parse
                 ' throw.
-                Dim ldTasa1 As Decimal = Decimal.Parse(Mid$(lcData, 4, 4)) / 100D
-                Dim ldTasa2 As Decimal = Decimal.Parse(Mid$(lcData, 9, 4)) / 100D
-                Dim ldTasa3 As Decimal = Decimal.Parse(Mid$(lcData, 14, 4)) / 100D
+                Dim lnTasa1 As Decimal = Decimal.Parse(Mid$(lcData, 4, 4)) / 100D
+                Dim lnTasa2 As Decimal = Decimal.Parse(Mid$(lcData, 9, 4)) / 100D
+                Dim lnTasa3 As Decimal = Decimal.Parse(Mid$(lcData, 14, 4)) / 100D
 
                 System.IO.File.Delete(lcArchivoSalida)
-                Me.laCodigoImpuestoRegistrado.Add(ldTasa0, {" "c, ChrW(160), "0"c, "0"c})
+                Me.laCodigoImpuestoRegistrado.Add(lnTasa0, {" "c, ChrW(160), "0"c, "0"c})
 
-                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa1) Then
-                    Me.laCodigoImpuestoRegistrado.Add(ldTasa1, {"!"c, "¡"c, "1"c, "1"c})
+                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa1) Then
+                    Me.laCodigoImpuestoRegistrado.Add(lnTasa1, {"!"c, "¡"c, "1"c, "1"c})
                 End If
 
-                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa2) Then
-                    Me.laCodigoImpuestoRegistrado.Add(ldTasa2, {""""c, "¢"c, "2"c, "2"c})
+                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa2) Then
+                    Me.laCodigoImpuestoRegistrado.Add(lnTasa2, {""""c, "¢"c, "2"c, "2"c})
                 End If
 
-                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(ldTasa3) Then
-                    Me.laCodigoImpuestoRegistrado.Add(ldTasa3, {"#"c, "£"c, "3"c, "3"c})
+                If Not Me.laCodigoImpuestoRegistrado.ContainsKey(lnTasa3) Then
+                    Me.laCodigoImpuestoRegistrado.Add(lnTasa3, {"#"c, "£"c, "3"c, "3"c})
                 End If
             Else
                 Return laImpuestos
